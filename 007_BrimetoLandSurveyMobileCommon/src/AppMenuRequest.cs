@@ -1,0 +1,7 @@
+namespace Brimeto.LandSurveyMobile.Common
+{
+    /// <summary>
+    /// The delegate returns void, so invoking it gives the caller no result.
+    /// </summary>
+    public delegate void AppMenuRequestHandler(AppMenuRequestArgs amrArgs);
+}

@@ -1,0 +1,111 @@
+using System;
+using Brimeto.LandSurveyMobile.Common;
+using System.Threading;
+using System.Runtime.CompilerServices;
+
+namespace Brimeto.LandSurveyMobile.Common
+{
+    public class BackgroundQueryCommand
+    {
+        /// <summary>
+        /// This lock serializes start, cancel and completion, so a completion cannot fire after
+        /// Cancel has cleared the handlers.
+        /// </summary>
+        private object commandLock = new object();
+
+        public QueryCommand Command { get; set; }
+
+        private EventHandler<QueryEventArgs> querydoneHandler;
+
+        public event EventHandler<QueryEventArgs> CommandProgressEvent
+        {
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            add
+            {
+                querydoneHandler += value;
+            }
+            [MethodImpl(MethodImplOptions.Synchronized)]
+            remove
+            {
+                querydoneHandler -= value;
+            }
+        }
+        
+        public BackgroundQueryCommand(QueryCommand command)
+        {
+            Command = command;
+        }
+        
+
+        /// <summary>
+        ///  Starts running the command in a background thread.
+        /// </summary>
+        public void Start()
+        {
+            lock (commandLock)
+            {
+                if (querydoneHandler != null)
+                {
+                    querydoneHandler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Started, QueryResult.Empty));
+                }
+
+                // The command object is passed as the work item state. Replacing Command later
+                // does not affect a run that is already queued.
+                ThreadPool.QueueUserWorkItem(new WaitCallback(BackgroundQuery), Command);
+            }
+        }
+
+        /// <summary>
+        /// Cancels background running query - if running
+        /// </summary>
+        public void Cancel()
+        {
+            lock (commandLock)
+            {
+                if (querydoneHandler != null)
+                {
+                    querydoneHandler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Cancelled, QueryResult.Empty));
+                }
+
+                // Clearing the handlers is how cancellation takes effect. The background work
+                // still runs to the end, but its Complete event is dropped.
+                querydoneHandler = null;
+            }
+        }
+
+        private void BackgroundQuery(object stateInfo)
+        {
+            try
+            {
+                QueryCommand command = (QueryCommand)stateInfo;
+
+                // The command runs outside the lock so that Cancel is not blocked while the query
+                // executes.
+                command.Start();
+
+                lock (commandLock)
+                {
+                    // This command with either call the complete query event, or ignore it. Then clean it up.
+                    if (querydoneHandler != null)
+                    {
+                        querydoneHandler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Complete, command.Result));
+                    }
+
+                    // Handlers are cleared after completion, so a second Start would raise no
+                    // events unless subscribers are added again.
+                    querydoneHandler = null;
+                }
+            }
+            catch (Exception ex)
+            {
+                // Exceptions from the command or from a handler are only logged, so subscribers
+                // get no Complete event on failure.
+                LoggingClient.Log(Severity.Error, ex.Message);
+            }
+            
+        }
+
+
+
+    }
+}

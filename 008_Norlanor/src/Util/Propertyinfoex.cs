@@ -1,0 +1,83 @@
+using System;
+using System.Reflection;
+
+namespace Norlanor.Util
+{
+    /// <summary>
+    /// Wraps either a normal .NET property or a named extended attribute behind one get/set
+    /// interface, chosen once in Create.
+    /// </summary>
+    public class PropertyInfoEx
+    {
+        private bool m_isExtendedAttribute;
+        private PropertyInfo m_propertyInfo;
+        private string m_extendedAttributeName;
+        private Type m_propertyType;
+
+        public Type PropertyType
+        {
+            get { return m_propertyType; }
+        }
+
+        private PropertyInfoEx()
+        { }
+
+        /// <summary>
+        /// The dataObject must be of the kind Create examined; otherwise the cast or reflection
+        /// call throws.
+        /// </summary>
+        public object GetProperty(object dataObject)
+        {
+            return m_isExtendedAttribute
+                    ? ((IExtendedAttributeSupporter)dataObject).GetExtendedAttribute(m_extendedAttributeName)
+                    : m_propertyInfo.GetValue(dataObject, null);
+        }
+
+        /// <summary>
+        /// Returns false only for a read-only .NET property; extended attributes are always
+        /// reported as set.
+        /// </summary>
+        public bool SetProperty(object dataObject, object value)
+        {
+            bool success = true;
+            if (m_isExtendedAttribute)
+                ((IExtendedAttributeSupporter)dataObject).SetExtendedAttribute(m_extendedAttributeName, value);
+            else if (m_propertyInfo.CanWrite)
+                m_propertyInfo.SetValue(dataObject, value, null);
+            else
+                success = false;
+            return success;
+        }
+
+        public static PropertyInfoEx Create(object dataObject, string propertyName)
+        {
+            bool success = false;
+            PropertyInfoEx pe = new PropertyInfoEx();
+            // Matching ignores case and includes static properties, so "name" finds Name.
+            PropertyInfo pi = dataObject.GetType().GetProperty(propertyName,
+                                                    BindingFlags.Public |
+                                                    BindingFlags.Static |
+                                                    BindingFlags.Instance |
+                                                    BindingFlags.IgnoreCase);
+            if (pi != null)
+            {   // the value is a regular .Net property in the instance dataObject
+                pe.m_isExtendedAttribute = false;
+                pe.m_propertyInfo = pi;
+                pe.m_propertyType = pi.PropertyType;
+                success = true;
+            }
+            else if (dataObject is IExtendedAttributeSupporter) // Not a regular property, so it could be an extended attribute
+            {   // this is an ext_attr mechanism and its value is located within dataObject
+                pe.m_isExtendedAttribute = true;
+                pe.m_extendedAttributeName = propertyName;
+                pe.m_propertyType = ((IExtendedAttributeSupporter)dataObject).GetExtendedAttributeType(propertyName);
+                success = true;
+            }
+
+            if (success)
+                return pe;
+
+            return null;
+        }
+    }
+}

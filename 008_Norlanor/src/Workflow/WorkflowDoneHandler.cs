@@ -1,0 +1,4 @@
+namespace Norlanor.Workflow
+{
+    public delegate void WorkflowDoneHandler(Workflow workflow);
+}

@@ -1,0 +1,5 @@
+Public Interface IDataBoundControl
+
+    Property DataSourcePropertyName() As String
+
+End Interface

@@ -1,0 +1,5 @@
+Public Interface ITabIndexUser
+
+    Property TabIndex() As Integer
+
+End Interface

@@ -1,0 +1,4 @@
+Partial Class ValidationDialog
+    Inherits NorlanorDialogBase
+
+End Class
