@@ -119,7 +119,7 @@ Public Class Language
 
     Private Sub WriteToFile()
         Dim sFolder As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase
-        sFolder = sFolder.Replace("file:///", "")
+        sFolder = New Uri(sFolder).LocalPath
         Dim fsKey As System.IO.StreamWriter
 
         Dim sName As String = sFolder + "." + _Language
@@ -138,7 +138,7 @@ Public Class Language
 
     Private Sub LoadFromFile()
         Dim sFolder As String = System.Reflection.Assembly.GetExecutingAssembly.GetName.CodeBase
-        sFolder = sFolder.Replace("file:///", "")
+        sFolder = New Uri(sFolder).LocalPath
         Dim sKey As String
         Dim sValue As String
         Dim iIndex As Integer
