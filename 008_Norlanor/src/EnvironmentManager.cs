@@ -216,8 +216,8 @@ namespace Norlanor
 			{
 				if (string.IsNullOrEmpty(_appDataPath))
 				{
-				  // A relative path with no drive or root, fixed rather than queried.
-				  _appDataPath = @"Application Data\ProSEM\";
+				  // Under the program's folder, fixed rather than queried.
+				  _appDataPath = AppPath + "Application Data" + Path.DirectorySeparatorChar + "ProSEM" + Path.DirectorySeparatorChar;
 				}
 				return _appDataPath;
 			}
@@ -378,7 +378,7 @@ namespace Norlanor
 			{
 				if (string.IsNullOrEmpty(_exeVersion))
 				{
-					DirectoryInfo di = new DirectoryInfo(NuvoCore.Instance.EnvironmentManager.AppPath.Substring(0, NuvoCore.Instance.EnvironmentManager.AppPath.Length - 1));
+					DirectoryInfo di = new DirectoryInfo(NorlanorCore.Instance.EnvironmentManager.AppPath.Substring(0, NorlanorCore.Instance.EnvironmentManager.AppPath.Length - 1));
 
 					if (di.Exists)
 					{

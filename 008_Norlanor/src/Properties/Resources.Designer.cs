@@ -86,5 +86,23 @@ namespace Norlanor.Properties {
                 return ((System.Drawing.Bitmap)(obj));
             }
         }
+
+        /// <summary>
+        ///   The splash images: blank placeholder PNGs embedded as Resources\*.png.
+        /// </summary>
+        internal static System.Drawing.Bitmap Obraria_Splash_Watermark_480_480 {
+            get { return EmbeddedBitmap("Obraria_Splash_Watermark_480_480"); }
+        }
+
+        internal static System.Drawing.Bitmap Obraria_Splash_Framework_220_110 {
+            get { return EmbeddedBitmap("Obraria_Splash_Framework_220_110"); }
+        }
+
+        private static System.Drawing.Bitmap EmbeddedBitmap(string name) {
+            using (global::System.IO.Stream stream = typeof(Resources).Assembly.GetManifestResourceStream("Norlanor.Resources." + name + ".png"))
+            using (System.Drawing.Bitmap bitmap = new System.Drawing.Bitmap(stream)) {
+                return new System.Drawing.Bitmap(bitmap);
+            }
+        }
     }
 }

@@ -128,7 +128,7 @@ namespace Norlanor.Workflow
 				}
 				else
 				{
-					LogManager.LogFormat(LogLevel.WARNING, LOGGER_NAME, "Workflow[{0}] is already in cache.", new object[] { workflowFileName });
+					LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Workflow[{0}] is already in cache.", new object[] { workflowFileName });
 				}
 			}
 			catch(Exception ex)

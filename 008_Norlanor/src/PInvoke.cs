@@ -1,0 +1,249 @@
+using System;
+using System.Collections.Generic;
+using System.ComponentModel;
+using System.IO;
+using System.Media;
+using System.Reflection;
+using System.Runtime.InteropServices;
+using System.Text;
+
+namespace Norlanor
+{
+    /// <summary>
+    /// The Windows CE calls the framework makes, done on this machine with .NET: a lock file for
+    /// the named mutex, the entry assembly for the module path, /proc/meminfo for the memory
+    /// status, SoundPlayer for sounds and the managed version reader for file versions.
+    /// </summary>
+    public class PInvoke
+    {
+        public const int SND_ASYNC = 0x0001;
+        public const int SND_FILENAME = 0x00020000;
+        private const int ERROR_ALREADY_EXISTS = 183;
+
+        [Flags]
+        public enum FormatMessageFlags
+        {
+            AllocateBuffer = 0x00000100,
+            IgnoreInserts = 0x00000200,
+            FromSystem = 0x00001000
+        }
+
+        [StructLayout(LayoutKind.Sequential)]
+        public class MEMORYSTATUS
+        {
+            public uint dwLength = (uint)Marshal.SizeOf(typeof(MEMORYSTATUS));
+            public uint dwMemoryLoad;
+            public uint dwTotalPhys;
+            public uint dwAvailPhys;
+            public uint dwTotalPageFile;
+            public uint dwAvailPageFile;
+            public uint dwTotalVirtual;
+            public uint dwAvailVirtual;
+        }
+
+        [StructLayout(LayoutKind.Sequential)]
+        public struct FIXEDFILEINFO
+        {
+            public int dwSignature;
+            public int dwStrucVersion;
+            public int dwFileVersionMS;
+            public int dwFileVersionLS;
+            public int dwProductVersionMS;
+            public int dwProductVersionLS;
+            public int dwFileFlagsMask;
+            public int dwFileFlags;
+            public int dwFileOS;
+            public int dwFileType;
+            public int dwFileSubtype;
+            public int dwFileDateMS;
+            public int dwFileDateLS;
+        }
+
+        private static readonly Dictionary<string, FileStream> s_mutexes = new Dictionary<string, FileStream>();
+
+        private static void SetLastError(int error)
+        {
+            typeof(Marshal).GetMethod("SetLastWin32Error", BindingFlags.NonPublic | BindingFlags.Static)
+                .Invoke(null, new object[] { error });
+        }
+
+        /// <summary>
+        /// A machine-wide named mutex: a lock on a file named after it in the temp folder, held
+        /// until the process ends. When another process holds it, the handle is still returned and
+        /// the last error is ERROR_ALREADY_EXISTS; 0 when the lock file cannot be opened.
+        /// </summary>
+        public static int CreateMutex(IntPtr lpMutexAttributes, bool bInitialOwner, string lpName)
+        {
+            lock (s_mutexes)
+            {
+                if (s_mutexes.ContainsKey(lpName))
+                {
+                    SetLastError(ERROR_ALREADY_EXISTS);
+                    return s_mutexes.Count;
+                }
+
+                FileStream fs;
+                try
+                {
+                    fs = new FileStream(Path.Combine(Path.GetTempPath(), lpName + ".mutex"), FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite);
+                }
+                catch (IOException)
+                {
+                    return 0;
+                }
+
+                try
+                {
+                    fs.Lock(0, 1);
+                }
+                catch (IOException)
+                {
+                    fs.Close();
+                    SetLastError(ERROR_ALREADY_EXISTS);
+                    return s_mutexes.Count + 1;
+                }
+                s_mutexes.Add(lpName, fs);
+                SetLastError(0);
+                return s_mutexes.Count;
+            }
+        }
+
+        /// <summary>
+        /// Only SPI_GETOEMINFO (0x102) is asked for: the machine's product name, where the system
+        /// tells it.
+        /// </summary>
+        public static bool SystemParametersInfo(uint uiAction, uint uiParam, StringBuilder pvParam, uint fWinIni)
+        {
+            const string productFile = "/sys/class/dmi/id/product_name";
+            if (uiAction != 0x102 || !File.Exists(productFile))
+                return false;
+            try
+            {
+                string name = File.ReadAllText(productFile).Trim();
+                pvParam.Append(name.Length < uiParam ? name : name.Substring(0, (int)uiParam - 1));
+                return true;
+            }
+            catch (IOException)
+            {
+                return false;
+            }
+            catch (UnauthorizedAccessException)
+            {
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// The path of the program's executable (the entry assembly; in a host without one, the
+        /// application domain's) as UTF-16; the length in characters, or 0 when it does not fit.
+        /// </summary>
+        public static int GetModuleFileNameW(IntPtr hModule, byte[] lpFilename, int nSize)
+        {
+            Assembly entry = Assembly.GetEntryAssembly();
+            string path = entry != null ? entry.Location : Path.Combine(AppDomain.CurrentDomain.BaseDirectory, AppDomain.CurrentDomain.FriendlyName);
+            if (path.Length >= nSize)
+                return 0;
+            Encoding.Unicode.GetBytes(path, 0, path.Length, lpFilename, 0);
+            return path.Length;
+        }
+
+        /// <summary>
+        /// Physical memory from /proc/meminfo; like the Windows call, amounts over 4 GB read as
+        /// the largest 32-bit value.
+        /// </summary>
+        public static void GlobalMemoryStatus(MEMORYSTATUS lpBuffer)
+        {
+            if (!File.Exists("/proc/meminfo"))
+                return;
+            foreach (string line in File.ReadAllLines("/proc/meminfo"))
+            {
+                string[] parts = line.Split(new char[] { ':', ' ' }, StringSplitOptions.RemoveEmptyEntries);
+                if (parts.Length < 2)
+                    continue;
+                uint bytes = (uint)Math.Min(uint.MaxValue, ulong.Parse(parts[1]) * 1024);
+                if (parts[0] == "MemTotal")
+                    lpBuffer.dwTotalPhys = bytes;
+                else if (parts[0] == "MemAvailable")
+                    lpBuffer.dwAvailPhys = bytes;
+            }
+            if (lpBuffer.dwTotalPhys > 0)
+                lpBuffer.dwMemoryLoad = 100 - (uint)(100.0 * lpBuffer.dwAvailPhys / lpBuffer.dwTotalPhys);
+        }
+
+        /// <summary>
+        /// Plays a WAV file (SND_FILENAME); with SND_ASYNC it returns at once. False when the file
+        /// cannot be played.
+        /// </summary>
+        public static bool PlaySound(string pszSound, IntPtr hmod, int fdwSound)
+        {
+            if (!File.Exists(pszSound))
+                return false;
+            try
+            {
+                SoundPlayer player = new SoundPlayer(pszSound);
+                if ((fdwSound & SND_ASYNC) != 0)
+                    player.Play();
+                else
+                    player.PlaySync();
+                return true;
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+        }
+
+        /// <summary>
+        /// The system's text for an error code, in a buffer the caller frees with FreeHGlobal.
+        /// </summary>
+        public static int FormatMessage(FormatMessageFlags dwFlags, int lpSource, int dwMessageId, int dwLanguageId, out IntPtr lpBuffer, int nSize, IntPtr[] Arguments)
+        {
+            string message = new Win32Exception(dwMessageId).Message;
+            lpBuffer = Marshal.StringToHGlobalUni(message);
+            return message.Length;
+        }
+
+        public static int GetFileVersionInfoSize(string lptstrFilename, ref int lpdwHandle)
+        {
+            lpdwHandle = 0;
+            return File.Exists(lptstrFilename) ? Marshal.SizeOf(typeof(FIXEDFILEINFO)) : 0;
+        }
+
+        /// <summary>
+        /// Fills the block with the file's fixed version information.
+        /// </summary>
+        public static bool GetFileVersionInfo(string lptstrFilename, int dwHandle, int dwLen, IntPtr lpData)
+        {
+            System.Diagnostics.FileVersionInfo fvi;
+            try
+            {
+                fvi = System.Diagnostics.FileVersionInfo.GetVersionInfo(lptstrFilename);
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+            FIXEDFILEINFO info = new FIXEDFILEINFO();
+            info.dwSignature = unchecked((int)0xFEEF04BD);
+            info.dwStrucVersion = 0x10000;
+            info.dwFileVersionMS = (fvi.FileMajorPart << 16) | fvi.FileMinorPart;
+            info.dwFileVersionLS = (fvi.FileBuildPart << 16) | fvi.FilePrivatePart;
+            info.dwProductVersionMS = (fvi.ProductMajorPart << 16) | fvi.ProductMinorPart;
+            info.dwProductVersionLS = (fvi.ProductBuildPart << 16) | fvi.ProductPrivatePart;
+            Marshal.StructureToPtr(info, lpData, false);
+            return true;
+        }
+
+        /// <summary>
+        /// Only the root block ("\") is held: the fixed version information.
+        /// </summary>
+        public static bool VerQueryValue(IntPtr pBlock, string lpSubBlock, ref IntPtr lplpBuffer, ref int puLen)
+        {
+            if (lpSubBlock != @"\")
+                return false;
+            lplpBuffer = pBlock;
+            puLen = Marshal.SizeOf(typeof(FIXEDFILEINFO));
+            return true;
+        }
+    }
+}
