@@ -245,5 +245,58 @@ namespace Norlanor
             puLen = Marshal.SizeOf(typeof(FIXEDFILEINFO));
             return true;
         }
+
+        private static readonly Dictionary<string, int> s_windowLongs = new Dictionary<string, int>();
+
+        /// <summary>
+        /// Moves and sizes a window (unless SWP_NOMOVE 0x2 / SWP_NOSIZE 0x1) and puts it above all
+        /// others for HWND_TOPMOST (-1), below for HWND_NOTOPMOST (-2).
+        /// </summary>
+        public static bool SetWindowPos(IntPtr hWnd, int hWndInsertAfter, int x, int y, int cx, int cy, int uFlags)
+        {
+            System.Windows.Forms.Control control = System.Windows.Forms.Control.FromHandle(hWnd);
+            if (control == null)
+                return false;
+            if ((uFlags & 0x2) == 0)
+                control.Location = new System.Drawing.Point(x, y);
+            if ((uFlags & 0x1) == 0)
+                control.Size = new System.Drawing.Size(cx, cy);
+            System.Windows.Forms.Form form = control as System.Windows.Forms.Form;
+            if (form != null && (hWndInsertAfter == -1 || hWndInsertAfter == -2))
+                form.TopMost = hWndInsertAfter == -1;
+            return true;
+        }
+
+        /// <summary>
+        /// The window's long values (styles) as last set; there is no native window to apply
+        /// them to.
+        /// </summary>
+        public static int GetWindowLong(IntPtr hWnd, int nIndex)
+        {
+            int value;
+            lock (s_windowLongs)
+                return s_windowLongs.TryGetValue(hWnd + ":" + nIndex, out value) ? value : 0;
+        }
+
+        public static int SetWindowLong(IntPtr hWnd, int nIndex, int dwNewLong)
+        {
+            int previous = GetWindowLong(hWnd, nIndex);
+            lock (s_windowLongs)
+                s_windowLongs[hWnd + ":" + nIndex] = dwNewLong;
+            return previous;
+        }
+
+        /// <summary>
+        /// SW_HIDE (0) hides the window; any other command shows it.
+        /// </summary>
+        public static bool ShowWindow(IntPtr hWnd, int nCmdShow)
+        {
+            System.Windows.Forms.Control control = System.Windows.Forms.Control.FromHandle(hWnd);
+            if (control == null)
+                return false;
+            bool wasVisible = control.Visible;
+            control.Visible = nCmdShow != 0;
+            return wasVisible;
+        }
     }
 }

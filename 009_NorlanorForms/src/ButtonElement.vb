@@ -392,7 +392,7 @@ Public Class ButtonElement
 
   End Function
 
-  Private Shared Function GenerateFormattedText(ByVal elementDataList As List(Of ElementDataSource), ByVal dataSource As Object, ByVal format As String) As String
+  Friend Shared Function GenerateFormattedText(ByVal elementDataList As List(Of ElementDataSource), ByVal dataSource As Object, ByVal format As String) As String
 
     ' A VB array declaration gives the upper bound, so this holds Count + 1 slots. The extra
     ' slot stays Nothing and formats as empty text.

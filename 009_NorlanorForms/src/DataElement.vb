@@ -594,7 +594,7 @@ Public Class DataElement
                     result.ErrorLevel = validator.ErrorLevel
                     ' Every failure carries the translated FieldDisplayNameRK so messages can
                     ' name the field.
-                    result.FieldDisplayName = Norlanor.Forms.CultureManager.GetString(Me.FieldDisplayNameRK)
+                    result.FieldDisplayName = CultureManager.GetString(Me.FieldDisplayNameRK)
                     result.IsValid = False
                     ValidationResults.Add(result)
                 End If
@@ -660,7 +660,7 @@ f2:
         If String.IsNullOrEmpty(fontKey) Then
             Return
         Else
-            Me.Font = Norlanor.Forms.ThemeManager.CurrentTheme.GetFont(fontKey)
+            Me.Font = ThemeManager.CurrentTheme.GetFont(fontKey)
         End If
     End Sub
 
@@ -681,14 +681,9 @@ f2:
             ' The bubble sits 18 scaled units in from the right edge and 2 down, offset by the
             ' draw origin.
             triangleRect = New Rectangle(offsetX + Me.Bounds.Right - NorlanorDraw.ScaleCoordinate(18), offsetY + Me.Bounds.Top + NorlanorDraw.ScaleCoordinate(2), DataElement.s_bmpSelect.Width, DataElement.s_bmpSelect.Height)
-            ' The screen area under the bubble is copied into the bitmap first, so the blended
-            ' image keeps the background behind its transparent parts. Each HDC is released
-            ' before GDI+ draws on that Graphics again.
-            Dim gxHDC As IntPtr = gx.GetHdc
-            Dim selectHDC As IntPtr = s_gxSelect.GetHdc
-            PInvoke.BitBlt(selectHDC, 0, 0, DataElement.s_bmpSelect.Width, DataElement.s_bmpSelect.Height, gxHDC, triangleRect.X, triangleRect.Y, &HCC0020UI)
-            gx.ReleaseHdc(gxHDC)
-            s_gxSelect.ReleaseHdc(selectHDC)
+            ' The bitmap starts transparent, so the blended image keeps the background behind
+            ' its transparent parts.
+            s_gxSelect.Clear(Color.Transparent)
             ' The 32×32 source region of the resource is scaled into the bitmap using the
             ' theme's transparency attributes.
             s_gxSelect.DrawImage(My.Resources.select_bubble, New Rectangle(0, 0, DataElement.s_bmpSelect.Width, DataElement.s_bmpSelect.Height), 0, 0, 32, 32, GraphicsUnit.Pixel, ThemeManager.CurrentTheme.TransImageAttributes)
@@ -706,12 +701,8 @@ f2:
 
             ' The invalid marker goes 2 scaled units in from the top-left corner.
             Dim invalidRect As New Rectangle(offsetX + Me.Bounds.Left + NorlanorDraw.ScaleCoordinate(2), offsetY + Me.Bounds.Top + NorlanorDraw.ScaleCoordinate(2), DataElement.s_bmpInvalid.Width, DataElement.s_bmpInvalid.Height)
-            Dim gxHDC As IntPtr = gx.GetHdc
-            Dim selectHDC As IntPtr = DataElement.s_gxInvalid.GetHdc
-            PInvoke.BitBlt(selectHDC, 0, 0, DataElement.s_bmpInvalid.Width, DataElement.s_bmpInvalid.Height, gxHDC, invalidRect.X, invalidRect.Y, &HCC0020UI)
-            gx.ReleaseHdc(gxHDC)
-            s_gxInvalid.ReleaseHdc(selectHDC)
-            s_gxInvalid.DrawImage(DataElement.s_bmpInvalid, New Rectangle(0, 0, DataElement.s_bmpInvalid.Width, DataElement.s_bmpInvalid.Height), 0, 0, 32, 32, GraphicsUnit.Pixel, ThemeManager.CurrentTheme.TransImageAttributes)
+            s_gxInvalid.Clear(Color.Transparent)
+            s_gxInvalid.DrawImage(My.Resources.invalid, New Rectangle(0, 0, DataElement.s_bmpInvalid.Width, DataElement.s_bmpInvalid.Height), 0, 0, 32, 32, GraphicsUnit.Pixel, ThemeManager.CurrentTheme.TransImageAttributes)
             NorlanorDraw.DrawImageAlpha(gx, s_bmpInvalid, invalidRect.X, invalidRect.Y, 60)
         End If
 

@@ -13,7 +13,7 @@ Public Class LabelElement
     Private _text As String = String.Empty
     Private _textRK As String = String.Empty
 
-    Public Overloads Property Text() As String Implements ICultureUser.Text
+    Public Overloads Property Text() As String
         Get
             Return _text
         End Get
@@ -22,7 +22,7 @@ Public Class LabelElement
         End Set
     End Property
 
-    Public Property TextRK() As String Implements ICultureUser.TextRK
+    Public Property TextRK() As String
         Get
             Return _textRK
         End Get
@@ -74,7 +74,7 @@ Public Class LabelElement
 
     End Function
 
-    Public Sub ApplyCulture() Implements Forms.ICultureUser.ApplyCulture
+    Public Sub ApplyCulture() Implements ICultureUser.ApplyCulture
 
         ' An empty key keeps whatever Text was set directly.
         If _textRK.Length <= 0 Then Exit Sub

@@ -13,7 +13,7 @@ Public Class NorlanorDraw
 
     Public Shared Function ScaleCoordinate(ByVal coord As Integer) As Integer
         If _screenScaleFactor = Double.MinValue Then
-            _screenScaleFactor = Norlanor.Clr.NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor
+            _screenScaleFactor = Norlanor.NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor
         End If
         ' CInt rounds half to even: with a factor of 1.5, 6 becomes 9 and 3 becomes 4.
         Return CInt(coord * _screenScaleFactor)
@@ -550,22 +550,13 @@ Public Class NorlanorDraw
         ' Opacity is clamped: 100 or more gives 255, 0 or less gives 0; 50 gives 127.5, which
         ' CByte rounds to 128.
         Dim alpha As Byte = If(opacityPercent < 100, If(opacityPercent > 0, CByte(opacityPercent * 255 / 100), CByte(0)), CByte(255))
-        Dim gxPic As System.Drawing.Graphics = Graphics.FromImage(bmp)
-
-        Dim desktophdc As IntPtr = gx.GetHdc
-        Dim picturehdc As IntPtr = gxPic.GetHdc
-
-        ' BlendOp 0 is source-over, and AlphaFormat 0 applies the constant alpha to the whole
-        ' bitmap, ignoring any per-pixel alpha.
-        PInvoke.AlphaBlend(desktophdc, x, y, bmp.Width, bmp.Height, picturehdc, 0, 0, bmp.Width, bmp.Height, _
-                           New PInvoke.BlendFunction() With {.BlendOp = 0, _
-                                                             .BlendFlags = 0, _
-                                                             .SourceConstantAlpha = alpha, _
-                                                             .AlphaFormat = 0})
-
-        gx.ReleaseHdc(desktophdc)
-        gxPic.ReleaseHdc(picturehdc)
-        gxPic.Dispose()
+        ' The constant alpha applies to the whole bitmap, drawn source-over.
+        Dim blend As New Imaging.ColorMatrix()
+        blend.Matrix33 = alpha / 255.0F
+        Using attributes As New Imaging.ImageAttributes()
+            attributes.SetColorMatrix(blend)
+            gx.DrawImage(bmp, New Rectangle(x, y, bmp.Width, bmp.Height), 0, 0, bmp.Width, bmp.Height, GraphicsUnit.Pixel, attributes)
+        End Using
     End Sub
 
     Public Shared Sub FillRectangleGradient(ByVal r As Rectangle, _
@@ -617,16 +608,11 @@ Public Class NorlanorDraw
     Public Shared Function CaptureScreen(ByVal bounds As Rectangle) As Bitmap
 
 
-        ' A device context for window handle zero covers the whole screen; bounds are in
-        ' screen coordinates and are copied to the bitmap's origin.
-        Dim desktopHwnd As IntPtr = PInvoke.GetDC(IntPtr.Zero)
+        ' Bounds are in screen coordinates and are copied to the bitmap's origin.
         Dim bmpScreen As New Bitmap(bounds.Width, bounds.Height)
         Dim g As Graphics = Graphics.FromImage(bmpScreen)
-
-        ' SRCCOPY
-        PInvoke.BitBlt(g.GetHdc, 0, 0, bounds.Width, bounds.Height, desktopHwnd, bounds.X, bounds.Y, &HCC0020UI)
+        g.CopyFromScreen(bounds.Location, Point.Empty, bounds.Size)
         g.Dispose()
-        PInvoke.ReleaseDC(desktopHwnd)
         Return bmpScreen
     End Function
 End Class

@@ -129,7 +129,7 @@ Public Class NorlanorScreen
         End Set
     End Property
 
-    Public Property StepID() As String Implements IStep.StepID, IJob.JobID
+    Public Property StepID() As String Implements IStep.StepID
         Get
             Return m_stepID
         End Get
@@ -138,7 +138,7 @@ Public Class NorlanorScreen
         End Set
     End Property
 
-    Public Property StepName() As String Implements IStep.StepName, IJob.JobName
+    Public Property StepName() As String Implements IStep.StepName
         Get
             Return m_stepName
         End Get
@@ -158,7 +158,7 @@ Public Class NorlanorScreen
         End Set
     End Property
 
-    Public Property EASGUID() As Guid
+    Public Property EASGUID() As Guid Implements IExtendedAttributeSupporter.EASGUID
         Get
             Return m_easGUID
         End Get
@@ -831,7 +831,7 @@ Public Class NorlanorScreen
 
                         DirectCast(c, UIPanel).DataSource = dso
                         If dso Is Nothing Then
-                            LogManager.LogFormat(LogLevel.Warning, LOGGER_NAME, "Screen {0}, UIPanel {1} : Could not find DataSourcePropertyName {2}", _
+                            LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Screen {0}, UIPanel {1} : Could not find DataSourcePropertyName {2}", _
                                                      Name, _
                                                      c.Name, _
                                                      dataSourcePropertyName)
@@ -843,7 +843,7 @@ Public Class NorlanorScreen
 
                     If String.IsNullOrEmpty(dataSourcePropertyName) Then
 
-                        LogManager.LogFormat(LogLevel.Warning, LOGGER_NAME, "Screen {0}, UIList {1} : No DataSourcePropertyName specified. List will be empty.", _
+                        LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Screen {0}, UIList {1} : No DataSourcePropertyName specified. List will be empty.", _
                                                  Name, _
                                                  c.Name)
 
@@ -852,14 +852,14 @@ Public Class NorlanorScreen
                         Dim ds As Object = PropertyUtil.GetPropertyValue(Me, dataSourcePropertyName)
                         If ds Is Nothing Then
 
-                            LogManager.LogFormat(LogLevel.Warning, LOGGER_NAME, "Screen {0}, UIList {1} : Could not find DataSourcePropertyName {2}", _
+                            LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Screen {0}, UIList {1} : Could not find DataSourcePropertyName {2}", _
                                                      Name, _
                                                      c.Name, _
                                                      dataSourcePropertyName)
 
                         ElseIf Not TypeOf ds Is IList Then
 
-                            LogManager.LogFormat(LogLevel.Warning, LOGGER_NAME, "Screen {0}, UIList {1} : DataSourcePropertyName {2} does not implement IList.", _
+                            LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Screen {0}, UIList {1} : DataSourcePropertyName {2} does not implement IList.", _
                                                      Name, _
                                                      c.Name, _
                                                      dataSourcePropertyName)
@@ -874,7 +874,7 @@ Public Class NorlanorScreen
 
                     If String.IsNullOrEmpty(dataSourcePropertyName) Then
 
-                        LogManager.LogFormat(LogLevel.Warning, LOGGER_NAME, "Screen {0}, UIPrintPreview {1} : No DataSourcePropertyName specified. Control will be empty.", _
+                        LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Screen {0}, UIPrintPreview {1} : No DataSourcePropertyName specified. Control will be empty.", _
                                                  Name, _
                                                  c.Name)
 
@@ -882,12 +882,12 @@ Public Class NorlanorScreen
 
                         Dim ds As Object = PropertyUtil.GetPropertyValue(Me, dataSourcePropertyName)
                         If ds Is Nothing Then
-                            LogManager.LogFormat(LogLevel.Warning, LOGGER_NAME, "Screen {0}, UIPrintPreview {1} : Could not find DataSourcePropertyName {2}", _
+                            LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Screen {0}, UIPrintPreview {1} : Could not find DataSourcePropertyName {2}", _
                                                      Name, _
                                                      c.Name, _
                                                      dataSourcePropertyName)
                         ElseIf Not TypeOf ds Is Norlanor.Forms.Printing.PrintReportHeader Then
-                            LogManager.LogFormat(LogLevel.Warning, LOGGER_NAME, "Screen {0}, UIPrintPreview {1} : DataSourcePropertyName {2} is not a PrintReportHeader", _
+                            LogManager.LogFormat(LogLevel.WARN, LOGGER_NAME, "Screen {0}, UIPrintPreview {1} : DataSourcePropertyName {2} is not a PrintReportHeader", _
                                                      Name, _
                                                      c.Name, _
                                                      dataSourcePropertyName)
@@ -1048,7 +1048,7 @@ Public Class NorlanorScreen
     ''' one is hidden or disposed. A previous non-cached screen is also removed from the screen
     ''' cache, so the factory builds it fresh next time.
     ''' </summary>
-    Public Overridable Sub Start()
+    Public Overridable Sub Start() Implements IJob.Start
         InitializeDataBlueprintControls()
         InitializeData()
 

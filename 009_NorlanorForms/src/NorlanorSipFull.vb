@@ -34,15 +34,15 @@ Public Class NorlanorSipFull
 
     ' New Fields
     Private m_masks As List(Of Regex)
-    Private m_mask As Norlanor.EditMask
+    Private m_mask As EditMask
     Private m_maxLen As Integer
-    Private m_args As Norlanor.ShowSipEventArgs
+    Private m_args As ShowSipEventArgs
 
-    Public Property Args() As Norlanor.ShowSipEventArgs
+    Public Property Args() As ShowSipEventArgs
         Get
             Return Me.m_args
         End Get
-        Set(ByVal value As Norlanor.ShowSipEventArgs)
+        Set(ByVal value As ShowSipEventArgs)
             Me.m_args = value
             If Me.m_args IsNot Nothing Then
                 ' Mode and key layout are set first: GetDataValue below branches on m_currentMode,

@@ -246,17 +246,9 @@ Public Class SignatureElement
               , DataElement.s_bmpInvalid.Width, DataElement.s_bmpInvalid.Height)
             End If
 
-            ' The screen pixels under the icon are copied into the scratch bitmap before the icon
-            ' is drawn over them. The result is then alpha-blended back, so the icon appears over
-            ' the existing content.
-            Dim h_memDC As IntPtr = gx.GetHdc()
-            Dim memoryhDC As IntPtr = DataElement.s_gxInvalid.GetHdc()
-            ' SRCCOPY
-            PInvoke.BitBlt(memoryhDC, 0, 0, DataElement.s_bmpInvalid.Width, DataElement.s_bmpInvalid.Height, h_memDC, invalidRect.X, invalidRect.Y, &HCC0020UI)
-            ' Both HDCs must be released before either Graphics object is used again, because GDI+
-            ' calls on a Graphics fail while its HDC is held.
-            gx.ReleaseHdc(h_memDC)
-            DataElement.s_gxInvalid.ReleaseHdc(memoryhDC)
+            ' The scratch bitmap starts transparent and the icon is drawn into it. The result is
+            ' then alpha-blended, so the icon appears over the existing content.
+            DataElement.s_gxInvalid.Clear(Color.Transparent)
 
             ' The icon resource is read as a 32x32 source and scaled into the 16x16 scaled scratch
             ' bitmap.

@@ -585,7 +585,7 @@ Public MustInherit Class UIElementBase
             m_focusColor = ThemeManager.CurrentTheme.GetColor(m_focusColorSK)
         End If
     End Sub
-    Public Property BackColorSK() As String Implements IThemeUser.BackColorSK
+    Public Property BackColorSK() As String
         Get
             Return m_backColorSK
         End Get
@@ -594,7 +594,7 @@ Public MustInherit Class UIElementBase
         End Set
     End Property
 
-    Public Property BorderColorSK() As String Implements IThemeUser.BorderColorSK
+    Public Property BorderColorSK() As String
         Get
             Return m_borderColorSK
         End Get
@@ -624,7 +624,7 @@ Public MustInherit Class UIElementBase
         Me.Bounds = New Rectangle(config.Left, config.Top, config.Width, config.Height)
 
         ' Added in 2.0r1b
-        Me.Padding = New Padding(config.PadLeft, config.PadRight, config.PadTop, config.PadBottom)
+        Me.Padding = New Padding(config.PadLeft, config.PadTop, config.PadRight, config.PadBottom)
 
         ' Sets only the configured flag. The run-time flags combined by the IsSelectable
         ' getter are left as they are.

@@ -138,14 +138,14 @@ Public Class UITabPage
         End With
     End Sub
 
-    Public Sub ApplyCulture() Implements Norlanor.Forms.ICultureUser.ApplyCulture
+    Public Sub ApplyCulture() Implements ICultureUser.ApplyCulture
         ' An empty key leaves the text as it is.
         If _textRK.Length > 0 Then
             _text = CultureManager.GetString(_textRK)
         End If
     End Sub
 
-    Public Sub ApplyTheme() Implements Norlanor.Forms.IThemeUser.ApplyTheme
+    Public Sub ApplyTheme() Implements IThemeUser.ApplyTheme
         ' Re-reads both colours from the current theme; empty keys leave them unchanged.
         If _forecolorSK.Length > 0 Then
             _foreColor = ThemeManager.CurrentTheme.GetColor(_forecolorSK)

@@ -85,13 +85,13 @@ Public Class ValidValue
     Public ReadOnly Property ShortText() As String
         Get
             ' This is looked up on each read, so the text follows the current culture.
-            Return Forms.CultureManager.GetString(Me.m_shortRK)
+            Return CultureManager.GetString(Me.m_shortRK)
         End Get
     End Property
 
     Public ReadOnly Property LongText() As String
         Get
-            Return Forms.CultureManager.GetString(Me.m_longRK)
+            Return CultureManager.GetString(Me.m_longRK)
         End Get
     End Property
 

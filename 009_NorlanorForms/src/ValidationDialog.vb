@@ -153,7 +153,7 @@ Public Class ValidationDialog
             .ContentAlignment = Alignment.MidCenter
 
             With .IconConditions
-                Dim c1 As New Condition("ErrorLevel", Condition.ConditionOperator.Equals, ValidationErrorLevel.Warning)
+                Dim c1 As New Condition("ErrorLevel", Condition.ConditionOperator.Equals, ValidationErrorLevel.ValidationWarning)
                 c1.Tag = "Warning"
                 .Add(c1)
             End With

@@ -45,7 +45,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property filter_16() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("filter_16", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("filter_16")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -55,7 +55,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property filter_24() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("filter_24", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("filter_24")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -65,7 +65,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property filter_32() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("filter_32", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("filter_32")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -75,7 +75,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property filter_48() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("filter_48", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("filter_48")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -85,7 +85,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property invalid() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("invalid", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("invalid")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -95,7 +95,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property invalid_warning() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("invalid_warning", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("invalid_warning")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -105,7 +105,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property search_16() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("search_16", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("search_16")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -115,7 +115,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property search_24() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("search_24", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("search_24")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -125,7 +125,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property search_32() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("search_32", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("search_32")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -135,7 +135,7 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property search_48() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("search_48", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("search_48")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
@@ -145,9 +145,20 @@ Namespace My.Resources
         '''</summary>
         Friend ReadOnly Property select_bubble() As System.Drawing.Bitmap
             Get
-                Dim obj As Object = ResourceManager.GetObject("select_bubble", resourceCulture)
+                Dim obj As Object = EmbeddedBitmap("select_bubble")
                 Return CType(obj, System.Drawing.Bitmap)
             End Get
         End Property
+
+        '''<summary>
+        '''  The images are blank placeholder PNGs embedded as Norlanor.Forms.Resources.*.png.
+        '''</summary>
+        Private Function EmbeddedBitmap(ByVal name As String) As System.Drawing.Bitmap
+            Using stream As Global.System.IO.Stream = GetType(Resources).Assembly.GetManifestResourceStream("Norlanor.Forms.Resources." & name & ".png")
+                Using image As New System.Drawing.Bitmap(stream)
+                    Return New System.Drawing.Bitmap(image)
+                End Using
+            End Using
+        End Function
     End Module
 End Namespace
