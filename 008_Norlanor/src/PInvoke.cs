@@ -287,7 +287,8 @@ namespace Norlanor
         }
 
         /// <summary>
-        /// SW_HIDE (0) hides the window; any other command shows it.
+        /// SW_HIDE (0) hides the window; SW_SHOWNOACTIVATE (4) and SW_SHOWNA (8) show it and leave
+        /// the focus where it is; any other command shows it.
         /// </summary>
         public static bool ShowWindow(IntPtr hWnd, int nCmdShow)
         {
@@ -295,8 +296,30 @@ namespace Norlanor
             if (control == null)
                 return false;
             bool wasVisible = control.Visible;
-            control.Visible = nCmdShow != 0;
+            if (nCmdShow == 4 || nCmdShow == 8)
+                ShowWithoutActivating(control);
+            else
+                control.Visible = nCmdShow != 0;
             return wasVisible;
+        }
+
+        /// <summary>
+        /// Mono's X11 driver activates every form it shows, which takes the focus away; its own
+        /// show call has a flag to leave the activation alone. Elsewhere the form is shown plainly.
+        /// </summary>
+        private static void ShowWithoutActivating(System.Windows.Forms.Control control)
+        {
+            Type xplatUI = typeof(System.Windows.Forms.Control).Assembly.GetType("System.Windows.Forms.XplatUI");
+            FieldInfo isVisible = typeof(System.Windows.Forms.Control).GetField("is_visible", BindingFlags.Instance | BindingFlags.NonPublic);
+            MethodInfo setVisible = xplatUI == null ? null : xplatUI.GetMethod("SetVisible", BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic,
+                null, new Type[] { typeof(IntPtr), typeof(bool), typeof(bool) }, null);
+            if (isVisible == null || setVisible == null)
+            {
+                control.Visible = true;
+                return;
+            }
+            isVisible.SetValue(control, true);
+            setVisible.Invoke(null, new object[] { control.Handle, true, false });
         }
     }
 }

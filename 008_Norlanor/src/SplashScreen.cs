@@ -46,6 +46,10 @@ namespace Norlanor
             BackColor = Color.FromArgb(115, 153, 198);
 			FormBorderStyle = FormBorderStyle.None;
 			WindowState = FormWindowState.Maximized;
+			// Windows CE shows a maximized form over the whole screen; X11 without a window
+			// manager does not, so the form is also placed there.
+			StartPosition = FormStartPosition.Manual;
+			Bounds = Screen.PrimaryScreen.Bounds;
 
             _statusBrush = new SolidBrush(Color.White);
 

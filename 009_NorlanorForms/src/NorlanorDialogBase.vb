@@ -52,6 +52,9 @@ Public Class NorlanorDialogBase
            MyBase.ControlBox = False
            MyBase.FormBorderStyle = FormBorderStyle.None
            MyBase.WindowState = FormWindowState.Maximized
+           ' Placed over the whole screen too, as Windows CE does with a maximized form.
+           MyBase.StartPosition = FormStartPosition.Manual
+           MyBase.Bounds = Screen.PrimaryScreen.Bounds
 
            ' Layout files are looked up under the blueprint path; if the file is missing or does
            ' not parse to a cForm, the built-in defaults are generated instead.

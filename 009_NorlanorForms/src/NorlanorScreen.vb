@@ -206,6 +206,10 @@ Public Class NorlanorScreen
         ' Setup the default screen size
         FormBorderStyle = Windows.Forms.FormBorderStyle.None
         WindowState = FormWindowState.Maximized
+        ' Windows CE shows a maximized form over the whole screen; X11 without a window manager
+        ' does not, so the form is also placed there.
+        StartPosition = FormStartPosition.Manual
+        Bounds = Screen.PrimaryScreen.Bounds
 
         ' Case-insensitive keys, so "Customer" and "customer" name the same extended
         ' attribute.

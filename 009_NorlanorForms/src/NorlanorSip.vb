@@ -280,6 +280,8 @@ Public Class NorlanorSip
         InitializeKeyText()
 
         Me.FormBorderStyle = FormBorderStyle.None
+        ' Shown where its Bounds say, as on Windows CE.
+        Me.StartPosition = FormStartPosition.Manual
 
         Dim dt As DateTime = DateTime.Now
         m_selectedDate = New DateTime(dt.Year, dt.Month, dt.Day, dt.Hour, dt.Minute, 0)
