@@ -278,12 +278,67 @@ namespace Norlanor
                 return s_windowLongs.TryGetValue(hWnd + ":" + nIndex, out value) ? value : 0;
         }
 
+        /// <summary>
+        /// Keeps the value; WS_EX_NOACTIVATE (0x08000000) in the extended style (GWL_EXSTYLE, -20)
+        /// also tells the X11 window manager that the window takes no input focus.
+        /// </summary>
         public static int SetWindowLong(IntPtr hWnd, int nIndex, int dwNewLong)
         {
             int previous = GetWindowLong(hWnd, nIndex);
             lock (s_windowLongs)
                 s_windowLongs[hWnd + ":" + nIndex] = dwNewLong;
+            if (nIndex == -20 && (dwNewLong & 0x08000000) != 0)
+                SetNoInputHint(hWnd);
             return previous;
+        }
+
+        [StructLayout(LayoutKind.Sequential)]
+        private struct XWMHints
+        {
+            public IntPtr flags;
+            public int input;
+            public int initial_state;
+            public IntPtr icon_pixmap;
+            public IntPtr icon_window;
+            public int icon_x;
+            public int icon_y;
+            public IntPtr icon_mask;
+            public IntPtr window_group;
+        }
+
+        [DllImport("libX11")]
+        private static extern int XSetWMHints(IntPtr display, IntPtr window, ref XWMHints hints);
+
+        [DllImport("libX11")]
+        private static extern IntPtr XInternAtom(IntPtr display, string name, bool onlyIfExists);
+
+        [DllImport("libX11")]
+        private static extern int XSetWMProtocols(IntPtr display, IntPtr window, IntPtr[] protocols, int count);
+
+        /// <summary>
+        /// On Mono's X11 driver: the top-level X window of the form gets the input hint off and
+        /// only the WM_DELETE_WINDOW protocol, so the window manager neither focuses it when it is
+        /// mapped nor when it is clicked. Elsewhere nothing is done.
+        /// </summary>
+        private static void SetNoInputHint(IntPtr hWnd)
+        {
+            Assembly winForms = typeof(System.Windows.Forms.Control).Assembly;
+            Type x11 = winForms.GetType("System.Windows.Forms.XplatUIX11");
+            Type hwndType = winForms.GetType("System.Windows.Forms.Hwnd");
+            if (x11 == null || hwndType == null)
+                return;
+            FieldInfo displayField = x11.GetField("DisplayHandle", BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic);
+            object hwnd = hwndType.GetMethod("ObjectFromHandle", BindingFlags.Static | BindingFlags.Public | BindingFlags.NonPublic).Invoke(null, new object[] { hWnd });
+            if (displayField == null || hwnd == null)
+                return;
+            IntPtr display = (IntPtr)displayField.GetValue(null);
+            IntPtr window = (IntPtr)hwndType.GetField("whole_window", BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).GetValue(hwnd);
+
+            XWMHints hints = new XWMHints();
+            hints.flags = new IntPtr(1);
+            hints.input = 0;
+            XSetWMHints(display, window, ref hints);
+            XSetWMProtocols(display, window, new IntPtr[] { XInternAtom(display, "WM_DELETE_WINDOW", false) }, 1);
         }
 
         /// <summary>
