@@ -19,6 +19,11 @@ namespace Brimeto.LandSurveyMobile.Common
         NoConnection = 7,
         ServiceError = 8,
         BadRequest = 9,
-        Unknown = 10
+        Unknown = 10,
+        NoResponseFromTCC = 11,
+        NotLoggedIn = 12,
+        CouldNotLoginUserFriendly_Offline = 13,
+        CouldNotLoginUserFriendly_OfflineFirstTime_Offline = 14,
+        LoginFailedIncorrect_LoginCredentials = BadLoginCredentials
     }
 }
