@@ -543,9 +543,9 @@ Public Class MapView
                     dWMSidealWidth *= 2
                 Loop
 
-                bCopied = getWebFile("http://getmapping.com//IeDirectImage/getmappingwms.aspx?login=" & sLogin & "&password=" & sPwd & "&country=os&VERSION=1.1.1&SERVICE=WMS&REQUEST=GetMap&STYLES=&FORMAT=image/jpg&SRS=EPSG:27700&LAYERS=osmastermaptoponew&BBOX=" & Int(dX) - dWMSidealWidth / 2 & "," & Int(dY) - dWMSidealWidth / 2 & "," & Int(dX) + dWMSidealWidth / 2 & "," & Int(dY) + dWMSidealWidth / 2 & "&WIDTH=800&HEIGHT=800", sTarget)
+                bCopied = getWebFile(WebMapServer("http://getmapping.com") & "//IeDirectImage/getmappingwms.aspx?login=" & sLogin & "&password=" & sPwd & "&country=os&VERSION=1.1.1&SERVICE=WMS&REQUEST=GetMap&STYLES=&FORMAT=image/jpg&SRS=EPSG:27700&LAYERS=osmastermaptoponew&BBOX=" & Int(dX) - dWMSidealWidth / 2 & "," & Int(dY) - dWMSidealWidth / 2 & "," & Int(dX) + dWMSidealWidth / 2 & "," & Int(dY) + dWMSidealWidth / 2 & "&WIDTH=800&HEIGHT=800", sTarget)
             Case 2
-                bCopied = getWebFile("http://getmapping.com//centredimage.asp?login=" & sLogin & "&password=" & sPwd & "&dataset=MillenniumMap&CentreX=" & Int(dX) & "&CentreY=" & Int(dY) & "&Width=800&Height=800&Level=0", sTarget)
+                bCopied = getWebFile(WebMapServer("http://getmapping.com") & "//centredimage.asp?login=" & sLogin & "&password=" & sPwd & "&dataset=MillenniumMap&CentreX=" & Int(dX) & "&CentreY=" & Int(dY) & "&Width=800&Height=800&Level=0", sTarget)
                 dWMSidealWidth = 200
             Case 3
                 If doXYtoLL(dX, dY, dlat, dlng) = False Then Exit Sub
@@ -556,7 +556,7 @@ Public Class MapView
                     dWMSidealWidth *= 2 : iLev -= 1
                 Loop
 
-                bCopied = getWebFile("http://maps.google.com/staticmap?size=640x640&center=" & dlat.ToString("0.000000") & "," & dlng.ToString("0.000000") & "&maptype=hybrid&format=jpg-baseline&zoom=" & iLev & "&key=YOUR_GOOGLE_MAPS_KEY", sTarget)
+                bCopied = getWebFile(WebMapServer("http://maps.google.com") & "/staticmap?size=640x640&center=" & dlat.ToString("0.000000") & "," & dlng.ToString("0.000000") & "&maptype=hybrid&format=jpg-baseline&zoom=" & iLev & "&key=YOUR_GOOGLE_MAPS_KEY", sTarget)
             Case 4
                 If doXYtoLL(dX, dY, dlat, dlng) = False Then Exit Sub
 
@@ -566,7 +566,7 @@ Public Class MapView
                     dWMSidealWidth *= 2 : iLev -= 1
                 Loop
 
-                bCopied = getWebFile("http://maps.google.com/staticmap?size=640x640&center=" & dlat.ToString("0.000000") & "," & dlng.ToString("0.000000") & "&maptype=mobile&format=jpg-baseline&zoom=" & iLev & "&key=YOUR_GOOGLE_MAPS_KEY", sTarget)
+                bCopied = getWebFile(WebMapServer("http://maps.google.com") & "/staticmap?size=640x640&center=" & dlat.ToString("0.000000") & "," & dlng.ToString("0.000000") & "&maptype=mobile&format=jpg-baseline&zoom=" & iLev & "&key=YOUR_GOOGLE_MAPS_KEY", sTarget)
         End Select
 
         pocUtils.PauseForSecs(1.0)
@@ -1882,6 +1882,14 @@ Public Class MapView
         Catch
         End Try
         Return False
+    End Function
+    ''' <summary>
+    ''' The web map server: the "mapserver" setting (a base address) where it is set, else the default.
+    ''' </summary>
+    Private Function WebMapServer(ByVal sDefault As String) As String
+        Dim sServer As String = GetOfficeRegistry("mapserver")
+        If sServer = "" Then Return sDefault
+        Return sServer
     End Function
     Private Function GetOfficeRegistry(ByVal sItem As String) As String
         Dim sRet As String = ""

@@ -38,8 +38,8 @@ Module pocUtils
         Dim iDot As Integer
         Dim sName As String
 
-        ' Uses the first dot after the last backslash: "\My Documents\map.v1.csv" gives "map".
-        iSlash = InStrRev(strFile, "\")
+        ' Uses the first dot after the last backslash or slash: "\My Documents\map.v1.csv" gives "map".
+        iSlash = Math.Max(InStrRev(strFile, "\"), InStrRev(strFile, "/"))
         iDot = InStr(iSlash + 1, strFile, ".")
         If iDot = 0 Then iDot = strFile.Length + 1
         sName = Mid(strFile, iSlash + 1, iDot - iSlash - 1)
@@ -58,8 +58,8 @@ Module pocUtils
         Dim sDir As String
 
         sDir = ""
-        iSlash = InStrRev(strFile, "\")
-        ' "\Maps\a.txt" gives "\Maps"; a name with no backslash gives "".
+        iSlash = Math.Max(InStrRev(strFile, "\"), InStrRev(strFile, "/"))
+        ' "\Maps\a.txt" gives "\Maps"; a name with no backslash or slash gives "".
         If iSlash > 0 Then sDir = Mid(strFile, 1, iSlash - 1)
         jdn = sDir
 
