@@ -4,7 +4,6 @@ using Norlanor;
 using System.Windows.Forms;
 using InTheHand.Net.Bluetooth;
 using InTheHand.Net.Sockets;
-using LandSurveyMobile.Common.Source.SiteEvent;
 
 namespace SiteFID_Monitor
 {

@@ -2,7 +2,6 @@ using System;
 using System.Drawing;
 using System.Threading;
 using System.Windows.Forms;
-using OpenNETCF.Win32;
 using InTheHand.Net.Bluetooth;
 using InTheHand.Net.Sockets;
 using Norlanor;

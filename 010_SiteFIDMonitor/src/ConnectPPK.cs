@@ -1,4 +1,3 @@
-using Norlanor.Workflow.Machine;
 using Norlanor.Workflow.Jobs;
 using Norlanor.Workflow;
 

@@ -1,16 +1,8 @@
-using Norlanor.Workflow.Machine;
 using Norlanor.Workflow.Jobs;
 using Norlanor.Workflow;
-using LandSurveyMobile.Common.Loggable;
-using LandSurveyMobile.Common;
 using Norlanor;
-using Brimeto.BELLENO.Mobile.MapView;
-using Brimeto.BELLENO.Mobile.MapView.Controls;
-using Brimeto.BELLENO.Mobile.MapView.Layers;
 using InTheHand.Net.Bluetooth;
 using ENG.GPS.WM;
-using Brimeto.PocketFTS.Sensor;
-using LandSurveyMobile.Common.Specialised;
 
 namespace SiteFID_Monitor
 {

@@ -19,7 +19,6 @@ using InTheHand.Net.Sockets;
 using ENG.GPS.WM;
 using System.Xml.Serialization;
 using Obraria.Licensing;
-using LandSurveyMobile.Common.Source.SiteEvent;
 
 namespace SiteFID_Monitor
 {

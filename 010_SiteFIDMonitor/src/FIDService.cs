@@ -3,7 +3,6 @@ using System.IO;
 using System.Collections.Generic;
 using System.Threading;
 using Norlanor;
-using ImpactBrimeto;
 
 namespace SiteFID_Monitor
 {

@@ -1,4 +1,3 @@
-using LandSurveyMobile.Common.Source.SiteEvent;
 
 namespace SiteFID_Monitor
 {

@@ -2,10 +2,8 @@ using System;
 using System.IO;
 
 using Norlanor.Workflow.Jobs;
-using Norlanor.Workflow.Conditions;
 using Norlanor.Workflow;
 using Norlanor;
-using LandSurveyMobile.Common;
 
 namespace SiteFID_Monitor
 {

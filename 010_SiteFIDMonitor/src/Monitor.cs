@@ -1,24 +1,11 @@
 using System.Windows;
 using System.Windows.Forms;
-using TPS.MapView;
 
 using Norlanor;
-using Norlanor.CoordConvert;
 using Norlanor.Forms;
 using Norlanor.Workflow;
-using Norlanor.Workflow.DataSources;
-using Norlanor.Workflow.Forms.DialogSteps;
-using Norlanor.Workflow.Interfaces;
 using Norlanor.Workflow.Jobs;
-using Norlanor.Workflow.Steps;
-using Norlanor.Workflow.UIBlocks;
-using Norlanor.Workflow.UIBlocks.BasicBlocks;
-using Norlanor.Workflow.UIBlocks.MappingBlocks;
 using NW = Norlanor.Workflow;
-using TPS = TPS.MapView;
-using Norlanor.Workflow.Forms;
-using Norlanor.Workflow.UIBlocks.AddInsBlocks;
-using PFTWorkflow.Dialogs;
 
 namespace SiteFID_Monitor
 {

@@ -1,7 +1,5 @@
 using System;
 
-using OpenNETCF;
-using LandSurveyMobile.Common;
 using SiteFID_Monitor;
 
 namespace SiteFID_Monitor

@@ -6,7 +6,6 @@ namespace SiteFID_Monitor
 	using System.Threading;
 
 	using Norlanor;
-	using Norlanor.Interop;
 	using Norlanor.Forms;
 
 	/// <summary>

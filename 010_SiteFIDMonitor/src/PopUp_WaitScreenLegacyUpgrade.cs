@@ -8,7 +8,6 @@ using System.Windows.Forms;
 using System.Threading;
 using Norlanor;
 using Norlanor.Forms;
-using Norlanor.Interop;
 using Microsoft.WindowsMobile.Configuration;
 
 namespace SiteFID_Monitor

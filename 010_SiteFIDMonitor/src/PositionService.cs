@@ -13,9 +13,7 @@ using PFTSSFWriter;
 using PFTCoordinateTransformer;
 using PFTConverters;
 
-using Brimeto.MGISSDK.Utilities;
 
-using OpenNETCF;
 using Norlanor.Forms;
 using Microsoft.WindowsMobile.Status;
 using System.Reflection;

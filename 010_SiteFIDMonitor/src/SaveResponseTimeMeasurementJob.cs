@@ -1,5 +1,4 @@
 using Norlanor;
-using Norlanor.Workflow.Machine;
 using Norlanor.Workflow.Jobs;
 using Norlanor.Workflow;
 using System;

@@ -3,10 +3,6 @@ using System;
 using Norlanor;
 using Norlanor.Forms;
 using Norlanor.Workflow;
-using Norlanor.Forms.Fields;
-using Norlanor.Forms.Fields.WindowsForms;
-using Norlanor.Workflow.Conditions;
-using LandSurveyMobile.Common;
 
 using System.Windows.Forms;
 using System.Threading;

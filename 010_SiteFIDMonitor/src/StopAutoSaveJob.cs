@@ -1,7 +1,6 @@
 using System;
 
 using Norlanor.Workflow.Jobs;
-using Norlanor.Workflow.Conditions;
 using Norlanor.Workflow;
 using Norlanor;
 

@@ -1,5 +1,4 @@
 using Norlanor.Workflow.Jobs;
-using Norlanor.Workflow.Conditions;
 using Norlanor.Workflow;
 using Norlanor;
 

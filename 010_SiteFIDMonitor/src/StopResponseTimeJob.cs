@@ -1,6 +1,5 @@
 using Norlanor.Workflow.Jobs;
 using Norlanor;
-using Norlanor.Plugins;
 using SiteFID_Monitor;
 
 namespace SiteFID_Monitor

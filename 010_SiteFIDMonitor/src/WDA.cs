@@ -2,11 +2,8 @@ using System;
 using System.Collections.Generic;
 using System.Net.Sockets;
 using System.Threading;
-using LandSurveyMobile.Common.Services;
 using Microsoft.WindowsMobile.Status;
-using OpenNETCF.Net;
-using PeldeRix.Common.Services;
-using FIDEngine;
+using static SiteFID_Monitor.FIDEngine;
 using System.IO;
 
 namespace SiteFID_Monitor
