@@ -235,6 +235,7 @@ namespace Norlanor
 		/// </summary>
 		internal void StatusMessage(string primary, string secondary)
 		{
+			LogManager.Log(LogLevel.INFO, LOGGER_NAME, primary + " " + secondary);
 			if (_splash == null)
 				return;
 

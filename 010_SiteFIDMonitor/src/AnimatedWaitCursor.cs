@@ -1,5 +1,6 @@
 using System;
 using System.Windows.Forms;
+using Brimeto.LandSurveyMobile.Common;
 
 namespace SiteFID_Monitor
 {

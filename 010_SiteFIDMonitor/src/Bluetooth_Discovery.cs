@@ -134,7 +134,7 @@ namespace SiteFID_Monitor
             }
             catch (System.Exception ex)
             {
-                LogManager.Log(LogLevel.Error, "bt discovery", "Error in " + this.GetType().FullName + ".Dispose(). Exception: " + ex.Message);
+                LogManager.Log(LogLevel.ERROR, "bt discovery", "Error in " + this.GetType().FullName + ".Dispose(). Exception: " + ex.Message);
             }
             finally
             {
@@ -282,7 +282,7 @@ namespace SiteFID_Monitor
             drawRect2 = new Rectangle((width / 2) - (30 * Bluetooth_Discovery.s_scaleFactor), (height / 2) - (30 * Bluetooth_Discovery.s_scaleFactor), 60 * Bluetooth_Discovery.s_scaleFactor, 60 * Bluetooth_Discovery.s_scaleFactor);
 
             // Paint the bluetooth icon
-            NorlanorDraw.DrawImageAligned(ThemeManager.CurrentTheme.GetImage("bluetooth"), Alignment.Middle_Center, drawRect, e.Graphics, ThemeManager.CurrentTheme.GetColor("transparent"));
+            NorlanorDraw.DrawImageAligned(ThemeManager.CurrentTheme.GetImage("bluetooth"), Alignment.MidCenter, drawRect, e.Graphics, ThemeManager.CurrentTheme.GetColor("transparent"));
 
             // Rings are drawn only while the wait timer runs. Once discovery ends, only the icon
             // is painted.
@@ -497,7 +497,7 @@ namespace SiteFID_Monitor
                     this.m_panAnimation.Visible = false;
                     // The list replaces the body panel and the animation only when at least one
                     // device was found. Otherwise the body stays visible to show the message.
-                    this.m_gridDevices.Focus(AreaType.Body, 0);
+                    this.m_gridDevices.Focus(AreaType.DataRow, 0);
                 }
                 else
                 {

@@ -61,11 +61,11 @@ namespace SiteFID_Monitor
             {
                 this.TempLicenseData.LicenseValidated = true;
 
-                if (pl.productType == ProductType.Normal)
+                if (pl.productType == ProductType.Full)
                 {
                     this.SetState("FullLicense");
                 }
-                if (pl.productType == ProductType.Evaluation)
+                if (pl.productType == ProductType.Eval)
                 {
                     this.SetState("EvalStillGood");
                 }

@@ -212,7 +212,7 @@ namespace SiteFID_Monitor
         }
 
         //imports a measurement point onto the google maps
-        public static bool ImportMeasurement(Measurement measurement, bool isIntegratedMeasurement)
+        public static bool ImportMeasurement(Measurement measurement, bool isIntegrated)
         {
             // Returns false instead of throwing, so one bad point does not stop the rest of the
             // export.
@@ -238,7 +238,7 @@ namespace SiteFID_Monitor
 
                 // Integrated measurements take precedence over exceedance when choosing the icon.
                 icon = "#flagIcon"; //sets a point flag icon, this is the default point style
-                if (isIntegratedMeasurement)
+                if (isIntegrated)
                 {
                     icon = "#squareIcon";
                 }

@@ -17,7 +17,7 @@ namespace SiteFID_Monitor
     /// files, export files, then a folder rename, then user settings and uninstall of the old
     /// software.
     /// </summary>
-    public class PopUp_WaitScreenLegacyUpgrade : PopUp_WaitJob_Base
+    public class PopUp_WaitScreenLegacyUpgrade : NorlanorPopUp_WaitScreenBase
     {
         /// <summary>
         /// Set around the folder rename and the uninstall so that ShowCancelButton hides Cancel

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using  LandSurveyMobile.Common.Source.SiteEvent;
 using System.Windows.Forms;
 using System.Xml.Serialization;
 

@@ -392,8 +392,8 @@ namespace SiteFID_Monitor
         public bool StartPlugIn()
         {
             InitializePowerManager();
-            // Only the NomadC model counts. The flag stays true until this line has run.
-            m_currentDeviceIsNomad = Brimeto.LandSurveyMobile.Common.MobileDeviceProperties.DeviceModel == DeviceModel.NomadC;
+            // Only the Nomad model counts. The flag stays true until this line has run.
+            m_currentDeviceIsNomad = Brimeto.LandSurveyMobile.Common.MobileDeviceProperties.DeviceModel == DeviceModel.Nomad;
             return true;
         }
 

@@ -1,0 +1,61 @@
+// Stand-in for the Bluetooth stack: the devices this machine "sees". The file is named by the
+// environment variable BLUETOOTH_DEVICES_FILE, else bluetooth-devices.txt beside the program.
+// One device a line: "<address> <port> <name>", the address as 12 hex digits (colons allowed),
+// the port a TCP port on 127.0.0.1, the name the rest of the line. Lines starting with # are skipped.
+using System;
+using System.Collections.Generic;
+using System.IO;
+
+namespace InTheHand.Net
+{
+    internal sealed class DeviceEntry
+    {
+        public BluetoothAddress Address;
+        public int Port;
+        public string Name;
+    }
+
+    internal static class DevicesFile
+    {
+        public static string Path
+        {
+            get
+            {
+                string path = Environment.GetEnvironmentVariable("BLUETOOTH_DEVICES_FILE");
+                if (string.IsNullOrEmpty(path))
+                {
+                    path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bluetooth-devices.txt");
+                }
+                return path;
+            }
+        }
+
+        public static List<DeviceEntry> Read()
+        {
+            List<DeviceEntry> devices = new List<DeviceEntry>();
+            if (!File.Exists(Path)) { return devices; }
+            foreach (string raw in File.ReadAllLines(Path))
+            {
+                string line = raw.Trim();
+                if (line.Length == 0 || line.StartsWith("#")) { continue; }
+                string[] parts = line.Split(new char[] { ' ', '\t' }, 3, StringSplitOptions.RemoveEmptyEntries);
+                if (parts.Length < 2) { continue; }
+                DeviceEntry entry = new DeviceEntry();
+                entry.Address = BluetoothAddress.Parse(parts[0]);
+                entry.Port = int.Parse(parts[1]);
+                entry.Name = parts.Length > 2 ? parts[2] : parts[0];
+                devices.Add(entry);
+            }
+            return devices;
+        }
+
+        public static DeviceEntry Find(BluetoothAddress address)
+        {
+            foreach (DeviceEntry entry in Read())
+            {
+                if (entry.Address.Equals(address)) { return entry; }
+            }
+            return null;
+        }
+    }
+}
