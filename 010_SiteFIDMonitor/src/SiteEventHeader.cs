@@ -120,16 +120,17 @@ namespace SiteFID_Monitor
         }
 
         /// <summary>
-        /// The period in file names: year, period type and period, without spaces, e.g.
-        /// "2026_Q_4" for the fourth quarter.
+        /// The period in file names, in the same words in every language: year, period type and
+        /// period (the day of the year for a daily period), e.g. "2026_Quarterly_4".
         /// </summary>
         [XmlIgnore]
         public string PeriodTypePeriodString
         {
             get
             {
-                return (m_PeriodObject.PeriodDate.Year + "_" + m_PeriodObject.PeriodTypeString + "_" +
-                    m_PeriodObject.PeriodDisplayStringShort).Replace(" ", "");
+                PeriodObject p = m_PeriodObject;
+                long period = p.PeriodType == PeriodObject.PeriodObjectType.Daily ? p.PeriodDate.DayOfYear : p.PeriodValue;
+                return p.PeriodDate.Year + "_" + p.PeriodType + "_" + period;
             }
         }
 

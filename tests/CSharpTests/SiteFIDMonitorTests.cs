@@ -1,0 +1,197 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Xml.Serialization;
+using SiteFID_Monitor;
+using Xunit;
+
+namespace CSharpTests
+{
+    /// <summary>
+    /// The rules the program's jobs rest on, through its own jobs and services. Data goes to the
+    /// program data folders under the test host.
+    /// </summary>
+    public class SiteFIDMonitorTests
+    {
+        static Site NewSite(string id, string name, params string[] gridIDs)
+        {
+            Site site = new Site();
+            site.ID = id;
+            site.Name = name;
+            site.UseIntegrated = true;
+            foreach (string gridID in gridIDs)
+            {
+                SiteGrid grid = new SiteGrid();
+                grid.ID = gridID;
+                grid.SiteTeam.ID = "2";
+                grid.SiteTeam.Name = "Team 1";
+                site.SiteGrids.Add(grid);
+            }
+            return site;
+        }
+
+        static SiteEventHeader NewHeader(Site site, string eventCode)
+        {
+            SiteEventHeader header = new SiteEventHeader();
+            header.Site = site;
+            header.Event = eventCode;
+            header.PeriodObject = new PeriodObject(new DateTime(2026, 3, 10), PeriodObject.PeriodObjectType.Monthly);
+            return header;
+        }
+
+        static Measurement SaveInstant(double ppm, double lat, double lon)
+        {
+            Measurement m = new Measurement();
+            m.PPM = ppm;
+            m.Lat = lat;
+            m.Lon = lon;
+            m.TimeStamp = DateTime.Now;
+            SaveIntegratedInstantMeasurementJob job = new SaveIntegratedInstantMeasurementJob();
+            job.InstantMeasurement = m;
+            job.Start();
+            return m;
+        }
+
+        [Fact]
+        public void SitesSaveWithTheirGridsAndTeamsAndLoadBack()
+        {
+            File.Delete(SiteEventService.siteListFileObject.FullName);
+            SiteEventService.LoadSiteList();
+            Site site = SiteEventService.CreateSite();
+            site.Name = "North Hill";
+            site.SiteGrids.Add((SiteGrid)NewSite("x", "x", "G1").SiteGrids[0].Clone());
+            SiteEventService.AddSite(site);
+
+            SiteEventService.LoadSiteList();
+
+            Site loaded = SiteEventService.SiteList.Find(s => s.Name == "North Hill");
+            Assert.Equal("G1", loaded.SiteGrids[0].ID);
+            Assert.Equal(new SiteTeam { ID = "2", Name = "Team 1" }, loaded.SiteGrids[0].SiteTeam);
+            Assert.Equal("All", loaded.SiteTeams[0].Name);
+            Assert.True(Directory.Exists(loaded.MapDirectory));
+        }
+
+        [Fact]
+        public void SiteValidationWantsAnIDANameUniqueAmongSitesAndAGrid()
+        {
+            File.Delete(SiteEventService.siteListFileObject.FullName);
+            SiteEventService.LoadSiteList();
+            SiteEventService.AddSite(NewSite("7", "East Cell", "A"));
+            ValidateSiteJob job = new ValidateSiteJob();
+
+            var cases = new Dictionary<string, Site> {
+                { "MSG.SiteIDRequired", NewSite("", "West", "A") },
+                { "MSG.SiteIDDuplicate", NewSite("7", "West", "A") },
+                { "MSG.SiteNameDuplicate", NewSite("8", "east cell", "A") },
+                { "MSG.IntegratedSiteNeedsAtLeastOneGrid", NewSite("8", "West") },
+                { "", NewSite("8", "West", "A") } };
+            foreach (var c in cases)
+            {
+                job.Site = c.Value;
+                job.Start();
+                Assert.Equal(c.Key, job.ValidationError);
+            }
+
+            // Editing a site may keep its own ID and name.
+            job.IsEditExisting = true;
+            job.OriginalSite = job.Site = NewSite("7", "East Cell", "A");
+            job.Start();
+            Assert.Equal("", job.ValidationError);
+        }
+
+        [Fact]
+        public void UserSettingsSaveAndLoadBack()
+        {
+            UserSettingsService.Settings.Integrated_SampleRate_Seconds = 7;
+            UserSettingsService.Settings.DefaultGNSSContact.NtripServerAddress = "127.0.0.1";
+            UserSettingsService.Settings.DefaultGNSSContact.NtripServerPort = 2101;
+            UserSettingsService.Settings.SiteGlobalConfig.LastUser = new User("ann");
+            UserSettingsService.Save();
+
+            UserSettingsService.Load();
+
+            UserSettings loaded = UserSettingsService.Settings;
+            Assert.Equal(7, loaded.Integrated_SampleRate_Seconds);
+            Assert.Equal("127.0.0.1", loaded.DefaultGNSSContact.NtripServerAddress);
+            Assert.Equal(2101, loaded.DefaultGNSSContact.NtripServerPort);
+            Assert.Equal("ann", loaded.SiteGlobalConfig.LastUser.NameLast);
+        }
+
+        [Fact]
+        public void InstantReadingsExceedAtTheSiteLevelPlusTheBackgroundOffsetAndFollowUpsFillTheirPoints()
+        {
+            Site site = NewSite("1", "North Hill", "G1");
+            site.Instantaneous_ExceedanceLevel_PPM = 500;
+            FIDService.BackgroundOffsetPPM = 3;
+            FIDService.CurrentScan = new IntegratedScan { SiteEventHeader = NewHeader(site, "Init") };
+
+            SaveInstant(502.9, 45.0, -75.0);
+            Measurement high = SaveInstant(503, 45.001, -75.001);
+            SaveInstant(double.MinValue, 45.002, -75.002);
+
+            List<ExceedancePoint> points = FIDService.CurrentScan.SiteEventHeader.ExceedancePoints;
+            Assert.Equal(503, FIDService.InstantExceedancePPM);
+            Assert.Single(points);
+            Assert.Same(high, points[0].Initial);
+            Assert.Equal("2", points[0].ID);
+
+            SiteEventHeader followUp = NewHeader(site, "1-10D");
+            followUp.CopyScanRelatedInformation(FIDService.CurrentScan.SiteEventHeader);
+            followUp.ClearForFollowUp();
+            FIDService.CurrentScan = new IntegratedScan { SiteEventHeader = followUp };
+            Measurement recheck = SaveInstant(12, 45.00101, -75.00101);
+
+            Assert.Same(recheck, followUp.ExceedancePoints[0].TenDay1);
+            Assert.False(recheck.IsExceedance);
+            Assert.Same(recheck, followUp.ExceedancePoints[0].MostRecentMeasurement);
+            FIDService.BackgroundOffsetPPM = 0;
+        }
+
+        [Fact]
+        public void ScanSavesToItsPeriodsMasterAndAFollowUpLoadsItsExceedancesFromIt()
+        {
+            Site site = NewSite("1", "North Hill", "G1");
+            SiteEventHeader init = NewHeader(site, "Init");
+            IntegratedScan scan = new IntegratedScan { SiteEventHeader = init };
+            foreach (double ppm in new double[] { 20, 40, double.MinValue })
+                scan.AddIntegratedMeasurement(new Measurement { PPM = ppm, ExceedancePPM = 25 });
+            FIDService.CurrentScan = scan;
+            SaveInstant(900, 45.0, -75.0);
+
+            Assert.Equal("MASTER_NorthHill_GRID_G1_2026_Monthly_3_Init", init.MasterFileName);
+            Assert.Equal(30, scan.IntegratedPPM);
+            scan.ToXML();
+            FIDService.CurrentScan = null;
+
+            LoadMasterScanJob job = new LoadMasterScanJob();
+            job.SiteEventHeader = NewHeader(NewSite("1", "North Hill", "G1"), "1-10D");
+            job.Start();
+
+            SiteEventHeader loaded = job.ScanMaster.SiteEventHeader;
+            Assert.Same(job.SiteEventHeader, loaded);
+            Assert.Equal(30, loaded.InitialIntegratedPPM);
+            Assert.Equal(900, loaded.ExceedancePoints[0].Initial.PPM);
+            Assert.Empty(loaded.IntegratedMeasurements);
+            Assert.Equal("MASTER_NorthHill_GRID_G1_2026_Monthly_3_1-10D.exml", FIDService.InMemoryLoadedJob.LoadedReferenceFile.FileName);
+            Assert.Null(IntegratedScan.FromXML(IntegratedScan.MasterFileDirectory + "/missing.exml"));
+        }
+
+        [Fact]
+        public void PeriodsShowTheirQuarterOrMonthAndKeepItThroughXml()
+        {
+            PeriodObject period = new PeriodObject(new DateTime(2026, 11, 5), PeriodObject.PeriodObjectType.Quarterly);
+            Assert.Equal("2026  Q-4", period.PeriodDisplayStringLong);
+            Assert.Equal(4, period.PeriodValue);
+
+            period.ChangePeriodType(PeriodObject.PeriodObjectType.Monthly);
+            Assert.Equal(11, period.PeriodValue);
+            Assert.Equal("2026  " + new DateTime(2026, 11, 1).ToString("MMMM"), period.PeriodDisplayStringLong);
+
+            XmlSerializer serializer = new XmlSerializer(typeof(PeriodObject));
+            StringWriter xml = new StringWriter();
+            serializer.Serialize(xml, period);
+            PeriodObject back = (PeriodObject)serializer.Deserialize(new StringReader(xml.ToString()));
+            Assert.Equal(period, back);
+        }
+    }
+}
