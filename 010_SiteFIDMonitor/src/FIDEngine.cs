@@ -573,13 +573,6 @@ namespace SiteFID_Monitor
                     m_status = "Connected";
                     SiteFID_Monitor.WDA_ConnectionManager.Log("TVA: " + m_status);
                     m_isConnected = true;
-
-
-                    byte[] bytesCountBuffer = new byte[4096];
-                    // This starts an asynchronous read into a 4096-byte buffer, but ReadComplete
-                    // does nothing with the bytes.
-                    this.m_dataStream.BeginRead(bytesCountBuffer, 0, bytesCountBuffer.Length, new AsyncCallback(ReadComplete), bytesCountBuffer);
-
                 }
                 else
                 {
@@ -1701,6 +1694,11 @@ namespace SiteFID_Monitor
 
         public bool StartPlugIn()
         {
+            // The sensor of the settings is connected in the background, as the program needs it
+            // from the start; polling reconnects it after that.
+            BTAddress = UserSettingsService.Settings.SensorBTAddress;
+            string errorMessage = null;
+            new Thread(() => StartPolling(ref errorMessage)) { IsBackground = true }.Start();
             return true;
         }
 

@@ -24,7 +24,7 @@ namespace SiteFID_Monitor
         /// <summary>The sensor answered STATUS with a line that says it is running.</summary>
         public bool IsRunMode { get; private set; }
 
-        /// <summary>When on, each line sent and received is written to the log.</summary>
+        /// <summary>When on, each line sent and received is written to the log in debug mode.</summary>
         public bool TraceMode { get; set; }
 
         protected bool Attach(Stream stream)
@@ -54,7 +54,7 @@ namespace SiteFID_Monitor
             }
             if (TraceMode)
             {
-                LoggingService.Log('I', "Sensor <- " + command);
+                TVAConnectionManager.Log("Sensor <- " + command);
             }
             byte[] bytes = Encoding.ASCII.GetBytes(command + "\r\n");
             try
@@ -67,20 +67,22 @@ namespace SiteFID_Monitor
             }
         }
 
-        /// <summary>Asks for the sensor's state: connected when it answers within a second,
-        /// in run mode when the answer says "run".</summary>
+        /// <summary>Asks for the sensor's state: connected when a line comes within a second,
+        /// in run mode when the sensor's STATUS answer says "run".</summary>
         public void TestIfConnectedAndRunMode()
         {
             EmptyReceiveBuffer_no_serial_port();
             Send("STATUS");
+            bool answered = false;
             string reply = string.Empty;
-            for (int i = 0; i < 10 && reply.Length == 0; i++)
+            for (int i = 0; i < 10 && !reply.StartsWith("status"); i++)
             {
                 Thread.Sleep(100);
-                reply = GetNextLineWithCharacters();
+                reply = GetNextLineWithCharacters().ToLower();
+                answered |= reply.Length > 0;
             }
-            m_isConnected = reply.Length > 0;
-            IsRunMode = reply.ToLower().Contains("run");
+            m_isConnected = answered;
+            IsRunMode = reply.StartsWith("status") && reply.Contains("run");
         }
 
         /// <summary>Everything received and not yet read.</summary>
@@ -110,7 +112,7 @@ namespace SiteFID_Monitor
                 {
                     if (TraceMode)
                     {
-                        LoggingService.Log('I', "Sensor -> " + line);
+                        TVAConnectionManager.Log("Sensor -> " + line);
                     }
                     return line;
                 }

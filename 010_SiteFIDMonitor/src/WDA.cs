@@ -244,8 +244,8 @@ namespace SiteFID_Monitor
         };
 
         /// <summary>
-        /// Bit values. GetInstrumentRead compares the stored type with these, while the streamed
-        /// parsers store WDA_PROBE values.
+        /// Bit values. GetInstrumentRead compares the stored type with these, and the streamed
+        /// parsers store them for ppm.
         /// </summary>
         public enum WDA_READING_TYPE
         {
@@ -298,7 +298,7 @@ namespace SiteFID_Monitor
                 }
                 // Top two bits select the divider index 0 to 3, the low nibble is the reading
                 // type, bit 4 is the FID flag and bit 5 the PID flag. The flags are kept as the
-                // masked values 0x10 and 0x20, not as 1.
+                // masked values 0x10 and 0x20.
                 reading.m_nInstReadingDivider = (m_sResponse[4] >> 6);
                 reading.m_nInstReadingType = (m_sResponse[4] & 0x0F);
                 reading.m_bInstFID = (m_sResponse[4] & 0x10);
@@ -343,11 +343,14 @@ namespace SiteFID_Monitor
 
             try
             {
-                if (reading.m_nInstReadingType == (int)WDA_READING_TYPE.WDA_READING_TYPE_PPB ||
-                    reading.m_nInstReadingType == (int)WDA_READING_TYPE.WDA_READING_TYPE_PERCENT)
+                if (reading.m_nInstReadingType == (int)WDA_READING_TYPE.WDA_READING_TYPE_PPB)
                 {
-                    // For these two types the value is scaled up by 10000 before dividing: raw
-                    // 1234 with divider 2 gives 123400.
+                    // ppb to ppm: raw 1234 with divider 2 gives 0.01234.
+                    fRead = (double)reading.m_nInstReading / dVals[reading.m_nInstReadingDivider] / 1000;
+                }
+                else if (reading.m_nInstReadingType == (int)WDA_READING_TYPE.WDA_READING_TYPE_PERCENT)
+                {
+                    // Percent to ppm: raw 1234 with divider 2 gives 123400.
                     fRead = 10000 * (double)reading.m_nInstReading / dVals[reading.m_nInstReadingDivider];
                 }
                 else if (reading.m_nInstReadingType == (int)WDA_READING_TYPE.WDA_READING_TYPE_OVERFLOW)
@@ -417,7 +420,7 @@ namespace SiteFID_Monitor
 
         public bool GetInstrumentFID()
         {
-            if (reading.m_bInstFID == 1)
+            if (reading.m_bInstFID != 0)
                 return true;
 
             return false;
@@ -425,7 +428,7 @@ namespace SiteFID_Monitor
 
         public bool GetInstrumentPID()
         {
-            if (reading.m_bInstPID == 1)
+            if (reading.m_bInstPID != 0)
                 return true;
 
             return false;
@@ -433,7 +436,7 @@ namespace SiteFID_Monitor
 
         public bool GetPeakFID()
         {
-            if (reading.m_bPeakFID == 1)
+            if (reading.m_bPeakFID != 0)
                 return true;
 
             return false;
@@ -441,7 +444,7 @@ namespace SiteFID_Monitor
 
         public bool GetPeakPID()
         {
-            if (reading.m_bPeakPID == 1)
+            if (reading.m_bPeakPID != 0)
                 return true;
 
             return false;
@@ -733,7 +736,7 @@ namespace SiteFID_Monitor
                 {
                     byte[] aCommand = new byte[(m_sSid.Length * 2) + 2];
                     aCommand[0] = (byte)WDA_CMD.WDA_CMD_SYSTEM_LOGIN;
-                    Buffer.BlockCopy(aCommand, 1, m_sSid, 0, m_sSid.Length);
+                    Buffer.BlockCopy(m_sSid, 0, aCommand, 1, m_sSid.Length);
                     for (int i = 0; i < m_sSid.Length; i++)
                     {
                         // Each derived byte is the low 8 bits of the SID byte times PRIME, with
@@ -1276,7 +1279,7 @@ namespace SiteFID_Monitor
                     reading.m_nInstReadingDivider = sDivider;
 
                     if (bBuffer[10] == 0x98)
-                        reading.m_nInstReadingType = (int)WDA_PROBE.WDA_PROBE_PPM;
+                        reading.m_nInstReadingType = (int)WDA_READING_TYPE.WDA_READING_TYPE_PPM;
                     else
                         reading.m_nInstReadingType = (int)WDA_PROBE.WDA_PROBE_OVERFLOW;
                 }
@@ -1387,7 +1390,7 @@ namespace SiteFID_Monitor
                                 // Type code 0x98 marks a ppm reading; any other code is stored as
                                 // the overflow type.
                                 if (bBuffer[10] == 0x98)
-                                    reading.m_nInstReadingType = (int)WDA_PROBE.WDA_PROBE_PPM;
+                                    reading.m_nInstReadingType = (int)WDA_READING_TYPE.WDA_READING_TYPE_PPM;
                                 else
                                     reading.m_nInstReadingType = (int)WDA_PROBE.WDA_PROBE_OVERFLOW;
                         }
@@ -1500,7 +1503,7 @@ namespace SiteFID_Monitor
                     reading.m_nInstReadingDivider = sDivider;
 
                     if (bBuf[8] == 0x98)
-                        reading.m_nInstReadingType = (int)WDA_PROBE.WDA_PROBE_PPM;
+                        reading.m_nInstReadingType = (int)WDA_READING_TYPE.WDA_READING_TYPE_PPM;
                     else
                         reading.m_nInstReadingType = (int)WDA_PROBE.WDA_PROBE_OVERFLOW;
                 }

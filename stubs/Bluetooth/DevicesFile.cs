@@ -1,7 +1,8 @@
 // Stand-in for the Bluetooth stack: the devices this machine "sees". The file is named by the
 // environment variable BLUETOOTH_DEVICES_FILE, else bluetooth-devices.txt beside the program.
-// One device a line: "<address> <port> <name>", the address as 12 hex digits (colons allowed),
-// the port a TCP port on 127.0.0.1, the name the rest of the line. Lines starting with # are skipped.
+// One device a line: "<address> <port> <kind> <name>", the address as 12 hex digits (colons
+// allowed), the port a TCP port on 127.0.0.1, the kind the protocol the instrument stand-in
+// (stubs/Instrument) speaks there, the name the rest of the line. Lines starting with # are skipped.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -38,12 +39,12 @@ namespace InTheHand.Net
             {
                 string line = raw.Trim();
                 if (line.Length == 0 || line.StartsWith("#")) { continue; }
-                string[] parts = line.Split(new char[] { ' ', '\t' }, 3, StringSplitOptions.RemoveEmptyEntries);
-                if (parts.Length < 2) { continue; }
+                string[] parts = line.Split(new char[] { ' ', '\t' }, 4, StringSplitOptions.RemoveEmptyEntries);
+                if (parts.Length < 3) { continue; }
                 DeviceEntry entry = new DeviceEntry();
                 entry.Address = BluetoothAddress.Parse(parts[0]);
                 entry.Port = int.Parse(parts[1]);
-                entry.Name = parts.Length > 2 ? parts[2] : parts[0];
+                entry.Name = parts.Length > 3 ? parts[3] : parts[0];
                 devices.Add(entry);
             }
             return devices;

@@ -1,0 +1,66 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Threading;
+using SiteFID_Monitor;
+using Xunit;
+
+namespace CSharpTests
+{
+    /// <summary>
+    /// The sensor engine against the instrument stand-in, over the Bluetooth stand-in: each kind of
+    /// sensor connects and its readings come through as the instrument sends them.
+    /// </summary>
+    public class SensorTests
+    {
+        // The flame-out codes of the kinds first: the WDA path takes a value only after four
+        // numbers follow a flame-out.
+        static readonly double[] Readings = { -999, -100, -99, 503, 12.5, 12.5, 503 };
+
+        static SensorTests()
+        {
+            string devices = Path.Combine(Path.GetTempPath(), "sitefid-test-devices.txt");
+            File.WriteAllLines(devices, new string[] {
+                "00A0B0C0D001 17101 SiteFID SiteFID 1001", "00A0B0C0D002 17102 TVA1000 TVA 2001",
+                "00A0B0C0D003 17103 TVA2020 TVA2020 3001", "00A0B0C0D004 17104 IRwin IRwin 4001" });
+            Environment.SetEnvironmentVariable("BLUETOOTH_DEVICES_FILE", devices);
+            Instrument.Program.SetReadings(Readings, 0.6);
+            Instrument.Program.Start(devices);
+        }
+
+        [Theory]
+        [InlineData("SiteFID", "00A0B0C0D001", "")]
+        [InlineData("TVA1000", "00A0B0C0D002", "WDA 1000 Basic")]
+        [InlineData("TVA1000", "00A0B0C0D002", "WDA 2000 Basic")]
+        [InlineData("TVA1000", "00A0B0C0D002", "WDA 2000 Enhanced")]
+        [InlineData("TVA2020", "00A0B0C0D003", "")]
+        [InlineData("IRwin", "00A0B0C0D004", "")]
+        public void EachSensorKindReadsTheInstrumentsValuesAndItsFlameOut(string kind, string address, string wda)
+        {
+            UserSettingsService.Settings.SensorDeviceName = kind;
+            UserSettingsService.Settings.SelectedWDA = wda;
+            int flameOutCode = UserSettingsService.Settings.FlameOutCode;
+            FIDEngine engine = new FIDEngine();
+            engine.BTAddress = address;
+            string error = null;
+            Assert.True(engine.StartPolling(ref error), error);
+
+            var seen = new HashSet<double>();
+            bool flameOutSeen = false;
+            for (int i = 0; i < 200 && !(seen.Contains(12.5) && seen.Contains(503) && flameOutSeen); i++)
+            {
+                Thread.Sleep(100);
+                SensorReading reading = engine.LastReading;
+                if (reading.IsValid)
+                    seen.Add(reading.PPM);
+                flameOutSeen |= reading.PPM == flameOutCode && reading.Status == 1 && !reading.IsValid;
+            }
+            engine.StopPolling();
+
+            Assert.Contains(12.5, seen);
+            Assert.Contains(503.0, seen);
+            Assert.True(flameOutSeen, "flame-out " + flameOutCode);
+            Assert.Subset(new HashSet<double>(Readings), seen);
+        }
+    }
+}
