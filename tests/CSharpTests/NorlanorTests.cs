@@ -54,7 +54,9 @@ namespace CSharpTests
             Size screen = Screen.PrimaryScreen.Bounds.Size;
             Write(appPath + "config/NorlanorConfig.xml", "<norlanorConfig mainWorkflowFile='main.xml' commonWorkflowFile='common.xml'>"
                 + "<themeManifest><themeScreenInfo screenWidth='" + screen.Width + "' screenHeight='" + screen.Height + "'>"
-                + "<themeFileInfo name='T' fileName='test.xml'/></themeScreenInfo></themeManifest></norlanorConfig>");
+                + "<themeFileInfo name='T' fileName='test.xml'/></themeScreenInfo></themeManifest>"
+                + "<plugInManifest><plugInDeviceInfo deviceKey='default'>" + PlugIn("FIDEngine") + PlugIn("FIDService")
+                + "</plugInDeviceInfo></plugInManifest></norlanorConfig>");
             Write(appPath + "themes/test.xml", "<theme name='T'><color key='Screen.Body.Back' red='1' green='2' blue='3'/>"
                 + "<font key='smallbold' name='Tahoma' size='8' style='Bold'/><image key='checkbox' fileName='images/box.png'/></theme>");
             Directory.CreateDirectory(appPath + "themes/images");
@@ -88,6 +90,12 @@ namespace CSharpTests
 
         public static void Load()
         {
+        }
+
+        static string PlugIn(string name)
+        {
+            return "<plugInTypeInfo plugInKey='" + name.ToLower() + "' autoStart='true' typeName='SiteFID_Monitor." + name
+                + "' assemblyName='SiteFID_Monitor.exe'/>";
         }
 
         static string Result(string state)

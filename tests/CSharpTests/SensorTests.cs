@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Threading;
+using Norlanor;
 using SiteFID_Monitor;
 using Xunit;
 
@@ -61,6 +62,44 @@ namespace CSharpTests
             Assert.Contains(503.0, seen);
             Assert.True(flameOutSeen, "flame-out " + flameOutCode);
             Assert.Subset(new HashSet<double>(Readings), seen);
+        }
+
+        [Fact]
+        public void ResponseTimeCountsUntilTheReadingReachesThePrecisionTestsTarget()
+        {
+            TestApp.Load();
+            UserSettingsService.Settings.SensorDeviceName = "SiteFID";
+            UserSettingsService.Settings.AccuracyLevel_Pct = 0.9;
+            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
+            FIDService service = (FIDService)NorlanorCore.Instance.GetPlugIn("FIDService");
+            engine.BTAddress = "00A0B0C0D001";
+            string error = null;
+            Assert.True(engine.StartPolling(ref error), error);
+
+            NewCalibrationSummaryJob newSummary = new NewCalibrationSummaryJob();
+            newSummary.Start();
+            CalibrationSummary calibration = newSummary.CalibrationSummary;
+            foreach (CalibrationPrecisionMeasurement precision in new[] { calibration.Precision1, calibration.Precision2, calibration.Precision3 })
+            {
+                precision.ActualPPM = 500;
+                precision.IsComplete = true;
+            }
+            calibration.CurrentMeasurementIndex = 1;
+            for (int i = 0; i < 100 && engine.LastReading.PPM != 12.5; i++)
+                Thread.Sleep(50);
+
+            new StartResponseTimeJob { CalibrationSummary = calibration }.Start();
+            for (int i = 0; i < 150 && !service.CaptureComplete; i++)
+                Thread.Sleep(100);
+            new SaveResponseTimeMeasurementJob { CalibrationSummary = calibration }.Start();
+            new StopResponseTimeJob().Start();
+            engine.StopPolling();
+
+            Assert.Equal(450, calibration.TargetResponseTimePPM);
+            Assert.Equal(12.5, calibration.ResponseTime1.StartingPPM);
+            Assert.True(calibration.ResponseTime1.IsComplete);
+            Assert.InRange(calibration.ResponseTime1.ActualTime, 1, 10);
+            Assert.Equal("1 / 3", calibration.ResponseTimeStatus);
         }
     }
 }
