@@ -193,5 +193,37 @@ namespace CSharpTests
             PeriodObject back = (PeriodObject)serializer.Deserialize(new StringReader(xml.ToString()));
             Assert.Equal(period, back);
         }
+
+        [Fact]
+        public void RefusedKeysLeaveTheLicenceCheckAtNoLicenceWithTheKeyKept()
+        {
+            foreach (string key in new string[] { "", "ABCDEFGHIJKL" })
+            {
+                UserSettingsService.Settings.LicenseKey = key;
+                CheckLicense check = new CheckLicense();
+                check.Start();
+
+                Assert.Equal("NoLicense", check.State);
+                Assert.Equal(key, check.TempLicenseData.LicenseKey);
+                Assert.False(check.TempLicenseData.LicenseValidated);
+            }
+        }
+
+        [Fact]
+        public void MapLayerValidationWantsADescriptionAndAFile()
+        {
+            ValidateMapLayerJob job = new ValidateMapLayerJob();
+            var cases = new Dictionary<string, SiteMap> {
+                { "MSG.SiteMapDescriptionRequired", new SiteMap { FileName = "cell.job" } },
+                { "MSG.SiteMapFileNameRequired", new SiteMap { Description = "Cells" } },
+                { "", new SiteMap { Description = "Cells", FileName = "cell.job" } } };
+            foreach (var c in cases)
+            {
+                job.TempMap = c.Value;
+                job.Start();
+                Assert.Equal(c.Key, job.ValidationError);
+                Assert.Equal(c.Key == "" ? "Save" : "Fail", job.State);
+            }
+        }
     }
 }
