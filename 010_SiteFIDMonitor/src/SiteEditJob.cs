@@ -7,7 +7,8 @@ namespace SiteFID_Monitor
     /// "New" makes a new site (the next ID and the "All" team); "Copy" makes Site a copy of
     /// OriginalSite to edit, which ReplaceSiteJob puts in its place; "Add" adds Site to the site
     /// list (sites.xml); "AddGrid" adds a grid with the next number, scanned by the site's newest
-    /// team; "AddTeam" adds SiteTeam (from CreateSiteTeamJob) to the site.
+    /// team; "AddTeam" adds SiteTeam (from CreateSiteTeamJob) to the site; "AddMap" adds the
+    /// map layer SiteMap (from CreateMapLayerJob) to the site.
     /// </summary>
     public class SiteEditJob : HeadlessJob
     {
@@ -15,6 +16,7 @@ namespace SiteFID_Monitor
         public Site Site { get; set; }
         public Site OriginalSite { get; set; }
         public SiteTeam SiteTeam { get; set; }
+        public SiteMap SiteMap { get; set; }
 
         public override void Start()
         {
@@ -40,6 +42,9 @@ namespace SiteFID_Monitor
                     break;
                 case "AddTeam":
                     Site.SiteTeams.Add(SiteTeam);
+                    break;
+                case "AddMap":
+                    Site.SiteMaps.Add(SiteMap);
                     break;
             }
             SetState("Done");
