@@ -263,8 +263,23 @@ namespace SiteFID_Monitor
             return degrees.ToString("#00") + "º" + minutes.ToString("#00") + "'" + seconds.ToString("#0.0000") + "\" " + hemisphere;
         }
 
+        /// <summary>
+        /// RTK corrections and post-processing (SSF logging) are done by the GNSS receiver of the
+        /// PFT toolkit: the first request configures it and makes it the position source.
+        /// </summary>
+        private static void UseGNSSReceiver()
+        {
+            if (!(currentGPSPosition is PFTPosition))
+            {
+                currentGPSPosition.StopPlugin();
+                currentGPSPosition = new PFTPosition();
+                currentGPSPosition.ConfigurePlugIn();
+            }
+        }
+
         public static bool ConnectToExternalCorrectionSource()
         {
+            UseGNSSReceiver();
             return currentGPSPosition.ConnectToExternalCorrectionSource();
         }
 
@@ -285,6 +300,7 @@ namespace SiteFID_Monitor
 
         public static bool StartPostProcessing()
         {
+            UseGNSSReceiver();
             return currentGPSPosition.StartPostProcessing();
         }
 
@@ -1248,7 +1264,7 @@ namespace SiteFID_Monitor
                 icpc.FindConnectionPoint(ref guid, out icp);
                 icp.Advise(receiverEvents, out gpsReceiverEventsCookie);
                 // Only the connection point is released. The sink stays attached until Unadvise.
-                Marshal.ReleaseComObject(icp);
+                if (Marshal.IsComObject(icp)) Marshal.ReleaseComObject(icp);
 
                 // Writer Events
                 icpc = (IConnectionPointContainer)ssfWriter;
@@ -1256,7 +1272,7 @@ namespace SiteFID_Monitor
 
                 icpc.FindConnectionPoint(ref guid, out icp);
                 icp.Advise(ssfWriterReceiverEvents, out ssfWriterEventsCookie);
-                Marshal.ReleaseComObject(icp);
+                if (Marshal.IsComObject(icp)) Marshal.ReleaseComObject(icp);
             }
             /// <summary>
             /// Must run only after ConnectToEvents has succeeded. Otherwise the cookies are still 0
@@ -1271,7 +1287,7 @@ namespace SiteFID_Monitor
 
                 icpc.FindConnectionPoint(ref guid, out icp);
                 icp.Unadvise(gpsReceiverEventsCookie);
-                Marshal.ReleaseComObject(icp);
+                if (Marshal.IsComObject(icp)) Marshal.ReleaseComObject(icp);
 
                 // Writer Events
                 icpc = (IConnectionPointContainer)ssfWriter;
@@ -1279,7 +1295,7 @@ namespace SiteFID_Monitor
 
                 icpc.FindConnectionPoint(ref guid, out icp);
                 icp.Unadvise(ssfWriterEventsCookie);
-                Marshal.ReleaseComObject(icp);
+                if (Marshal.IsComObject(icp)) Marshal.ReleaseComObject(icp);
             }
             /// <summary>
             /// The interface type must carry a GuidAttribute. Without one, attr is null and this

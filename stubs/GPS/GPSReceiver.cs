@@ -1,9 +1,18 @@
-// Stand-in for the PFT GPS receiver toolkit (PFTGPSReceiver): a receiver with no device behind it.
-// It tracks when told to, holds the DGPS and NTRIP settings it is given, reports no communication
-// and no position, and advises its event sinks through SinkList. Its toolkit licence always refuses.
+// Stand-in for the PFT GPS receiver toolkit (PFTGPSReceiver). Tracking reads the fixes of the
+// position file of the ENG.GPS.WM stand-in, one a second, and reports them to its event sinks
+// (advised through SinkList) and to an attached SSF writer. The external correction source is an
+// NTRIP caster at ExternalInternetSettings.URL and PortID: its source table gives the mount
+// points, and while its stream runs the fixes count as real-time corrected. The estimated accuracy
+// is the HDOP times 3 m, or times 0.3 m when corrected. Its toolkit licence always refuses.
 using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Net.Sockets;
 using System.Runtime.InteropServices;
 using System.Runtime.InteropServices.ComTypes;
+using System.Text;
+using System.Threading;
+using ENG.GPS.WM;
 
 namespace PFTGPSReceiver
 {
@@ -17,7 +26,7 @@ namespace PFTGPSReceiver
     public enum AntennaStatusCode { AntennaStatusCode_Unknown }
     public enum BatteryLevel { BatteryLevel_Unknown }
     public enum DGPSStatusSource { DGPSStatusSource_None }
-    public enum DGPSStatusCode { DGPSStatusCode_NoCorrections }
+    public enum DGPSStatusCode { DGPSStatusCode_NoCorrections, DGPSStatusCode_Corrected }
     public enum GPSReceiverErrorCode { GPSReceiverErrorCode_NoError }
     public enum CarrierStatusCode { CarrierStatusCode_NoCarrier }
 
@@ -47,11 +56,44 @@ namespace PFTGPSReceiver
         public string Password { get; set; }
         public string NTRIPServerName { get; set; }
 
-        /// <summary>Fetches the caster's source table; with no data connection here it fails.</summary>
+        /// <summary>Fetches the caster's source table; the first mount point becomes NTRIPServerName.
+        /// False when the caster can't be reached or lists none.</summary>
         public bool ShowNTRIPServerList(out string serverList)
         {
             serverList = null;
-            return false;
+            List<string> mounts = new List<string>();
+            try
+            {
+                using (TcpClient client = new TcpClient(URL, PortID))
+                {
+                    StreamReader reader = Request(client, "/");
+                    string line;
+                    while ((line = reader.ReadLine()) != null && line != "ENDSOURCETABLE")
+                    {
+                        if (line.StartsWith("STR;"))
+                            mounts.Add(line.Split(';')[1]);
+                    }
+                }
+            }
+            catch (Exception)
+            {
+                return false;
+            }
+            if (mounts.Count == 0)
+                return false;
+            serverList = string.Join(";", mounts.ToArray());
+            NTRIPServerName = mounts[0];
+            return true;
+        }
+
+        /// <summary>Sends an NTRIP request for the path with the user's credentials.</summary>
+        internal StreamReader Request(TcpClient client, string path)
+        {
+            NetworkStream stream = client.GetStream();
+            string credentials = Convert.ToBase64String(Encoding.ASCII.GetBytes(UserID + ":" + Password));
+            byte[] request = Encoding.ASCII.GetBytes("GET " + path + " HTTP/1.0\r\nUser-Agent: NTRIP PFTGPSReceiver\r\nAuthorization: Basic " + credentials + "\r\n\r\n");
+            stream.Write(request, 0, request.Length);
+            return new StreamReader(stream, Encoding.ASCII);
         }
     }
 
@@ -98,9 +140,15 @@ namespace PFTGPSReceiver
         private readonly SinkList<IGPSReceiverEvents> m_sinks;
         private readonly DGPSSettings m_dgps = new DGPSSettings();
         private readonly DGPSStatusDetails m_dgpsStatus = new DGPSStatusDetails();
-        private bool m_tracking;
+        private volatile bool m_tracking;
+        private Gps m_source;
+        private GpsPosition m_fix;
+        private TcpClient m_caster;
 
         public GPSReceiver() { m_sinks = new SinkList<IGPSReceiverEvents>(this); }
+
+        /// <summary>Each position tracked, for an attached SSF writer.</summary>
+        internal event Action<GPSPosition> PositionTracked;
 
         public DGPSSettings DGPSSettings { get { return m_dgps; } }
         public DGPSStatusDetails DGPSStatusDetails { get { return m_dgpsStatus; } }
@@ -109,37 +157,136 @@ namespace PFTGPSReceiver
 
         public void StartTracking()
         {
+            if (m_tracking)
+                return;
+            m_source = new Gps();
+            m_source.Open();
             m_tracking = true;
-            m_sinks.Raise(s => s.NewGPSStatus(GPSStatusCode.GPSStatusCode_NoCommunication, "No receiver"));
+            new Thread(Track) { IsBackground = true, Name = "GPSReceiver tracking" }.Start();
         }
 
-        public void GetHDOP(out double hdop) { hdop = 0; }
-        public void GetPDOP(out double pdop) { pdop = 0; }
+        private void Track()
+        {
+            while (m_tracking)
+            {
+                GpsPosition fix = m_source.GetPosition();
+                m_fix = fix;
+                GPSStatusCode status;
+                string text;
+                GetGPSStatus(out status, out text);
+                m_sinks.Raise(s => s.NewGPSStatus(status, text));
+                if (fix.LatitudeValid)
+                {
+                    GPSPosition position = new GPSPosition();
+                    position.GPSTime = fix.Time;
+                    position.Latitude = fix.Latitude;
+                    position.Longitude = fix.Longitude;
+                    position.Altitude = fix.SeaLevelAltitude;
+                    position.NumberOfSatellites = fix.SatelliteCount;
+                    position.SolutionType = Corrected ? GPSSolutionType.GPSSolutionType_RealTimeFloat : GPSSolutionType.GPSSolutionType_Autonomous;
+                    position.EstimatedAccuracy = fix.HorizontalDilutionOfPrecision * (Corrected ? 0.3 : 3.0);
+                    m_sinks.Raise(s => s.NewHDOP(fix.HorizontalDilutionOfPrecision));
+                    m_sinks.Raise(s => s.NewPDOP(fix.PositionDilutionOfPrecision));
+                    m_sinks.Raise(s => s.NewPosition(position));
+                    Action<GPSPosition> tracked = PositionTracked;
+                    if (tracked != null)
+                        tracked(position);
+                }
+                Thread.Sleep(1000);
+            }
+        }
 
+        private bool Corrected
+        {
+            get { return m_dgpsStatus.Status == ExternalSourceStatusCode.ExternalSourceStatusCode_Streaming; }
+        }
+
+        public void GetHDOP(out double hdop) { hdop = m_fix == null ? 0 : m_fix.HorizontalDilutionOfPrecision; }
+        public void GetPDOP(out double pdop) { pdop = m_fix == null ? 0 : m_fix.PositionDilutionOfPrecision; }
+
+        /// <summary>Ok while fixes come; NoCommunication with no position file or when not tracking.</summary>
         public void GetGPSStatus(out GPSStatusCode code, out string text)
         {
-            code = GPSStatusCode.GPSStatusCode_NoCommunication;
-            text = "No receiver";
+            if (m_tracking && m_fix != null && m_fix.PositionFixType != FixType.NotAvailable)
+            {
+                code = GPSStatusCode.GPSStatusCode_Ok;
+                text = "OK";
+            }
+            else
+            {
+                code = GPSStatusCode.GPSStatusCode_NoCommunication;
+                text = "No fix from the receiver";
+            }
         }
 
         public void GetDGPSStatus(out DGPSStatusCode code, out string text)
         {
-            code = DGPSStatusCode.DGPSStatusCode_NoCorrections;
-            text = "No corrections";
+            code = Corrected ? DGPSStatusCode.DGPSStatusCode_Corrected : DGPSStatusCode.DGPSStatusCode_NoCorrections;
+            text = Corrected ? "Corrections from " + m_dgps.ExternalInternetSettings.NTRIPServerName : "No corrections";
         }
 
-        public void GetConstellationInformation(out GPSConstellation constellation) { constellation = new GPSConstellation(); }
+        public void GetConstellationInformation(out GPSConstellation constellation)
+        {
+            constellation = new GPSConstellation();
+            constellation.NumberOfSatellitesInList = m_fix == null ? 0 : m_fix.SatellitesInViewCount;
+        }
 
-        /// <summary>Connects the NTRIP source of DGPSSettings; with no data connection here it fails.</summary>
+        /// <summary>Connects to the caster's mount point NTRIPServerName and reads its stream;
+        /// false when the caster refuses or can't be reached.</summary>
         public bool ConnectExternalSource()
         {
-            m_dgpsStatus.Source = m_dgps.Source;
-            m_dgpsStatus.Status = ExternalSourceStatusCode.ExternalSourceStatusCode_NotConnected;
-            return false;
+            DisconnectExternalSource();
+            ExternalInternetSettings internet = m_dgps.ExternalInternetSettings;
+            m_dgpsStatus.Source = DGPSSourceType.DGPSSourceType_ExternalInternet;
+            try
+            {
+                m_caster = new TcpClient(internet.URL, internet.PortID);
+                StreamReader reader = internet.Request(m_caster, "/" + internet.NTRIPServerName);
+                string answer = reader.ReadLine();
+                if (answer == null || !answer.StartsWith("ICY 200"))
+                {
+                    DisconnectExternalSource();
+                    return false;
+                }
+                SetSourceStatus(ExternalSourceStatusCode.ExternalSourceStatusCode_Streaming);
+                TcpClient caster = m_caster;
+                new Thread(() => ReadCorrections(caster, reader)) { IsBackground = true, Name = "NTRIP corrections" }.Start();
+                return true;
+            }
+            catch (Exception)
+            {
+                DisconnectExternalSource();
+                return false;
+            }
+        }
+
+        private void ReadCorrections(TcpClient caster, StreamReader reader)
+        {
+            char[] buffer = new char[512];
+            try
+            {
+                while (reader.Read(buffer, 0, buffer.Length) > 0) { }
+            }
+            catch (Exception)
+            {
+            }
+            if (object.ReferenceEquals(caster, m_caster))
+                SetSourceStatus(ExternalSourceStatusCode.ExternalSourceStatusCode_NotConnected);
+        }
+
+        private void SetSourceStatus(ExternalSourceStatusCode status)
+        {
+            m_dgpsStatus.Status = status;
+            m_sinks.Raise(s => s.NewExternalSourceStatus(m_dgpsStatus.Source, status));
         }
 
         public bool DisconnectExternalSource()
         {
+            if (m_caster != null)
+            {
+                m_caster.Close();
+                m_caster = null;
+            }
             m_dgpsStatus.Status = ExternalSourceStatusCode.ExternalSourceStatusCode_NotConnected;
             return true;
         }

@@ -1,7 +1,8 @@
 // Stand-in for the PFT SSF writer (PFTSSFWriter): it keeps one open file in the directory given and
-// writes a line for each feature ended. The line format is this stand-in's own plain text, not the
-// real SSF format.
+// writes a line for each position the attached receiver tracks and each feature ended. The line
+// format is this stand-in's own plain text, not the real SSF format.
 using System;
+using System.Globalization;
 using System.IO;
 using System.Runtime.InteropServices;
 using System.Runtime.InteropServices.ComTypes;
@@ -41,7 +42,24 @@ namespace PFTSSFWriter
 
         public SSFWriter() { m_sinks = new SinkList<ISSFWriterEvents>(this); }
 
-        public void AttachToGPSReceiverObject(GPSReceiver receiver) { m_receiver = receiver; }
+        public void AttachToGPSReceiverObject(GPSReceiver receiver)
+        {
+            m_receiver = receiver;
+            receiver.PositionTracked += LogPosition;
+        }
+
+        private void LogPosition(GPSPosition position)
+        {
+            lock (this)
+            {
+                if (m_file == null)
+                    return;
+                m_file.WriteLine(string.Format(CultureInfo.InvariantCulture, "POSITION,{0:yyyy-MM-ddTHH:mm:ss},{1},{2},{3},{4}",
+                    position.GPSTime, position.Latitude, position.Longitude, position.Altitude, position.SolutionType));
+                m_file.Flush();
+            }
+            m_sinks.Raise(s => s.NewPositionLogged());
+        }
 
         public SSFWriterErrorCode StartSSFFile(string directory, string fileName)
         {
@@ -61,8 +79,11 @@ namespace PFTSSFWriter
         {
             if (m_featureInProgress) { return SSFWriterErrorCode.SSFWriterErrorCode_AttemptToEndSSFFileWhenFeatureInProgress; }
             if (m_file == null) { return SSFWriterErrorCode.SSFWriterErrorCode_AttemptToEndSSFFileFailed; }
-            m_file.Close();
-            m_file = null;
+            lock (this)
+            {
+                m_file.Close();
+                m_file = null;
+            }
             return SSFWriterErrorCode.SSFWriterErrorCode_NoError;
         }
 
