@@ -488,24 +488,77 @@ namespace SiteFID_Monitor
             }
         }
         /// <summary>
-        /// ole32 declarations used to create the Brimeto COM objects.
+        /// The ole32 calls used to create the Brimeto COM objects. There is no COM runtime here: a
+        /// ProgID names the loaded class whose ProgId attribute fits, and its class factory makes it.
         /// </summary>
         private class Utils
         {
-            [DllImport("ole32.dll", CallingConvention = CallingConvention.StdCall, CharSet = CharSet.Unicode)]
-            public static extern int CoGetClassObject(
+            private const int REGDB_E_CLASSNOTREG = unchecked((int)0x80040154);
+
+            public static int CoGetClassObject(
                  ref Guid rclsid,
                  CLSCTX dwClsContext,
                  IntPtr pServerInfo,
                  ref Guid riid,
-                 [MarshalAs(UnmanagedType.Interface)] out Object ppv);
+                 out Object ppv)
+            {
+                Guid clsid = rclsid;
+                Type type = FindClass(t => t.GUID == clsid);
+                ppv = type == null ? null : new ClassFactory(type);
+                return type == null ? REGDB_E_CLASSNOTREG : 0;
+            }
 
-            [DllImport("ole32.dll")]
-            public static extern int CLSIDFromProgID
-                (
-                    [MarshalAs(UnmanagedType.LPWStr)] string lpszProgID,
-                    out Guid pclsid
-                );
+            public static int CLSIDFromProgID(string lpszProgID, out Guid pclsid)
+            {
+                Type type = FindClass(t => Attribute.GetCustomAttribute(t, typeof(ProgIdAttribute)) is ProgIdAttribute attr && attr.Value == lpszProgID);
+                pclsid = type == null ? Guid.Empty : type.GUID;
+                return type == null ? REGDB_E_CLASSNOTREG : 0;
+            }
+
+            private static Type FindClass(Predicate<Type> fits)
+            {
+                foreach (System.Reflection.Assembly assembly in AppDomain.CurrentDomain.GetAssemblies())
+                {
+                    if (assembly.IsDynamic)
+                        continue;
+                    foreach (Type type in assembly.GetExportedTypes())
+                    {
+                        if (type.IsClass && !type.IsAbstract && fits(type))
+                            return type;
+                    }
+                }
+                return null;
+            }
+
+            /// <summary>Makes instances of one class; a licence key is the component's own and is
+            /// handed on unread.</summary>
+            private class ClassFactory : IClassFactory2
+            {
+                private readonly Type m_type;
+
+                public ClassFactory(Type type) { m_type = type; }
+
+                public int CreateInstance(object pUnkOuter, ref Guid riid, out object ppvObject)
+                {
+                    ppvObject = Activator.CreateInstance(m_type);
+                    return 0;
+                }
+
+                public void LockServer(int fLock) { }
+
+                public int GetLicInfo(IntPtr licInfo) { return 0; }
+
+                public int RequestLicKey(uint dwReserved, out string pbstrKey)
+                {
+                    pbstrKey = null;
+                    return 0;
+                }
+
+                public int CreateInstanceLic(object pUnkOuter, object pUnkReserved, ref Guid riid, string bstrKey, out object ppvObject)
+                {
+                    return CreateInstance(pUnkOuter, ref riid, out ppvObject);
+                }
+            }
 
             #region Need these for Interface ID
 

@@ -5,6 +5,7 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Runtime.InteropServices;
 using System.Text;
 
 namespace CSDLib
@@ -103,7 +104,8 @@ namespace CSDLib
     }
 
     /// <summary>Created by the ProgID Brimeto.CoordinateSystemDatabase.WorkAreaDatabase.</summary>
-    public class WorkAreaDatabase : IDatabaseReader, ICSIB
+    [ProgId("Brimeto.CoordinateSystemDatabase.WorkAreaDatabase"), Guid("6A1B6F38-2C5E-4D0B-9A55-0B8D4C2E7A03")]
+    public class WorkAreaDatabase : IDatabaseReader
     {
         public Database Read(string path)
         {
@@ -118,6 +120,13 @@ namespace CSDLib
             return database;
         }
 
+    }
+
+    /// <summary>Reads and writes zone records as bytes; created by the ProgID
+    /// Brimeto.CoordinateSystemDatabase.CSIB.</summary>
+    [ProgId("Brimeto.CoordinateSystemDatabase.CSIB"), Guid("6A1B6F38-2C5E-4D0B-9A55-0B8D4C2E7A04")]
+    public class CSIB : ICSIB
+    {
         public IRecord Read(object data)
         {
             return ZoneRecord.Parse(Encoding.UTF8.GetString((byte[])data), new Dictionary<string, ZoneGroupRecord>());

@@ -65,5 +65,28 @@ namespace CSharpTests
             Assert.Equal(-75250000, easting, 3);
             Assert.Equal(45500000, northing, 3);
         }
+
+        [Fact]
+        public void ZoneChosenFromTheDatabaseIsWrittenToItsDatFileAndReadBack()
+        {
+            string database = Path.Combine(Path.GetTempPath(), "sitefid-test-zones.csw");
+            File.WriteAllLines(database, new string[] { "UTM;UTM17N;UTM zone 17 North;WGS 1984", "UTM;UTM18N;UTM zone 18 North;WGS 1984" });
+            CSDLib.IRecordCollection zones = ((CSDLib.IDatabase)new CSDLib.WorkAreaDatabase().Read(database)).ZoneGroups;
+            CSDLib.IZoneRecord zone18 = (CSDLib.IZoneRecord)((CSDLib.IZoneGroupRecord)zones.Item(1)).Zones.Item(2);
+            CoordinateSystem chosen = new CoordinateSystem();
+            chosen.SelectedZoneRecord = new ZoneRecord(zone18);
+
+            string settings = chosen.CreateCoordinateDatFile();
+            CoordinateSystem loaded = new CoordinateSystem();
+            loaded.CoordinateDatFile = chosen.CoordinateDatFile;
+            loaded.ExtractCoordinateSystemRecords();
+
+            Assert.EndsWith("UTM18N.dat", chosen.CoordinateDatFile.FileName);
+            Assert.Equal("UTM zone 18 North", loaded.SelectedZoneRecord.Name);
+            Assert.Equal("WGS 1984", loaded.SelectedZoneRecord.DatumName);
+            new FastMapService();
+            FastMapService.UpdateCurrentCoordinateSystem(settings);
+            Assert.True(FastMapService.HasCoordinateSystem);
+        }
     }
 }
