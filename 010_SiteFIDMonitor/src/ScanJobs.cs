@@ -61,4 +61,19 @@ namespace SiteFID_Monitor
             SetState("Done");
         }
     }
+
+    /// <summary>
+    /// Writes the calibration's verification CSV (CalibrationSummary.ExportToCSV, which nothing
+    /// else calls), with labels.
+    /// </summary>
+    public class SaveCalibrationJob : HeadlessJob
+    {
+        public CalibrationSummary CalibrationSummary { get; set; }
+
+        public override void Start()
+        {
+            CalibrationSummary.ExportToCSV(true);
+            SetState("Done");
+        }
+    }
 }
