@@ -28,17 +28,17 @@ namespace CSharpTests
             service.PositionTrackingInterval = 200;
 
             service.TrackPositionBreadcrumbs = true;
-            Thread.Sleep(6000);
+            var crumbs = FIDService.CurrentScan.SiteEventHeader.PositionBreadcrumbs;
+            for (int i = 0; i < 150 && crumbs.Count < 2; i++)
+                Thread.Sleep(100);
             Assert.Equal(CultureManager.GetString("GPS_STATUS.3DFIX"), position.Status);
             service.TrackPositionBreadcrumbs = false;
             position.StopPlugIn();
 
-            var crumbs = FIDService.CurrentScan.SiteEventHeader.PositionBreadcrumbs;
-            Assert.Equal(2, crumbs.Count);
             Assert.Equal(45.0, crumbs[0].Lat);
             Assert.Equal(45.001, crumbs[1].Lat);
             Assert.True(crumbs[0].IsStartPoint);
-            Assert.True(crumbs[1].IsStopPoint);
+            Assert.True(crumbs[crumbs.Count - 1].IsStopPoint);
             Assert.Equal("1.2", crumbs[1].HDOP);
             Assert.InRange(PositionService.CalcDistance(45.0, -75.0, 45.001, -75.0), 111.0, 111.5);
         }

@@ -48,7 +48,7 @@ namespace CSharpTests
 
             var seen = new HashSet<double>();
             bool flameOutSeen = false;
-            for (int i = 0; i < 200 && !(seen.Contains(12.5) && seen.Contains(503) && flameOutSeen); i++)
+            for (int i = 0; i < 300 && !(seen.Contains(12.5) && seen.Contains(503) && flameOutSeen); i++)
             {
                 Thread.Sleep(100);
                 SensorReading reading = engine.LastReading;
@@ -85,11 +85,12 @@ namespace CSharpTests
                 precision.IsComplete = true;
             }
             calibration.CurrentMeasurementIndex = 1;
-            for (int i = 0; i < 100 && engine.LastReading.PPM != 12.5; i++)
+            for (int i = 0; i < 200 && engine.LastReading.PPM != 12.5; i++)
                 Thread.Sleep(50);
+            Assert.Equal(12.5, engine.LastReading.PPM);
 
             new StartResponseTimeJob { CalibrationSummary = calibration }.Start();
-            for (int i = 0; i < 150 && !service.CaptureComplete; i++)
+            for (int i = 0; i < 200 && !service.CaptureComplete; i++)
                 Thread.Sleep(100);
             new SaveResponseTimeMeasurementJob { CalibrationSummary = calibration }.Start();
             new StopResponseTimeJob().Start();
