@@ -13,6 +13,11 @@ namespace CSharpTests
     /// </summary>
     public class GpsTests
     {
+        public GpsTests()
+        {
+            TestApp.Load();
+        }
+
         [Fact]
         public void ScanRecordsABreadcrumbForEachMoveOfMoreThanFiveMetres()
         {

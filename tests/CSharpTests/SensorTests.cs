@@ -14,6 +14,11 @@ namespace CSharpTests
     /// </summary>
     public class SensorTests
     {
+        public SensorTests()
+        {
+            TestApp.Load();
+        }
+
         // The flame-out codes of the kinds first: the WDA path takes a value only after four
         // numbers follow a flame-out.
         static readonly double[] Readings = { -999, -100, -99, 503, 12.5, 12.5, 503 };
@@ -67,7 +72,6 @@ namespace CSharpTests
         [Fact]
         public void ResponseTimeCountsUntilTheReadingReachesThePrecisionTestsTarget()
         {
-            TestApp.Load();
             UserSettingsService.Settings.SensorDeviceName = "SiteFID";
             UserSettingsService.Settings.AccuracyLevel_Pct = 0.9;
             FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");

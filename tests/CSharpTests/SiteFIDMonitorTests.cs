@@ -13,6 +13,11 @@ namespace CSharpTests
     /// </summary>
     public class SiteFIDMonitorTests
     {
+        public SiteFIDMonitorTests()
+        {
+            TestApp.Load();
+        }
+
         static Site NewSite(string id, string name, params string[] gridIDs)
         {
             Site site = new Site();
