@@ -230,5 +230,46 @@ namespace CSharpTests
                 Assert.Equal(c.Key == "" ? "Save" : "Fail", job.State);
             }
         }
+
+        [Fact]
+        public void CalibrationCountsFromTheNewestVerificationFileOfTheSensor()
+        {
+            UserSettingsService.Settings.SensorBTAddress = "00C0FFEE0001";
+            UserSettingsService.Settings.CalibrationFileOutOfDateHours_Warn = 24;
+            string directory = CalibrationSummary.ExportFileDirectory;
+            foreach (string old in Directory.GetFiles(directory, "VERIFICATION_00C0FFEE0001_*"))
+                File.Delete(old);
+            LoadCalibrationDataJob job = new LoadCalibrationDataJob { SiteEventHeader = new SiteEventHeader() };
+
+            job.Start();
+            Assert.Equal("NoFile", job.State);
+
+            string file = Path.Combine(directory, "VERIFICATION_00C0FFEE0001_2026_01_01_10_00.csv");
+            File.WriteAllText(file, "VERIFICATION SUMMARY,ann,00C0FFEE0001," + DateTime.Now.AddHours(-30).ToString("yyyy-MM-dd HH:mm:ss") + ",1.0,5\n");
+            job.Start();
+            Assert.Equal("OutOfDate", job.State);
+
+            File.WriteAllText(Path.Combine(directory, "VERIFICATION_00C0FFEE0001_2026_01_02_10_00.csv"), "VERIFICATION SUMMARY,ann,00C0FFEE0001," + DateTime.Now.AddHours(-2).ToString("yyyy-MM-dd HH:mm:ss") + ",1.0,5\n");
+            job.Start();
+            Assert.Equal("Done", job.State);
+            Assert.Equal("VERIFICATION_00C0FFEE0001_2026_01_02_10_00.csv", job.SiteEventHeader.CalibrationFileName);
+        }
+
+        [Fact]
+        public void MasterScanStatesWarnOfAnExistingInitialAndRefuseAFollowUpWithoutOne()
+        {
+            Site site = NewSite("5", "West Cell " + Guid.NewGuid().ToString("N"), "A");
+            LoadMasterScanJob followUp = new LoadMasterScanJob { SiteEventHeader = NewHeader(site, "1-10D") };
+            followUp.Start();
+            Assert.Equal("ERROR_FollowUp_NoMaster", followUp.State);
+
+            LoadMasterScanJob init = new LoadMasterScanJob { SiteEventHeader = NewHeader(site, "Init") };
+            init.Start();
+            Assert.Equal("Done", init.State);
+            init.ScanMaster.ToXML();
+            LoadMasterScanJob again = new LoadMasterScanJob { SiteEventHeader = NewHeader(site, "Init") };
+            again.Start();
+            Assert.Equal("WARN_Init_MasterExists", again.State);
+        }
     }
 }
