@@ -2,6 +2,7 @@
 // (PFTConverters). The settings it loads are a zone written by the CSDLib stand-in,
 // "system;zone key;zone name;datum"; a key UTM<zone><N|S> projects WGS84 to that UTM zone in metres.
 using System;
+using System.Collections.Generic;
 using System.Globalization;
 
 namespace PFTCoordinateTransformer
@@ -18,17 +19,17 @@ namespace PFTCoordinateTransformer
 
         public CoordinateTransformerErrorCode LoadTransformerSettings(string settings)
         {
-            string[] f = (settings ?? "").Trim().TrimEnd('\0').Split(';');
-            string key = f.Length == 4 ? f[1].ToUpperInvariant() : "";
+            CSDLib.IZoneRecord record = CSDLib.ZoneRecord.Parse(settings ?? "", new Dictionary<string, CSDLib.ZoneGroupRecord>());
+            string key = record == null ? "" : record.Key.ToUpperInvariant();
             int zone;
             if (!key.StartsWith("UTM") || key.Length < 5 || !int.TryParse(key.Substring(3, key.Length - 4), NumberStyles.None, CultureInfo.InvariantCulture, out zone)
                 || zone < 1 || zone > 60 || (key[key.Length - 1] != 'N' && key[key.Length - 1] != 'S'))
             {
                 return CoordinateTransformerErrorCode.cteInvalidSettings;
             }
-            m_system = f[0];
-            m_zone = f[2];
-            m_datum = f[3];
+            m_system = record.Group.Name;
+            m_zone = record.Name;
+            m_datum = record.DatumName;
             m_utmZone = zone;
             m_south = key[key.Length - 1] == 'S';
             return CoordinateTransformerErrorCode.cteSuccess;
