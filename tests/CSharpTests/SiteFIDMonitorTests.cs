@@ -271,5 +271,31 @@ namespace CSharpTests
             again.Start();
             Assert.Equal("WARN_Init_MasterExists", again.State);
         }
+
+        [Fact]
+        public void PeriodExportFindsTheSavedMasterByNameAndEndsTheCsvWithTheChecksumOfWhatPrecedesIt()
+        {
+            Site site = NewSite("6", "East Cell " + Guid.NewGuid().ToString("N"), "A");
+            IntegratedScan scan = new IntegratedScan { SiteEventHeader = NewHeader(site, "Init") };
+            scan.AddIntegratedMeasurement(new Measurement { PPM = 30, ExceedancePPM = 25 });
+            FIDService.CurrentScan = scan;
+            SaveInstant(901.5, 45.0, -75.0);
+            scan.ToXML();
+            FIDService.CurrentScan = null;
+
+            ExportView view = new ExportView(Norlanor.NorlanorCore.Instance.EnvironmentManager.BlueprintPath + "export.fbp");
+            view.SiteEventHeader = NewHeader(site, "Init");
+            view.SiteEventHeader.SelectedMasterDataFileExportFormat = "CSV";
+            string period = site.Name + " (" + view.SiteEventHeader.PeriodObject.PeriodDisplayStringLongValue + ")";
+            view.OutputFileName = period + ".CSV";
+            Assert.True(view.ExportMasterDataFilesToSingleExportFile(period));
+
+            byte[] file = File.ReadAllBytes(IntegratedScan.ExportFileDirectory + "/" + view.OutputFileName);
+            string text = System.Text.Encoding.Default.GetString(file);
+            int end = text.LastIndexOf("\nChecksum,") + "\nChecksum,".Length;
+            Assert.Contains("901.5", text);
+            string sum = Convert.ToBase64String(System.Security.Cryptography.MD5.Create().ComputeHash(file, 0, end));
+            Assert.Equal(sum, text.Substring(end));
+        }
     }
 }
