@@ -6,7 +6,8 @@ namespace SiteFID_Monitor
 {
     /// <summary>
     /// Starts ("Start") or stops ("Stop") the integrated scan of FIDService.CurrentScan, which
-    /// nothing else starts, with the breadcrumb tracking of its path.
+    /// nothing else starts; a start also starts the breadcrumb tracking of its path, which
+    /// StopPositionTrackingJob ends.
     /// </summary>
     public class IntegratedScanJob : HeadlessJob
     {
@@ -24,7 +25,6 @@ namespace SiteFID_Monitor
             else if (FIDService.CurrentScan.IsRunning)
             {
                 service.StopIntegratedScan();
-                service.TrackPositionBreadcrumbs = false;
             }
             SetState("Done");
         }
