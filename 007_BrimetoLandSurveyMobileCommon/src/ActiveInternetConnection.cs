@@ -15,7 +15,7 @@ namespace Brimeto.LandSurveyMobile.Common
 {
     public class ActiveInternetConnection
     {
-        public const string INTERNET_SETUP_REG_KEY = "\\SOFTWARE\\Brimeto Mobile\\Applications\\Internet Setup\\";
+        public const string INTERNET_SETUP_REG_KEY = "SOFTWARE\\Brimeto Mobile\\Applications\\Internet Setup\\";
 
         public const string DESTINATION_BrimetoNet = "{188AA748-97AE-447A-9AE5-18182175B837}";
 
@@ -218,7 +218,7 @@ namespace Brimeto.LandSurveyMobile.Common
         {
             if (MobileDeviceProperties.IsTCUModel)
             {
-                String key = "\\Software\\Microsoft\\Bluetooth\\HCI\\";
+                String key = "Software\\Microsoft\\Bluetooth\\HCI\\";
                 RegistryKey bluetoothHciKey = Registry.LocalMachine.OpenSubKey(key, true);
                 if (bluetoothHciKey == null)
                 {
@@ -505,7 +505,7 @@ namespace Brimeto.LandSurveyMobile.Common
 
         public static IntPtr GetLastRegisteredBTDeviceHandle()
         {
-            string key = @"\ExtModems\bluetooth_dun";
+            string key = @"ExtModems\bluetooth_dun";
             RegistryKey regKey = Registry.LocalMachine.OpenSubKey(key);
             if (regKey == null)
             {
@@ -732,7 +732,7 @@ namespace Brimeto.LandSurveyMobile.Common
 
         public static bool StoreRegisteredDeviceHandleToRegy(IntPtr registeredDeviceHandle)
         {
-            string key = @"\ExtModems\bluetooth_dun";
+            string key = @"ExtModems\bluetooth_dun";
             RegistryKey regKey = Registry.LocalMachine.OpenSubKey(key, true);
             if (regKey == null)
             {
@@ -751,7 +751,7 @@ namespace Brimeto.LandSurveyMobile.Common
         /// </summary>
         public static byte[] GetBTAddress(string connectionName)
         {
-            string key = "\\Comm\\RasBook\\" + connectionName;
+            string key = "Comm\\RasBook\\" + connectionName;
             RegistryKey regKey = Registry.CurrentUser.OpenSubKey(key); 
             Byte[] BTAddress = null;
             if (regKey != null)
@@ -827,7 +827,7 @@ namespace Brimeto.LandSurveyMobile.Common
                 return defaultChannel;
             }
 
-            string key = "\\Software\\Microsoft\\Bluetooth\\Device\\modem";
+            string key = "Software\\Microsoft\\Bluetooth\\Device\\modem";
             RegistryKey regKey = Registry.LocalMachine.OpenSubKey(key);
             if (regKey != null)
             {
@@ -967,7 +967,7 @@ namespace Brimeto.LandSurveyMobile.Common
                 }
                 else
                 {
-                    const string wifiKey = @"\System\State\Hardware";
+                    const string wifiKey = @"System\State\Hardware";
 
                     RegistryKey wifiRegKey = Registry.LocalMachine.OpenSubKey(wifiKey);
                     if (wifiRegKey != null)
@@ -1022,7 +1022,7 @@ namespace Brimeto.LandSurveyMobile.Common
 
         public int GetNumberOfRASBookEntries()
         {
-            string key = "\\Comm\\RasBook\\";
+            string key = "Comm\\RasBook\\";
             RegistryKey regKey = Registry.CurrentUser.OpenSubKey(key);
             int numberOfEntries = 0;
             if (regKey != null)
@@ -1269,7 +1269,7 @@ namespace Brimeto.LandSurveyMobile.Common
         /// </summary>
         public static bool RASConnectionStillExists(string connectionName)
         {
-            string key = "\\Comm\\RasBook\\";
+            string key = "Comm\\RasBook\\";
             RegistryKey regKey = Registry.CurrentUser.OpenSubKey(key);
             bool connectNameExists = false;
             

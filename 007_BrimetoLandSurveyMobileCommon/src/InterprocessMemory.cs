@@ -167,7 +167,7 @@ namespace Brimeto.LandSurveyMobile.Common
             int[] data = new int[1];
             Marshal.Copy(baseAddress, data, 0, 1);
             byte[] bytes = new byte[data[0]];
-            Marshal.Copy((IntPtr)(baseAddress.ToInt32() + 4), bytes, 0, data[0]);
+            Marshal.Copy(new IntPtr(baseAddress.ToInt64() + 4), bytes, 0, data[0]);
             return bytes;
         }
 
@@ -196,7 +196,7 @@ namespace Brimeto.LandSurveyMobile.Common
                 throw new ArgumentOutOfRangeException("Write: size of data to be written exceeds maxSize as constructed");
 
             Marshal.Copy(new int[] { buffer.Length }, 0, baseAddress, 1);
-            Marshal.Copy(buffer, 0, (IntPtr)(baseAddress.ToInt32() + 4), buffer.Length);
+            Marshal.Copy(buffer, 0, new IntPtr(baseAddress.ToInt64() + 4), buffer.Length);
         }
 
         /// <summary>

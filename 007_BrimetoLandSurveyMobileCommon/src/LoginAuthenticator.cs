@@ -13,7 +13,7 @@ namespace Brimeto.LandSurveyMobile.Common
   // This class is invoked on a dedicated thread and manages an asynchronous outgoing Login request.
   // It requests the login server url from the "where" endpoint, and then sends the login request and 
   // calls the result handler before dying. 
-  class LoginAuthenticator
+  public class LoginAuthenticator
   {
     LoginRequest request;
     AuthenticationHandler resultHandler;
@@ -103,7 +103,7 @@ namespace Brimeto.LandSurveyMobile.Common
       // No connection is reported as NoConnection, and no 'where' lookup is made.
       if (!ConnectToInternet())
       {
-        LoggingClient.Log(Severity.Warning, "", "Login failed - no internet connection.");
+        LoggingClient.Log(Severity.Warning, "Login failed - no internet connection.");
         NotifyCaller(LoginState.NoConnection, "", x.LoginFailedInternet);
         return;
       }

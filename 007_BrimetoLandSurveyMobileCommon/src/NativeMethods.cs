@@ -276,8 +276,12 @@ namespace Brimeto.LandSurveyMobile.Common
             return semaphore != null;
         }
 
+        // File locks do not keep out other threads of this process, so they are kept out here.
+        private static readonly object s_countLock = new object();
+
         private static int UpdateCount(string path, Func<int, bool, int> update)
         {
+            lock (s_countLock)
             using (FileStream file = new FileStream(path, FileMode.OpenOrCreate, FileAccess.ReadWrite, FileShare.ReadWrite))
             {
                 while (!TryLock(file))

@@ -469,7 +469,7 @@ namespace Brimeto.LandSurveyMobile.Common
 
             if (res != S_OK)
             {
-                return PhoneRadio.SIMStatus.SIM_E_SUCCESS;
+                return retValue;
             }
             else
             {
@@ -538,7 +538,7 @@ namespace Brimeto.LandSurveyMobile.Common
             // 0 is success!
             if (res != S_OK)
             {
-                return PhoneRadio.SIMStatus.SIM_E_SUCCESS;
+                return retValue;
             }
             else
             {

@@ -26,6 +26,7 @@ namespace Brimeto.LandSurveyMobile.Common
             if (!NetworkPerformance.IsInternetConnected)
             {
                 Result = new QueryResult("No Internet");
+                return;
             }
             // Up to two attempts are made. The loop stops after the first attempt that yields at
             // least one project, so an attempt that returns no projects is tried again.

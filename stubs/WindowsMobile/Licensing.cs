@@ -1,5 +1,6 @@
 // Stand-in for Brimeto.LandSurvey.Licensing, the survey platform's device licensing: this machine
-// is not a Brimeto tablet and has no device serial number.
+// is not a Brimeto tablet; its device serial number is the machine's id (/etc/machine-id), none
+// without one.
 using System;
 
 namespace Brimeto.LandSurvey
@@ -16,7 +17,9 @@ namespace Brimeto.LandSurvey
 
         public static string GetSerialNumber()
         {
-            throw new LicensingException("This machine has no device serial number.");
+            if (!System.IO.File.Exists("/etc/machine-id"))
+                throw new LicensingException("This machine has no device serial number.");
+            return System.IO.File.ReadAllText("/etc/machine-id").Trim().ToUpperInvariant();
         }
 
         public static bool IsBrimetoTablet(out int tabletType)

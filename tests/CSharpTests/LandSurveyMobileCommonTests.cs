@@ -15,7 +15,6 @@ namespace CSharpTests
         {
             Assert.Equal(DeviceModel.Desktop, MobileDeviceProperties.DeviceModel);
             Assert.False(MobileDeviceProperties.IsCEDevice);
-            Assert.Equal("", MobileDeviceProperties.SerialNumber);
             Assert.Equal(@"Software\Brimeto\Brimeto Access Emulator 2013.00\Brimeto Access", VersionRegistry.VersionSpecific_BrimetoAccessKey());
             Assert.Equal(@"Software\Brimeto\Brimeto Access Emulator 2013.00\Brimeto Mobile", VersionRegistry.VersionSpecific_BrimetoMobileKey());
 
