@@ -170,10 +170,15 @@ namespace LandSurveyCommonExample
                 case "translate":
                     return TranslationManagerBase.ApplicationTranslationManager.TranslateText(w[1]);
                 case "tile":
-                    RegisteredApplicationEntry tile = new RegisteredApplicationEntry(null, w[1], w[1], w[1], w[2], Rest(line, 3));
-                    tile.Launch(true);
-                    Thread.Sleep(3000);
-                    return "launched " + tile;
+                    // A launcher tile is read from its registry key, here one of the example's own.
+                    using (Microsoft.Win32.RegistryKey key = Microsoft.Win32.Registry.CurrentUser.CreateSubKey(@"Software\LandSurveyCommonExample\" + w[1]))
+                    {
+                        key.SetValue("arguments", Rest(line, 3));
+                        RegisteredApplicationEntry tile = new RegisteredApplicationEntry(key, w[1], w[1], w[1], w[2], "");
+                        tile.Launch(true);
+                        Thread.Sleep(3000);
+                        return "launched " + tile + ", running: " + tile.Running;
+                    }
                 case "single":
                     return "another instance running: " + new SingleApplication(w[1]).SwitchToCurrentInstance();
                 case "share":
