@@ -159,7 +159,7 @@ namespace Privitix.Protocols.AT
 			
 			ATCommand ATCommandATCMGW = new ATCommand();
 			ATCommandATCMGW.CommandString = new string [] {"AT+CMGW"};
-			ATCommandATCMGW.TriggerWords = new string [] {@"ERROR"+"\r\n"};
+			ATCommandATCMGW.TriggerWords = new string [] {@">", @"ERROR"+"\r\n"};
 			ATCommandATCMGW.Type = ATCommandType.ATCMGW;
 			ATCommandArray.Add ( ATCommandATCMGW );
 			
@@ -272,11 +272,14 @@ namespace Privitix.Protocols.AT
 					m_steamCurrent.Write( bCharArray, 0 , bCharArray.Length ) ;
 				}catch( Exception e )
 				{	
-					m_inOperation = false;
 					// A Cancel also closes the stream, so an abort ends up here and returns null
-					// instead of throwing.
+					// instead of throwing. The flag is read before ending the operation clears it.
 					if( m_blAborted == true )
+					{
+						m_inOperation = false;
 						return null;
+					}
+					m_inOperation = false;
 					if( m_timeOutRead == true )
 					{
 						// Whatever was read so far is joined into the timeout message so the
@@ -339,12 +342,16 @@ namespace Privitix.Protocols.AT
 						byte[] bReadBuffer =new byte[1];
 						try
 						{	
-							m_steamCurrent.Read( bReadBuffer, 0, 1  );
+							if( m_steamCurrent.Read( bReadBuffer, 0, 1  ) == 0 )
+								throw new EndOfStreamException();
 						}catch( Exception ex )
 						{
-							m_inOperation = false;
 							if( m_blAborted == true )
+							{
+								m_inOperation = false;
 								return null;
+							}
+							m_inOperation = false;
 							if( m_timeOutRead == true )
 							{
 								string[] strarrayResult = new string[ 0 ];
@@ -418,7 +425,6 @@ namespace Privitix.Protocols.AT
 			{
 				if( m_inOperation ==true )
 				{
-					m_inOperation = false;
 					throw new ATException( ATErrorCodeType.NotCompleted,ATTextMessages.ErrorNotCompleted );
 				}
 				else if( m_steamCurrent ==null )
@@ -482,7 +488,6 @@ namespace Privitix.Protocols.AT
 			{
 				if( m_inOperation ==true )
 				{
-					m_inOperation = false;
 					throw new ATException( ATErrorCodeType.NotCompleted, ATTextMessages.ErrorNotCompleted );
 				}
 				else if( m_steamCurrent ==null )
@@ -574,6 +579,8 @@ namespace Privitix.Protocols.AT
 				try
 				{			
 					iReadLen = m_steamCurrent.EndRead( result );
+					if( iReadLen == 0 )
+						throw new EndOfStreamException();
 					bReadBuffer = (byte[])result.AsyncState;
 				}catch( Exception ex )
 				{
@@ -783,7 +790,7 @@ namespace Privitix.Protocols.AT
 						m_steamCurrent.Close();
 					}
 					m_inOperation = false;
-					OnExecuteATError( ATTextMessages.ErrorWriteTimeout );
+					OnExecuteATError( String.Format( ATTextMessages.ErrorWriteTimeout, m_strATCommand, "" ) );
 					return;
 				}catch( Exception ex )
 				{

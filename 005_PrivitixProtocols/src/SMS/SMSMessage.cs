@@ -98,13 +98,10 @@ namespace Privitix.Protocols.SMS
 			set
 			{
 				m_strDate = value;
-				// The stored year is treated as a two-digit year and widened: year 5 becomes 2005,
-				// year 95 becomes 1995. A default DateTime is left untouched so it can keep
-				// meaning "not set".
-				if( m_strDate != new DateTime() )
+				// A two-digit year is widened: year 5 becomes 2005, year 95 becomes 1995. A default
+				// DateTime is left untouched so it can keep meaning "not set".
+				if( m_strDate != new DateTime() && m_strDate.Year < 100 )
 				{
-					// Any year of 90 or more gets 1900 added, so a value that already has a
-					// four-digit year is shifted as well.
 					if( m_strDate.Year < 90 )
 					{
 						m_strDate = m_strDate.AddYears(2000);
@@ -171,7 +168,7 @@ namespace Privitix.Protocols.SMS
 		/// </summary>
 		internal void ConvMessageToSMS_ASCII()
 		{
-			string lookup = "@£$¥èéùìòÇ\nØø\rÅåΔ_ΦΓΛΏπΨΣΘΞ ÆæßÉ !\"#¤%&'()*+,-./0123456789:;<=>?іABCDEFGHIJKLMNOPQRSTUVWXYZÄÖÑÜ§¿abcdefghijklmnopqrstuvwxyzäöñüà";
+			string lookup = "@£$¥èéùìòÇ\nØø\rÅåΔ_ΦΓΛΩΠΨΣΘΞ ÆæßÉ !\"#¤%&'()*+,-./0123456789:;<=>?¡ABCDEFGHIJKLMNOPQRSTUVWXYZÄÖÑÜ§¿abcdefghijklmnopqrstuvwxyzäöñüà";
 
 			int iPos=0;
 			char[] content = new char[m_textMessage.Length];
@@ -207,7 +204,7 @@ namespace Privitix.Protocols.SMS
 		/// </summary>
 		internal void ConvMessageTo8bitASCII()
 		{
-			string lookup = "@£$¥èéùìòÇ\nØø\rÅåΔ_ΦΓΛΏπΨΣΘΞ ÆæßÉ !\"#¤%&'()*+,-./0123456789:;<=>?іABCDEFGHIJKLMNOPQRSTUVWXYZÄÖÑÜ§¿abcdefghijklmnopqrstuvwxyzäöñüà";
+			string lookup = "@£$¥èéùìòÇ\nØø\rÅåΔ_ΦΓΛΩΠΨΣΘΞ ÆæßÉ !\"#¤%&'()*+,-./0123456789:;<=>?¡ABCDEFGHIJKLMNOPQRSTUVWXYZÄÖÑÜ§¿abcdefghijklmnopqrstuvwxyzäöñüà";
 
 			char[] look = lookup.ToCharArray();
 			char[] content = new char[m_textMessage.Length];
