@@ -252,8 +252,7 @@ namespace Privitix.Protocols.AT
 			m_listResult.Clear(); 
 			m_timeOutRead = false;
 			m_timeOutWrite = false;
-			// Each guard failure has its own branch below. If an operation is already running, the
-			// exception also resets m_inOperation, which lets the next call start.
+			// Each guard failure has its own branch below.
 			if( ( ( commandString != null ) && !m_inOperation ) && ( m_steamCurrent != null) )
 			{
 				m_inOperation = true;
