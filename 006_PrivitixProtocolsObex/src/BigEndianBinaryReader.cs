@@ -9,12 +9,11 @@ namespace Privitix.Protocols.Obex
 	/// </summary>
 	internal class BigEndianBinaryReader : BinaryReader
 	{
-		/// <summary>
-		/// One timer is shared by every reader instance, and each new reader replaces it, so only
-		/// the most recently constructed reader is aborted on timeout.
-		/// </summary>
 		private static TimerCallback m_TimerCallBack = new TimerCallback(m_abortStreamRead);
-		private static Timer m_TimerAbortTimer = null;
+		/// <summary>
+		/// Each reader has its own timer, so a timeout aborts the stream of the reader that waited.
+		/// </summary>
+		private Timer m_TimerAbortTimer = null;
 
 
 		private System.IO.Stream source = null;
@@ -50,7 +49,7 @@ namespace Privitix.Protocols.Obex
 				// throws, and the catch turns that into a timeout exception.
 				m_TimerAbortTimer.Change(TimeoutValue, -1);
 				do
-					count += source.Read(buf, count, 2 - count);
+					count += ReadSome(buf, count, 2 - count);
 				while (count != 2);
 				m_TimerAbortTimer.Change(-1, -1);
 									// The bytes are combined by shifting, so the first received
@@ -86,7 +85,7 @@ namespace Privitix.Protocols.Obex
 				
 				// The index is fixed at 0, so the loop keeps going until Read returns one byte.
 				do
-					count += base.Read(tempBuf, 0, 1);
+					count += ReadSome(tempBuf, 0, 1);
 				while (count != 1);
 
 				m_TimerAbortTimer.Change(-1, -1);
@@ -110,7 +109,7 @@ namespace Privitix.Protocols.Obex
 				int count=0;
 				m_TimerAbortTimer.Change(TimeoutValue, -1);
 				do
-					count += source.Read(buf, count, 2 - count);
+					count += ReadSome(buf, count, 2 - count);
 				while (count != 2);
 
 				m_TimerAbortTimer.Change(-1, -1);
@@ -138,7 +137,7 @@ namespace Privitix.Protocols.Obex
 				m_TimerAbortTimer.Change(TimeoutValue, -1);
 				int currentcount=0;
 
-				while ((currentcount = currentcount + source.Read(tempBuffer, currentcount, count - currentcount)) != count) ;
+				while ((currentcount = currentcount + ReadSome(tempBuffer, currentcount, count - currentcount)) != count) ;
 
 				m_TimerAbortTimer.Change(-1, -1);
 				return tempBuffer;
@@ -149,6 +148,18 @@ namespace Privitix.Protocols.Obex
 				if (TimedOut) throw new ObexTimeoutException( ErrorCode.Timeout, "Got tired of waiting.");
 				throw;
 			}
+		}
+
+		/// <summary>
+		/// The end of the stream (the peer closed it) ends the read instead of reading nothing for
+		/// ever.
+		/// </summary>
+		private int ReadSome(byte[] buffer, int offset, int count)
+		{
+			int read = source.Read(buffer, offset, count);
+			if (read == 0)
+				throw new EndOfStreamException();
+			return read;
 		}
 
 		/// <summary>

@@ -52,7 +52,7 @@ namespace Privitix.Protocols.Obex.OBEXService
 		public virtual string ShortPath
 		{
 			get { 
-				return this.Path.Substring(0, this.Path.LastIndexOf("\\"));
+				return this.Path.Substring(0, this.Path.LastIndexOf(System.IO.Path.DirectorySeparatorChar));
 			}
 		}
 
@@ -62,7 +62,7 @@ namespace Privitix.Protocols.Obex.OBEXService
 		public virtual string Path
 		{
 			get { 
-				if (m_Path.EndsWith("\\"))
+				if (m_Path.EndsWith(System.IO.Path.DirectorySeparatorChar.ToString()))
 				{
 					return m_Path.Substring(0, m_Path.Length - 1);
 				}

@@ -33,6 +33,8 @@ namespace Privitix.Protocols.Obex.OBEXService
         ushort m_buffer = 0;
         ObexFile m_obexFile;
         ObexStream m_obexStream;
+        // Set when the PUT handler has finished with the file, so the final reply follows it.
+        ManualResetEvent m_putHandled = new ManualResetEvent(true);
         ObexServiceType m_obexServiceType;
         object syncObject = new object();
         int m_iData = 0;
@@ -145,6 +147,11 @@ namespace Privitix.Protocols.Obex.OBEXService
                 catch (ObjectDisposedException)
                 {
                     m_handleAsynchronousError(ErrorCode.StreamError,"Object Disposed:" + m_obexSession.RemoteDevice.Name + " broke the obex stream");
+                    return;
+                }
+                catch (EndOfStreamException)
+                {
+                    // The client closed the connection, which ends the session.
                     return;
                 }
                 catch (Exception exc)
@@ -302,8 +309,8 @@ namespace Privitix.Protocols.Obex.OBEXService
                         { 
                             byte[] target = m_currentRxMsg.GetHeader(Header.TARGET);
                             ObexMsg responseMsg = new ObexMsg(StatusCode.OkFinal);
-                            responseMsg.AddHeader(Header.NCONNID, new byte[1] {0x10});
-                            responseMsg.AddHeader(Header.VERSION, new byte[1] {0x00});
+                            responseMsg.AddHeader(Header.NCONNID, new byte[1] {0x00});
+                            responseMsg.AddHeader(Header.VERSION, new byte[1] {0x10});
                             responseMsg.AddHeader(Header.MAXBUF, BitConverter.GetBytes(m_WriteBigEndianUInt16(ObexService.MaxBufferSize)));
                             
                             if (m_obexServiceType == ObexServiceType.ObexFTP)
@@ -318,8 +325,8 @@ namespace Privitix.Protocols.Obex.OBEXService
                     case Response.DENIED:
                         {
                             ObexMsg responseMsg = new ObexMsg(StatusCode.Forbidden);
-                            responseMsg.AddHeader(Header.NCONNID, new byte[1] { 0x10 });
-                            responseMsg.AddHeader(Header.VERSION, new byte[1] {0x00});
+                            responseMsg.AddHeader(Header.NCONNID, new byte[1] { 0x00 });
+                            responseMsg.AddHeader(Header.VERSION, new byte[1] {0x10});
                             m_TxQueue.Add(responseMsg);
                             
                             break;
@@ -382,14 +389,14 @@ namespace Privitix.Protocols.Obex.OBEXService
                     case 0x00://Backup and Create
                         {
                             System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
-                            string folderName = encode.GetString(name, 0, name.Length - 1);
+                            string folderName = encode.GetString(name, 0, name.Length - 2);
                             if (!m_isSingleName(folderName))
                             {
                                 m_TxQueue.Add(new ObexMsg(StatusCode.BadRequest));
                                 break;
                             }
                             ObexFolder folder = new ObexFolder(folderName,
-                                m_obexSession.CurrentFolder.Path + @"\" + folderName);
+                                m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + folderName);
                             folder.ParrentFolder = m_obexSession.CurrentFolder;
                             
                             switch (OnFolderCreateRequest(m_obexSession, folder))
@@ -443,14 +450,14 @@ namespace Privitix.Protocols.Obex.OBEXService
                             if (name.Length > 0)
                             {
                                 System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
-                                string folderName = encode.GetString(name, 0, name.Length - 1);
+                                string folderName = encode.GetString(name, 0, name.Length - 2);
                                 if (!m_isSingleName(folderName))
                                 {
                                     m_TxQueue.Add(new ObexMsg(StatusCode.BadRequest));
                                     break;
                                 }
                                 folder = new ObexFolder(folderName,
-                                    m_obexSession.CurrentFolder.Path + @"\" + folderName);
+                                    m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + folderName);
                                 folder.ParrentFolder = m_obexSession.CurrentFolder;
                             }
                             else
@@ -668,7 +675,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                 //extract filename
                 System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
                 
-                string filename = encode.GetString(m_currentRxMsg.GetHeader(Header.NAME), 0, m_currentRxMsg.GetHeader(Header.NAME).Length - 1);
+                string filename = encode.GetString(m_currentRxMsg.GetHeader(Header.NAME), 0, m_currentRxMsg.GetHeader(Header.NAME).Length - 2);
                 if (!m_isSingleName(filename))
                 {
                     m_TxQueue.Add(new ObexMsg(StatusCode.BadRequest));
@@ -676,7 +683,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                     return;
                 }
                 m_obexFile = new ObexFile(filename,
-                    m_obexSession.CurrentFolder.Path + @"\" + filename);
+                    m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + filename);
                 m_obexStream = new ObexStream();
                 
                 ThreadPool.QueueUserWorkItem(new WaitCallback(m_IOThreadWrapper), ThreadStateObject.GET);                
@@ -754,7 +761,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                 //extract filename
                 byte[] data = m_currentRxMsg.GetHeader(Header.NAME);
                 System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
-                filename = encode.GetString(data, 0, data.Length - 1);
+                filename = encode.GetString(data, 0, data.Length - 2);
             }
 
             if (!m_isSingleName(filename))
@@ -769,7 +776,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                     {
                         ObexFolderItem folderItem = new ObexFolderItem(
                             filename,
-                            m_obexSession.CurrentFolder.Path + @"\" + filename);
+                            m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + filename);
 
                         switch (OnDeleteRequest(m_obexSession, folderItem))
                         {
@@ -812,10 +819,11 @@ namespace Privitix.Protocols.Obex.OBEXService
                         m_obexStream = new ObexStream();
                         m_obexStream.IsDone = false;
                         m_obexFile = new ObexFile(filename,
-                        m_obexSession.CurrentFolder.Path + @"\" + filename);
+                        m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + filename);
                         m_obexFile.Size = length;
                         if(debug)
                             Console.WriteLine("Starting thread");
+                        m_putHandled.Reset();
                         ThreadPool.QueueUserWorkItem(new WaitCallback(m_IOThreadWrapper), ThreadStateObject.PUT);                      
                     }
                     
@@ -830,6 +838,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                     if (m_currentRxMsg.StatusCode == StatusCode.Delete)
                     {
                         m_obexStream.CloseStream();
+                        m_putHandled.WaitOne(30000, false);
                         m_packageCount = 0;
                         
                         ObexMsg responseMsg = new ObexMsg(StatusCode.OkFinal);
@@ -925,7 +934,16 @@ namespace Privitix.Protocols.Obex.OBEXService
             {
                 if (state.Equals(ThreadStateObject.PUT))
                 {
-                    switch (OnPutRequest(m_obexSession, m_obexFile, m_obexStream))
+                    Response response;
+                    try
+                    {
+                        response = OnPutRequest(m_obexSession, m_obexFile, m_obexStream);
+                    }
+                    finally
+                    {
+                        m_putHandled.Set();
+                    }
+                    switch (response)
                     {
                         case Response.SUCCESS:
                         {

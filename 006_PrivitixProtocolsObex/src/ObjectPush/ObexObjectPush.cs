@@ -30,7 +30,7 @@ namespace Privitix.Protocols.Obex.ObjectPush
 		/// <param name="streamObex"></param>
 		public void PushFileAsync(Stream input, string remoteName, Stream streamObex)
 		{
-			m_filebrowser.pushCommand(StatusCode.Put, new object[] {streamObex, input, remoteName}, false);
+			m_filebrowser.pushCommand(StatusCode.Push, new object[] {streamObex, input, remoteName}, false);
 		}
 
 		/// <summary>
@@ -41,7 +41,7 @@ namespace Privitix.Protocols.Obex.ObjectPush
 		/// <param name="streamObex"></param>
 		public void PushFile(Stream input, string remoteName, Stream streamObex)
 		{
-			m_filebrowser.pushCommand(StatusCode.Put, new object[] {streamObex, input, remoteName}, true);
+			m_filebrowser.pushCommand(StatusCode.Push, new object[] {streamObex, input, remoteName}, true);
 		}
 
 		/// <summary>
