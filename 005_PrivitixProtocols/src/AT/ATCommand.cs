@@ -68,7 +68,7 @@ namespace Privitix.Protocols.AT
 			string end = text.TrimEnd( ' ' );
 			foreach( string trigger in TriggerWords )
 			{
-				if( text.EndsWith( trigger, StringComparison.Ordinal ) || end.EndsWith( trigger, StringComparison.Ordinal ) )
+				if( end.EndsWith( trigger, StringComparison.Ordinal ) )
 					return true;
 			}
 			return false;
