@@ -1,13 +1,10 @@
 // Stand-in for Privitix.BlueTools, the Bluetooth stack library that 006's OBEX server advertises
 // its services with: advertising a LocalService listens on 127.0.0.1, at the port that the
-// devices file of the Bluetooth stand-in gives the service's type ("<address> <port> <kind>
-// <name>" lines, the kind OBEXFileTransfer or OBEXObjectPush; the file named by
-// BLUETOOTH_DEVICES_FILE, else bluetooth-devices.txt beside the program), else at a free port
-// (LocalService.Port). Each client that connects raises ClientConnected with a Session whose
+// devices file of the Bluetooth stand-in (stubs/Bluetooth, DevicesFile.cs) gives the service's
+// type as its kind (OBEXFileTransfer or OBEXObjectPush), else at a free port (LocalService.Port). Each client that connects raises ClientConnected with a Session whose
 // Stream is the connection and whose RemoteDevice names the peer by its address and port.
 using System;
 using System.Collections;
-using System.Collections.Generic;
 using System.IO;
 using System.Net;
 using System.Net.Sockets;
@@ -212,16 +209,10 @@ namespace Privitix.BlueTools
 
         private static int DevicesFilePort(string kind)
         {
-            string path = Environment.GetEnvironmentVariable("BLUETOOTH_DEVICES_FILE");
-            if (string.IsNullOrEmpty(path))
-                path = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "bluetooth-devices.txt");
-            if (!File.Exists(path))
-                return 0;
-            foreach (string line in File.ReadAllLines(path))
+            foreach (InTheHand.Net.DeviceEntry entry in InTheHand.Net.DevicesFile.Read())
             {
-                string[] parts = line.Split(new char[] { ' ', '\t' }, StringSplitOptions.RemoveEmptyEntries);
-                if (parts.Length >= 3 && parts[2] == kind)
-                    return int.Parse(parts[1]);
+                if (entry.Kind == kind)
+                    return entry.Port;
             }
             return 0;
         }

@@ -3,20 +3,22 @@
 // One device a line: "<address> <port> <kind> <name>", the address as 12 hex digits (colons
 // allowed), the port a TCP port on 127.0.0.1, the kind the protocol the instrument stand-in
 // (stubs/Instrument) speaks there, the name the rest of the line. Lines starting with # are skipped.
+// The BlueTools stand-in (stubs/BlueTools) reads the ports of its own services from it too.
 using System;
 using System.Collections.Generic;
 using System.IO;
 
 namespace InTheHand.Net
 {
-    internal sealed class DeviceEntry
+    public sealed class DeviceEntry
     {
         public BluetoothAddress Address;
         public int Port;
+        public string Kind;
         public string Name;
     }
 
-    internal static class DevicesFile
+    public static class DevicesFile
     {
         public static string Path
         {
@@ -44,6 +46,7 @@ namespace InTheHand.Net
                 DeviceEntry entry = new DeviceEntry();
                 entry.Address = BluetoothAddress.Parse(parts[0]);
                 entry.Port = int.Parse(parts[1]);
+                entry.Kind = parts[2];
                 entry.Name = parts.Length > 3 ? parts[3] : parts[0];
                 devices.Add(entry);
             }

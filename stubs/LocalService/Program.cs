@@ -29,7 +29,6 @@ using System.Text;
 using System.Threading;
 using System.Xml;
 using Brimeto.LandSurveyMobile.Common;
-using Microsoft.Win32;
 
 namespace LocalService
 {
@@ -86,7 +85,7 @@ namespace LocalService
             if (File.Exists(positionFile))
                 s_positions = Array.FindAll(File.ReadAllLines(positionFile), delegate (string l) { return l.Trim().Length > 0 && !l.TrimStart().StartsWith("#"); });
             int port = 13003;
-            string address = Registry.GetValue(@"HKEY_LOCAL_MACHINE\Software\Brimeto Mobile\Servers", "LocalService", null) as string;
+            string address = SurveyLocalServiceQuery.GetServerUrl("LocalService");
             if (!string.IsNullOrEmpty(address) && address.Contains(":"))
                 port = int.Parse(address.Substring(address.LastIndexOf(':') + 1));
             TcpListener listener = new TcpListener(IPAddress.Loopback, port);
@@ -370,7 +369,7 @@ namespace LocalService
         /// <summary>Logs in at the web login server the registry names, as the device's service does.</summary>
         private static string LoginAnswer(XmlElement request, Dictionary<string, string> reply)
         {
-            string server = Registry.GetValue(@"HKEY_LOCAL_MACHINE\Software\Brimeto Mobile\Servers", "Login", "") as string;
+            string server = SurveyLocalServiceQuery.GetServerUrl("Login") ?? "";
             reply["Username"] = request.GetAttribute("Username");
             reply["Sitename"] = request.GetAttribute("Sitename");
             reply["ServerToUse"] = server;
