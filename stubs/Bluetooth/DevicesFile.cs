@@ -3,7 +3,8 @@
 // One device a line: "<address> <port> <kind> <name>", the address as 12 hex digits (colons
 // allowed), the port a TCP port on 127.0.0.1, the kind the protocol the instrument stand-in
 // (stubs/Instrument) speaks there, the name the rest of the line. Lines starting with # are skipped.
-// The BlueTools stand-in (stubs/BlueTools) reads the ports of its own services from it too.
+// The instrument stand-in (stubs/Instrument) and the BlueTools stand-in (stubs/BlueTools) read
+// their ports from it through this reader too.
 using System;
 using System.Collections.Generic;
 using System.IO;
@@ -35,9 +36,14 @@ namespace InTheHand.Net
 
         public static List<DeviceEntry> Read()
         {
+            return Read(Path);
+        }
+
+        public static List<DeviceEntry> Read(string path)
+        {
             List<DeviceEntry> devices = new List<DeviceEntry>();
-            if (!File.Exists(Path)) { return devices; }
-            foreach (string raw in File.ReadAllLines(Path))
+            if (!File.Exists(path)) { return devices; }
+            foreach (string raw in File.ReadAllLines(path))
             {
                 string line = raw.Trim();
                 if (line.Length == 0 || line.StartsWith("#")) { continue; }

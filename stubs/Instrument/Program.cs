@@ -74,14 +74,10 @@ namespace Instrument
         /// <summary>Listens on the ports of the devices file, each on a background thread.</summary>
         public static void Start(string devicesFile)
         {
-            foreach (string raw in File.ReadAllLines(devicesFile))
+            foreach (InTheHand.Net.DeviceEntry device in InTheHand.Net.DevicesFile.Read(devicesFile))
             {
-                string line = raw.Trim();
-                if (line.Length == 0 || line.StartsWith("#"))
-                    continue;
-                string[] parts = line.Split(new char[] { ' ', '\t' }, 4, StringSplitOptions.RemoveEmptyEntries);
-                int port = int.Parse(parts[1]);
-                string kind = parts[2];
+                int port = device.Port;
+                string kind = device.Kind;
                 TcpListener listener = new TcpListener(IPAddress.Loopback, port);
                 listener.Start();
                 Log(kind + " on 127.0.0.1:" + port);
