@@ -120,7 +120,7 @@ namespace SiteFID_Monitor
                 string newMapsFolderPath = newSitesFolderParentPath + Path.DirectorySeparatorChar + "Maps";
                 string newBackDateFilesFolderPath = IntegratedScan.MasterFileDirectory.ToString();
                 string newExportFolderPath = SiteMasterData.BrimetoDataUserDirectory + Path.DirectorySeparatorChar + "SEMonitor" + Path.DirectorySeparatorChar + "Export";
-                string userDataFolder = Norlanor.NorlanorCore.Instance.EnvironmentManager.AppPath;
+                string userDataFolder = SiteMasterData.ProgramDataDirectory;
 
                 // Sites
                 WaitMessageRK = "Processing sites";
@@ -547,9 +547,8 @@ namespace SiteFID_Monitor
                             else if (stringArrayToConvert.Length >= 21)
                             {
                                 // Old columns are reordered into the new layout. Five "N/A" fields
-                                // fill columns the old file lacks, and old fields 1 and 3 go last.
-                                // Lines are joined with no separator, because the line end is
-                                // never written after each row.
+                                // fill columns the old file lacks, and old fields 1 and 3 go last;
+                                // the last field ends the row's line.
                                 AppendToOutputFile(streamWriter, stringArrayToConvert[4] + ",");
                                 AppendToOutputFile(streamWriter, stringArrayToConvert[0] + ",");
                                 AppendToOutputFile(streamWriter, stringArrayToConvert[2] + ",");
@@ -575,7 +574,7 @@ namespace SiteFID_Monitor
                                 AppendToOutputFile(streamWriter, "N/A,");
                                 AppendToOutputFile(streamWriter, "N/A,");
                                 AppendToOutputFile(streamWriter, stringArrayToConvert[1] + ",");
-                                AppendToOutputFile(streamWriter, stringArrayToConvert[3]);
+                                WriteToOutputFile(streamWriter, stringArrayToConvert[3]);
                             }
                         }
                     }

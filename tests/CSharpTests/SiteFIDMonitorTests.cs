@@ -297,5 +297,24 @@ namespace CSharpTests
             string sum = Convert.ToBase64String(System.Security.Cryptography.MD5.Create().ComputeHash(file, 0, end));
             Assert.Equal(sum, text.Substring(end));
         }
+        [Fact]
+        public void LegacyUpgradeWritesEachOldBackgroundRowOnItsOwnLineUnderTheNewLabel()
+        {
+            string folder = Path.Combine(Path.GetTempPath(), "Background" + Guid.NewGuid().ToString("N"));
+            Directory.CreateDirectory(folder);
+            string file = Path.Combine(folder, "BACKGROUND_1.csv");
+            string[] row1 = new string[21], row2 = new string[21];
+            for (int i = 0; i < 21; i++) { row1[i] = "a" + i; row2[i] = "b" + i; }
+            File.WriteAllLines(file, new string[] { ",OPERATOR NAME,INSTRUMENT ID,X", string.Join(",", row1), string.Join(",", row2) });
+
+            PopUp_WaitScreenLegacyUpgrade upgrade = new PopUp_WaitScreenLegacyUpgrade(Norlanor.NorlanorCore.Instance.EnvironmentManager.BlueprintPath + "legacyupgrade.fbp");
+            typeof(PopUp_WaitScreenLegacyUpgrade).GetMethod("ExtractAndUpgradeBackgroundFiles", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .Invoke(upgrade, new object[] { folder });
+
+            string[] lines = File.ReadAllLines(file);
+            Assert.Equal(new string[] { BackgroundSummary.CSV_Label,
+                "a4,a0,a2,a12,a5,a6,a7,a8,a9,a10,a11,a13,a14,a15,a16,a17,a18,a19,a20,N/A,N/A,N/A,N/A,N/A,a1,a3",
+                "b4,b0,b2,b12,b5,b6,b7,b8,b9,b10,b11,b13,b14,b15,b16,b17,b18,b19,b20,N/A,N/A,N/A,N/A,N/A,b1,b3" }, lines);
+        }
     }
 }
