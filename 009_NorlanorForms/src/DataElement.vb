@@ -534,7 +534,7 @@ Public Class DataElement
             _propertyType = Util.PropertyUtil.GetPropertyType(dataSource, _propertyName)
             ' For example, a property of type Integer? gives an underlying type of Integer and
             ' sets TypeIsNullableGeneric to True.
-            If _propertyType.IsValueType AndAlso _
+            If _propertyType IsNot Nothing AndAlso _propertyType.IsValueType AndAlso _
                     _propertyType.IsGenericType AndAlso _
                     _propertyType.GetGenericTypeDefinition Is System.Type.GetType("System.Nullable`1") Then
                 _underlyingPropertyType = System.Nullable.GetUnderlyingType(_propertyType)

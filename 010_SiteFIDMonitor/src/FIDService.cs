@@ -629,7 +629,7 @@ namespace SiteFID_Monitor
 
             while (m_trackPositionBreadcrumbs)
             {
-                if (m_CurrentScan != null && PositionService.IsPositionValid)
+                if (m_CurrentScan != null && m_CurrentScan.IsRunning && PositionService.IsPositionValid)
                 {
                     lat = PositionService.Lat;
                     lon = PositionService.Lon;

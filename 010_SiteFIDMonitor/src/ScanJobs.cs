@@ -6,8 +6,8 @@ namespace SiteFID_Monitor
 {
     /// <summary>
     /// Starts ("Start") or stops ("Stop") the integrated scan of FIDService.CurrentScan, which
-    /// nothing else starts; a start also starts the breadcrumb tracking of its path, which
-    /// StopPositionTrackingJob ends.
+    /// nothing else starts; a start also starts the breadcrumb tracking of its path unless it
+    /// runs already (a scan that stopped itself keeps it), which StopPositionTrackingJob ends.
     /// </summary>
     public class IntegratedScanJob : HeadlessJob
     {
@@ -20,7 +20,10 @@ namespace SiteFID_Monitor
             {
                 FIDService.IntegratedScanInitiated = true;
                 service.StartIntegratedScan();
-                service.TrackPositionBreadcrumbs = true;
+                if (!service.TrackPositionBreadcrumbs)
+                {
+                    service.TrackPositionBreadcrumbs = true;
+                }
             }
             else if (FIDService.CurrentScan.IsRunning)
             {

@@ -51,10 +51,18 @@ namespace SiteFID_Monitor
             }
         }
 
+        /// <summary>A picked grid brings its team.</summary>
         public SiteGrid SiteGrid
         {
             get { return m_SiteGrid; }
-            set { m_SiteGrid = value; }
+            set
+            {
+                m_SiteGrid = value;
+                if (value != null)
+                {
+                    m_SiteTeam = value.SiteTeam;
+                }
+            }
         }
 
         public SiteTeam SiteTeam

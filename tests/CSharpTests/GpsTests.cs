@@ -29,7 +29,7 @@ namespace CSharpTests
             Assert.Equal(CultureManager.GetString("GPS_STATUS.NO_ENGINE"), position.Status);
             position.ConfigurePlugIn();
             FIDService service = new FIDService();
-            FIDService.CurrentScan = new IntegratedScan { SiteEventHeader = new SiteEventHeader() };
+            FIDService.CurrentScan = new IntegratedScan { SiteEventHeader = new SiteEventHeader(), IsRunning = true };
             service.PositionTrackingInterval = 200;
 
             service.TrackPositionBreadcrumbs = true;

@@ -298,6 +298,31 @@ namespace CSharpTests
             Assert.Equal(sum, text.Substring(end));
         }
         [Fact]
+        public void TheNextScanOpensOnTheLastUsedSiteEventAndGridWithTheGridsTeam()
+        {
+            Site site = NewSite(Guid.NewGuid().ToString("N"), "West Cell", "A", "B");
+            site.SiteGrids[1].SiteTeam = new SiteTeam { ID = "3", Name = "Team 2" };
+            SiteEventService.SiteList.Add(site);
+            try
+            {
+                SiteEventHeader used = NewHeader(site, "1-10D");
+                used.SiteGrid = site.SiteGrids[1];
+                new SaveLastUsedScanSettingsJob { SiteEventHeader = used }.Start();
+
+                NewSiteEventHeaderJob next = new NewSiteEventHeaderJob();
+                next.Start();
+                Assert.Same(site, next.SiteEventHeader.Site);
+                Assert.Equal("1-10D", next.SiteEventHeader.Event);
+                Assert.Same(site.SiteGrids[1], next.SiteEventHeader.SiteGrid);
+                Assert.Equal("Team 2", next.SiteEventHeader.SiteTeam.Name);
+            }
+            finally
+            {
+                SiteEventService.SiteList.Remove(site);
+            }
+        }
+
+        [Fact]
         public void LegacyUpgradeWritesEachOldBackgroundRowOnItsOwnLineUnderTheNewLabel()
         {
             string folder = Path.Combine(Path.GetTempPath(), "Background" + Guid.NewGuid().ToString("N"));
