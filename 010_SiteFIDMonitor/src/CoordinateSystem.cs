@@ -661,13 +661,19 @@ namespace SiteFID_Monitor
             set { }
         }
 
+        /// <summary>The coordinate system database, shipped in the program's GeoData folder.</summary>
+        private static string DatabaseFile
+        {
+            get { return Norlanor.NorlanorCore.Instance.EnvironmentManager.AppPath + "GeoData" + Path.DirectorySeparatorChar + "PFTools.csw"; }
+        }
+
         /// <summary>
         /// Fills SystemList from the work-area database. If the file is absent, the method returns
         /// and the list is left unchanged. Writes m_SystemList directly, so IsDirty is not set.
         /// </summary>
         public void PopulateList()
         {
-            if (!File.Exists("\\Program Files\\Common Files\\Brimeto\\GeoData\\PFTools.csw"))
+            if (!File.Exists(DatabaseFile))
             {
                 return;
             }
@@ -714,7 +720,7 @@ namespace SiteFID_Monitor
                 }
 
                 CSDLib.WorkAreaDatabase workAreaDB = (CSDLib.WorkAreaDatabase)unknown;
-                CSDLib.Database ws = ((CSDLib.IDatabaseReader)workAreaDB).Read("\\Program Files\\Common Files\\Brimeto\\GeoData\\PFTools.csw");
+                CSDLib.Database ws = ((CSDLib.IDatabaseReader)workAreaDB).Read(DatabaseFile);
                 CSDLib.IRecordCollection Zonegrouprecords = ((CSDLib.IDatabase)ws).ZoneGroups;
                 // Cleared only after Read succeeds, so a failure before this point keeps the old
                 // list.

@@ -62,6 +62,11 @@ namespace SiteFID_Monitor
             set { m_SSFFileLocation = value; }
         }
 
+        public GNSSContact Clone()
+        {
+            return (GNSSContact)MemberwiseClone();
+        }
+
         /// <summary>The SSF file's full path, in the SSF folder of the program's user files.</summary>
         [XmlIgnore]
         public string SSFFileLocationPath

@@ -4,10 +4,10 @@ using Norlanor.Workflow.Jobs;
 namespace SiteFID_Monitor
 {
     /// <summary>
-    /// Takes the sensor settings edited on the settings copy (PrepSettingsJob.TempUserSettings)
-    /// into the program's settings and saves them to UserSettings.xml. Only these are taken, as the
-    /// copy lacks what Clone leaves out (the licence key, the global site configuration). A changed
-    /// sensor is connected afresh.
+    /// Takes the sensor and GNSS settings edited on the settings copy
+    /// (PrepSettingsJob.TempUserSettings) into the program's settings and saves them to
+    /// UserSettings.xml. Only these are taken, as the copy lacks what Clone leaves out (the licence
+    /// key, the global site configuration). A changed sensor is connected afresh.
     /// </summary>
     public class SaveUserSettingsJob : HeadlessJob
     {
@@ -34,6 +34,7 @@ namespace SiteFID_Monitor
             settings.LastUsedTVASensorBTName = edited.LastUsedTVASensorBTName;
             settings.LastUsedTVA2020SensorBTName = edited.LastUsedTVA2020SensorBTName;
             settings.LastUsedIRwinSensorBTName = edited.LastUsedIRwinSensorBTName;
+            settings.DefaultGNSSContact = edited.DefaultGNSSContact.Clone();
             UserSettingsService.Save();
 
             if (sensorChanged)

@@ -1164,6 +1164,7 @@ namespace SiteFID_Monitor
 
 
             settings.SensorBTNameFilter = this.SensorBTNameFilter;
+            settings.DefaultGNSSContact = this.DefaultGNSSContact.Clone();
 
             settings.PlayAudio = this.PlayAudio;
             settings.PlayAudioExceedance = this.PlayAudioExceedance;

@@ -72,26 +72,26 @@ namespace CSharpTests
         }
 
         [Fact]
-        public void ZoneChosenFromTheDatabaseIsWrittenToItsDatFileAndReadBack()
+        public void ZonePickedFromTheShippedDatabaseBecomesTheSitesOnlyCoordinateFile()
         {
-            string database = Path.Combine(Path.GetTempPath(), "sitefid-test-zones.csw");
-            File.WriteAllLines(database, new string[] { "UTM;UTM17N;UTM zone 17 North;WGS 1984", "UTM;UTM18N;UTM zone 18 North;WGS 1984" });
-            CSDLib.IRecordCollection zones = ((CSDLib.IDatabase)new CSDLib.WorkAreaDatabase().Read(database)).ZoneGroups;
-            CSDLib.IZoneRecord zone18 = (CSDLib.IZoneRecord)((CSDLib.IZoneGroupRecord)zones.Item(1)).Zones.Item(2);
-            CoordinateSystem chosen = new CoordinateSystem();
-            chosen.SelectedZoneRecord = new ZoneRecord(zone18);
+            Site site = new Site { ID = "8", Name = "Zone test " + Guid.NewGuid().ToString("N") };
+            File.WriteAllText(site.MapDirectory + "LATLON.dat", "");
+            CoordinateSystemJob list = new CoordinateSystemJob { Action = "List" };
+            list.Start();
+            CoordinateSystem coords = list.CoordinateSystem;
+            coords.SelectedSystemRecord = coords.SystemList.Find(s => s.Name == "UTM");
+            coords.SelectedZoneRecord = coords.ZoneList[1];
+            new CoordinateSystemJob { Action = "Write", Site = site }.Start();
 
-            string settings = chosen.CreateCoordinateDatFile();
-            CoordinateSystem loaded = new CoordinateSystem();
-            loaded.CoordinateDatFile = chosen.CoordinateDatFile;
+            Assert.Equal(new string[] { site.MapDirectory + "UTM18N.dat" }, Directory.GetFiles(site.MapDirectory, "*.dat"));
+            CoordinateSystem loaded = new CoordinateSystem { CoordinateDatFile = new PFT.Site.ExternalFileReference(site.MapDirectory + "UTM18N.dat", "COORDINATE SYSTEM") };
             loaded.ExtractCoordinateSystemRecords();
-
-            Assert.EndsWith("UTM18N.dat", chosen.CoordinateDatFile.FileName);
             Assert.Equal("UTM zone 18 North", loaded.SelectedZoneRecord.Name);
-            Assert.Equal("WGS 1984", loaded.SelectedZoneRecord.DatumName);
             new FastMapService();
-            FastMapService.UpdateCurrentCoordinateSystem(settings);
-            Assert.True(FastMapService.HasCoordinateSystem);
+            FastMapService.CurrentSite = site;
+            double easting = 0, northing = 0;
+            FastMapService.TransformFromWGS84(45.0, -75.0, ref easting, ref northing);
+            Assert.Equal(500000, easting, 1);
         }
     }
 }
