@@ -1260,8 +1260,10 @@ Public Class MapView
             File.Delete(pocUtils.extChange(sOver, "BBK"))
         End If
 
-        If File.Exists(pocUtils.extChange(sOver, "JOB")) Then
-            File.Delete(pocUtils.extChange(sOver, "JOB"))
+        ' The overlay's own job file keeps the case its caller gave the extension.
+        Dim sJob As String = If(sOver.EndsWith(".JOB", StringComparison.OrdinalIgnoreCase), sOver, pocUtils.extChange(sOver, "JOB"))
+        If File.Exists(sJob) Then
+            File.Delete(sJob)
         End If
         If File.Exists(pocUtils.extChange(sOver, "FET")) Then
             File.Delete(pocUtils.extChange(sOver, "FET"))

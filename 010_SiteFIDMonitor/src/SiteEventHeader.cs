@@ -83,6 +83,24 @@ namespace SiteFID_Monitor
             set { m_PeriodObject = value; }
         }
 
+        /// <summary>
+        /// The period's number in its year (the month, or the quarter 1-4) and its year, for
+        /// picking another period: a change rebuilds the period with its type.
+        /// </summary>
+        [XmlIgnore]
+        public long PeriodNumber
+        {
+            get { return m_PeriodObject.PeriodValue; }
+            set { m_PeriodObject = new PeriodObject(m_PeriodObject.PeriodTypeString, value, m_PeriodObject.PeriodDate.Year); }
+        }
+
+        [XmlIgnore]
+        public int PeriodYear
+        {
+            get { return m_PeriodObject.PeriodDate.Year; }
+            set { m_PeriodObject = new PeriodObject(m_PeriodObject.PeriodTypeString, m_PeriodObject.PeriodValue, value); }
+        }
+
         public string SelectedMasterDataFileToExport { get; set; }
         public string SelectedMasterDataFileExportFormat { get; set; }
         public string BackgroundFileName { get; set; }

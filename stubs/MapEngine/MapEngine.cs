@@ -432,6 +432,10 @@ namespace MapEngineStandIn
         public void AddMapPoint(int over, int ptnum, double east, double north, double level, string code, int style, double size)
         {
             Overlay o = _overlays[over];
+            // A job overlay lives in its file: once the file is deleted (MapView's
+            // tpsClearOverlay), the overlay starts again empty.
+            if (Path.GetExtension(o.Path).Equals(".JOB", StringComparison.OrdinalIgnoreCase) && !File.Exists(o.Path))
+                o.Features.Clear();
             Feature feature = Put(o, ptnum, east, north, level, code, style);
             SaveJob(o);
             _reply = feature.Id.ToString(Inv);

@@ -323,6 +323,55 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void LayersShownOrHiddenOnTheCopyOfTheScansSiteSaveTheCopyOnlyWhenOneChanged()
+        {
+            Site site = NewSite(Guid.NewGuid().ToString("N"), "Layer test", "A");
+            site.SiteMaps.Add(new SiteMap { FileName = "base.csv", IsActive = true });
+            SiteEventService.SiteList.Add(site);
+            try
+            {
+                Site copy = (Site)site.Clone();
+                new MapView_Preview_UpdateSiteMapLayersJob { Site = copy, OriginalSite = site }.Start();
+                Assert.Contains(site, SiteEventService.SiteList);
+
+                copy.SiteMaps[0].IsActive = false;
+                new MapView_Preview_UpdateSiteMapLayersJob { Site = copy, OriginalSite = site }.Start();
+                Assert.Contains(copy, SiteEventService.SiteList);
+                Assert.DoesNotContain(site, SiteEventService.SiteList);
+            }
+            finally
+            {
+                SiteEventService.SiteList.RemoveAll(s => s.ID == site.ID);
+            }
+        }
+
+        [Fact]
+        public void AMasterOfAnEarlierPeriodIsListedAndExportsAloneWithItsChecksum()
+        {
+            Site site = NewSite("8", "Old Cell " + Guid.NewGuid().ToString("N"), "A");
+            SiteEventHeader header = NewHeader(site, "Init");
+            header.PeriodObject = new PeriodObject();
+            header.PeriodYear = 2025;
+            header.PeriodNumber = 2;
+            IntegratedScan scan = new IntegratedScan { SiteEventHeader = header };
+            scan.AddIntegratedMeasurement(new Measurement { PPM = 31.5, ExceedancePPM = 25 });
+            scan.ToXML();
+
+            string master = header.MasterFileName + ".exml";
+            Assert.EndsWith("_2025_Quarterly_2_Init.exml", master);
+            Assert.Contains(master, SiteEventService.AvailableMasterDataFileNamesFromMapFolder.ConvertAll(c => c.Text));
+
+            ExportView view = new ExportView(Norlanor.NorlanorCore.Instance.EnvironmentManager.BlueprintPath + "export.fbp");
+            view.SiteEventHeader = NewHeader(site, "Init");
+            view.SiteEventHeader.SelectedMasterDataFileExportFormat = "CSV";
+            view.OutputFileName = master.Replace(".exml", ".CSV");
+            Assert.True(view.ExportMasterDataFilesToSingleExportFile(master));
+            string text = File.ReadAllText(IntegratedScan.ExportFileDirectory + "/" + view.OutputFileName);
+            Assert.Contains("31.5", text);
+            Assert.Contains("\nChecksum,", text);
+        }
+
+        [Fact]
         public void LegacyUpgradeWritesEachOldBackgroundRowOnItsOwnLineUnderTheNewLabel()
         {
             string folder = Path.Combine(Path.GetTempPath(), "Background" + Guid.NewGuid().ToString("N"));

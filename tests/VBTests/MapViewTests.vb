@@ -52,6 +52,17 @@ Public Class MapViewTests
     End Sub
 
     <Fact>
+    Public Sub ClearingAnOverlayEmptiesItsJobFileWhateverTheCaseOfItsExtension()
+        Dim job As String = Path.Combine(m_folder, "Site_Points.Job")
+        m_map.tpsSetOverlay(0, job, False, 0, 0)
+        m_map.tpsAddMapPoint(0, 1, 10, 10, 0, "PPM-OK")
+        Assert.True(m_map.tpsClearOverlay(0))
+        Assert.False(File.Exists(job))
+        m_map.tpsAddMapPoint(0, 2, 20, 20, 0, "PPM-OK")
+        Assert.Equal("2,20.000,20.000,0.000,PPM-OK" & vbCrLf, File.ReadAllText(job))
+    End Sub
+
+    <Fact>
     Public Sub SelectionsAndLineGeometryAreReadBackFromTheEngineFiles()
         m_map.tpsSetOverlay(0, Path.Combine(m_folder, "pts.job"), False, 0, 0)
         m_map.tpsAddMapPoint(0, 1, 10, 10, 0, "PPM-OK")
