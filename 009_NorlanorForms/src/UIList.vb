@@ -1406,13 +1406,14 @@ Public Class UIList
 
 		MyBase.OnPaint(e)
 
-		'A data source index was set before the buffer existed: redraw once more
+		'A data source index was set before the buffer existed: select it now and redraw once more
 		If Me.m_tempSetSelectedDataSourceIndex >= 0 Then
 			' The setter stores every accepted index in m_tempSetSelectedDataSourceIndex, so
 			' the paint after any selection runs one more full repaint here. Resetting it to
 			' -1 first keeps the synchronous Refresh from entering this branch again.
 			Dim tempsetdsindex As Integer = Me.m_tempSetSelectedDataSourceIndex
 			Me.m_tempSetSelectedDataSourceIndex = -1 'kick out this value so we don't infinite recurse
+			Me.SelectedDataSourceIndex = tempsetdsindex
 
 			Me.Refresh()
 		End If

@@ -653,6 +653,9 @@ namespace SiteFID_Monitor
 
             m_status = "Disconnected";
             m_isConnected = false;
+            // The last reading no longer stands for a connected sensor, so the next connect does
+            // its handshake.
+            m_lastReading.TimeStamp = DateTime.MinValue;
 
 
             SiteFID_Monitor.WDA_ConnectionManager.Log("Connection status:" + m_status);
@@ -754,6 +757,8 @@ namespace SiteFID_Monitor
                 this.m_pollingThread = new Thread(new ThreadStart(this.SensorPolling));
                 this.m_pollingThread.Priority = ThreadPriority.Normal;
                 this.m_pollingThread.Name = "Sensor Polling Thread";
+                // Cleared for every kind's loop, so a stop waits for whichever loop runs.
+                this.m_evtPollingExited.Reset();
                 this.m_pollingThread.Start();
             }
 

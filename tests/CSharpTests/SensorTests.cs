@@ -70,6 +70,32 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void ASwitchedSensorIsStoppedAsItWasAndTheNewKindIsReadWithinSeconds()
+        {
+            UserSettingsService.Settings.SensorDeviceName = "TVA1000";
+            UserSettingsService.Settings.SelectedWDA = "WDA 2000 Basic";
+            UserSettingsService.Settings.SensorBTAddress = "00A0B0C0D002";
+            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
+            engine.BTAddress = "00A0B0C0D002";
+            string error = null;
+            Assert.True(engine.StartPolling(ref error), error);
+            for (int i = 0; i < 100 && !engine.LastReading.IsValid; i++)
+                Thread.Sleep(100);
+
+            UserSettings edited = (UserSettings)UserSettingsService.Settings.Clone();
+            edited.SensorDeviceName = "IRwin";
+            edited.SensorBTAddress = "00A0B0C0D004";
+            new EndSensorPollingJob { TempUserSettings = edited }.Start();
+            new SaveUserSettingsJob { TempUserSettings = edited }.Start();
+            DateTime switched = DateTime.Now;
+            for (int i = 0; i < 50 && !(engine.LastReading.IsValid && engine.LastReading.TimeStamp > switched); i++)
+                Thread.Sleep(100);
+            bool read = engine.LastReading.IsValid && engine.LastReading.TimeStamp > switched;
+            engine.StopPolling();
+            Assert.True(read, "no IRwin reading within 5 s of the switch");
+        }
+
+        [Fact]
         public void ResponseTimeCountsUntilTheReadingReachesThePrecisionTestsTarget()
         {
             UserSettingsService.Settings.SensorDeviceName = "SiteFID";
