@@ -31,7 +31,7 @@ namespace Brimeto.LandSurveyMobile.Common
 
         /// <summary>
         /// For example, with Language "English" and assembly Survey.dll, this gives
-        /// &lt;directory&gt;\English.Survey.dll. The directory is the assembly's own folder unless
+        /// English.Survey.dll in &lt;directory&gt;. The directory is the assembly's own folder unless
         /// overrideDirectory is non-empty.
         /// </summary>
         public static string AssemblyPath(Assembly assembly, string overrideDirectory)
@@ -42,7 +42,7 @@ namespace Brimeto.LandSurveyMobile.Common
             string languageName = Language + "." + assemblyName;
             if (!string.IsNullOrEmpty(overrideDirectory))
                 directory = overrideDirectory;
-            string resultAssemblyPath = string.Format(@"{0}\{1}.dll", directory, languageName);
+            string resultAssemblyPath = Path.Combine(directory, languageName + ".dll");
 
           return resultAssemblyPath;
         }

@@ -63,8 +63,10 @@ namespace Brimeto.LandSurveyMobile.Common
     public static string GetCorrectedAssemblyPath(this Assembly asm)
     {
       string path = asm.GetName().CodeBase;
+      // "file:///" is followed by the path: on Windows its drive or root, elsewhere the path
+      // after its root, which is kept.
       if (path.Contains("file:///"))
-        path = path.Replace("file:///", "");
+        path = path.Replace("file:///", System.IO.Path.DirectorySeparatorChar == '/' ? "/" : "");
       return path;
     }
   }

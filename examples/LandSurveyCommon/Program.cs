@@ -14,8 +14,9 @@
 //   translate <X_token>   tile <name> <program> [arguments]   single <name>
 //   share <name> <text>   shared <name>   get <url>   xml <xml> <element path>
 //   match <pattern> <text>   history <key> <message>   attributes <name=value ...> (as a
-//   response; a request is read back)
+//   response, then read back as a request)
 //   quit
+// Arguments: language=<name> and <server name>=<value>, set before the library reads them.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -31,8 +32,35 @@ namespace LandSurveyCommonExample
         private static ActiveInternetConnection s_connection;
         private static readonly History s_history = new History();
 
-        public static void Main()
+        /// <summary>
+        /// The example's translation manager: registered for the example's assembly, it loads the
+        /// language pack &lt;language&gt;.LandSurveyCommonExample.dll beside the example and becomes
+        /// TranslationManagerBase.ApplicationTranslationManager.
+        /// </summary>
+        private class ExampleTranslationManager : TranslationManagerBase
         {
+            internal static TranslationManagerBase Register()
+            {
+                return GetLocalisedTranslationManager(typeof(ExampleTranslationManager).Assembly, new ExampleTranslationManager());
+            }
+        }
+
+        /// <summary>
+        /// The library reads the language and the local service's address once, so the arguments
+        /// set them before its clients are made: "language=&lt;name&gt;" the language, any other
+        /// "name=value" a server, as the server command does.
+        /// </summary>
+        public static void Main(string[] args)
+        {
+            foreach (string arg in args)
+            {
+                string name = arg.Substring(0, arg.IndexOf('=')), value = arg.Substring(arg.IndexOf('=') + 1);
+                if (name == "language")
+                    Microsoft.Win32.Registry.CurrentUser.CreateSubKey(VersionRegistry.VersionSpecific_BrimetoAccessKey()).SetValue("DefaultLanguage", value);
+                else
+                    Microsoft.Win32.Registry.SetValue(@"HKEY_LOCAL_MACHINE\Software\Brimeto Mobile\Servers", name, value);
+            }
+            ExampleTranslationManager.Register();
             ShutdownClient.Shutdown += delegate (ShutdownEventArgs a) { Console.WriteLine("event: shutdown notification"); };
             AppMenuRequestClient.AppMenuRequest += delegate (AppMenuRequestArgs a) { Console.WriteLine("event: app menu requested=" + a.Requested + " by " + a.Requestor); };
             LauncherToFrontClient.LauncherToFront += delegate (LauncherToFrontArgs a) { Console.WriteLine("event: launcher to front=" + a.LaucherToFrontRequested + " by " + a.Requestor); };
@@ -206,8 +234,11 @@ namespace LandSurveyCommonExample
                     AttributeList attributes = new AttributeList();
                     for (int i = 1; i < w.Length; i++)
                         attributes.Add(w[i].Split('=')[0], w[i].Substring(w[i].IndexOf('=') + 1));
-                    byte[] requestBytes = System.Text.Encoding.UTF8.GetBytes("<Request Service=\"Example\" Password=\"x\"><Payload><text>hi</text></Payload></Request>");
-                    return System.Text.Encoding.UTF8.GetString(attributes.ToXmlBytes()) + "\nrequest read:" + new AttributeList(requestBytes, 0, requestBytes.Length);
+                    // The list writes responses and reads requests: the bytes built go back in as
+                    // a request.
+                    string built = System.Text.Encoding.UTF8.GetString(attributes.ToXmlBytes());
+                    byte[] requestBytes = System.Text.Encoding.UTF8.GetBytes(built.Replace("<Response", "<Request").Replace("</Response>", "</Request>"));
+                    return built + "\nrequest read:" + new AttributeList(requestBytes, 0, requestBytes.Length);
             }
             return "unknown command";
         }

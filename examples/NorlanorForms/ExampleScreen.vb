@@ -1,3 +1,4 @@
+Imports Norlanor.Configuration
 Imports Norlanor.Forms.Printing
 
 ''' <summary>
@@ -17,13 +18,94 @@ Public Class ExampleScreen
             "<DT x='10' y='55' w='380' h='200' ww='true' a='0' t='" & Notes & "'/></Report>"
     End Sub
 
-    Public Property CustomerName As String = "Ada Lovelace"
-    Public Property Quantity As Integer = 12
-    Public Property Price As Double = 2.5
-    Public Property Visited As DateTime = New DateTime(2026, 12, 1, 9, 30, 0)
-    Public Property Approved As Boolean = True
-    Public Property Level As Integer = 40
-    Public Property Colour As String = "G"
+    ''' <summary>
+    ''' The edited values are kept, with their types, in the Norlanor user settings
+    ''' (NorlanorSettings.xml), so a screen made again or a restart shows them.
+    ''' </summary>
+    Private Shared ReadOnly Property Settings As UserSettingsManager
+        Get
+            Return NorlanorCore.Instance.UserSettingsManager
+        End Get
+    End Property
+
+    Private Shared Sub Keep(ByVal key As String, ByVal type As SettingTypeEnum, ByVal value As Object)
+        Dim setting As Setting = Settings.GetUserSetting(key)
+        If setting Is Nothing Then
+            setting = New Setting() With {.Key = key, .SettingType = type, .Category = "Example"}
+            Settings.AddUserSetting(setting)
+        End If
+        setting.Value = value
+    End Sub
+
+    Public Property CustomerName As String
+        Get
+            Return Settings.GetString("CustomerName", "Ada Lovelace")
+        End Get
+        Set(ByVal value As String)
+            Keep("CustomerName", SettingTypeEnum.SETTINGTYPE_STRING, value)
+        End Set
+    End Property
+
+    Public Property Quantity As Integer
+        Get
+            Return Settings.GetInt32("Quantity", 12)
+        End Get
+        Set(ByVal value As Integer)
+            Keep("Quantity", SettingTypeEnum.SETTINGTYPE_INTEGER, value)
+        End Set
+    End Property
+
+    Public Property Price As Double
+        Get
+            Return Settings.GetDouble("Price", 2.5)
+        End Get
+        Set(ByVal value As Double)
+            Keep("Price", SettingTypeEnum.SETTINGTYPE_DOUBLE, value)
+        End Set
+    End Property
+
+    Public Property Visited As DateTime
+        Get
+            Return Settings.GetDateTime("Visited", New DateTime(2026, 12, 1, 9, 30, 0))
+        End Get
+        Set(ByVal value As DateTime)
+            Keep("Visited", SettingTypeEnum.SETTINGTYPE_DATETIME, value)
+        End Set
+    End Property
+
+    Public Property Approved As Boolean
+        Get
+            Return Settings.GetBoolean("Approved", True)
+        End Get
+        Set(ByVal value As Boolean)
+            Keep("Approved", SettingTypeEnum.SETTINGTYPE_BOOLEAN, value)
+        End Set
+    End Property
+
+    Public Property Level As Integer
+        Get
+            Return Settings.GetInt32("Level", 40)
+        End Get
+        Set(ByVal value As Integer)
+            Keep("Level", SettingTypeEnum.SETTINGTYPE_INTEGER, value)
+        End Set
+    End Property
+
+    Public Property Colour As String
+        Get
+            Return Settings.GetString("Colour", "G")
+        End Get
+        Set(ByVal value As String)
+            Keep("Colour", SettingTypeEnum.SETTINGTYPE_STRING, value)
+        End Set
+    End Property
+
+    ''' <summary>The passive alerts waiting in the AlertManager.</summary>
+    Public ReadOnly Property PassiveAlerts As Integer
+        Get
+            Return NorlanorCore.Instance.AlertManager.PassivePendingAlerts.Count
+        End Get
+    End Property
     Public Property Signature As String = ""
     Public Property Notes As String = "A long note that does not fit into its field on a small screen, so its full text is shown on request."
     Public Property Report As New PrintReportHeader()

@@ -24,6 +24,14 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void ALanguagePackIsLookedForBesideItsAssembly()
+        {
+            string assemblyPath = typeof(LandSurveyMobileCommonTests).Assembly.Location;
+            Assert.Equal(Path.Combine(Path.GetDirectoryName(assemblyPath), LanguageSetting.Language + ".CSharpTests.dll"),
+                LanguageSetting.AssemblyPath(typeof(LandSurveyMobileCommonTests).Assembly, null));
+        }
+
+        [Fact]
         public void WildcardsMatchCharactersAndPathComponents()
         {
             Assert.True(Wildcard.Match("*.JOB", "site1.job"));

@@ -118,6 +118,45 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void UserSettingsAreWrittenWithTheirTypesAndReadBackAsThem()
+        {
+            UserSettingsManager manager = NorlanorCore.Instance.UserSettingsManager;
+            DateTime visited = new DateTime(2026, 12, 1, 9, 30, 15);
+            object[][] values = {
+                new object[] { "TestName", Norlanor.Configuration.SettingTypeEnum.SETTINGTYPE_STRING, "Grace" },
+                new object[] { "TestCount", Norlanor.Configuration.SettingTypeEnum.SETTINGTYPE_INTEGER, 7 },
+                new object[] { "TestPrice", Norlanor.Configuration.SettingTypeEnum.SETTINGTYPE_DOUBLE, 3.75 },
+                new object[] { "TestDone", Norlanor.Configuration.SettingTypeEnum.SETTINGTYPE_BOOLEAN, true },
+                new object[] { "TestVisited", Norlanor.Configuration.SettingTypeEnum.SETTINGTYPE_DATETIME, visited } };
+            foreach (object[] v in values)
+            {
+                Norlanor.Configuration.Setting setting = manager.GetUserSetting((string)v[0]);
+                if (setting == null)
+                {
+                    setting = new Norlanor.Configuration.Setting { Key = (string)v[0], SettingType = (Norlanor.Configuration.SettingTypeEnum)v[1] };
+                    manager.AddUserSetting(setting);
+                }
+                setting.Value = v[2];
+            }
+            Assert.True(manager.Save());
+
+            UserSettingsManager reloaded = new UserSettingsManager();
+            reloaded.Load();
+            try
+            {
+                Assert.Equal("Grace", reloaded.GetString("TestName", null));
+                Assert.Equal(7, reloaded.GetInt32("TestCount", 0));
+                Assert.Equal(3.75, reloaded.GetDouble("TestPrice", 0));
+                Assert.True(reloaded.GetBoolean("TestDone", false));
+                Assert.Equal(visited, reloaded.GetDateTime("TestVisited", DateTime.MinValue));
+            }
+            finally
+            {
+                reloaded.Dispose();
+            }
+        }
+
+        [Fact]
         public void LoadingStopsWhenTheConfigIsMissing()
         {
             Assert.True(TestApp.LoadingStoppedWithoutConfig);
