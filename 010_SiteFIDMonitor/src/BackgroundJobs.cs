@@ -150,9 +150,7 @@ namespace SiteFID_Monitor
         public override void Start()
         {
             //If the Sensor Device (kind, address or WDA mode) did not change, get out.
-            if (TempUserSettings.SensorDeviceName == UserSettingsService.Settings.SensorDeviceName &&
-                TempUserSettings.SensorBTAddress == UserSettingsService.Settings.SensorBTAddress &&
-                TempUserSettings.SelectedWDA == UserSettingsService.Settings.SelectedWDA) 
+            if (TempUserSettings.UsesSameSensorAs(UserSettingsService.Settings))
             {
                 SetState("Done");
                 return;

@@ -26,12 +26,13 @@ namespace SiteFID_Monitor
             }
             else if (CoordinateSystem.CreateCoordinateDatFile().Length > 0)
             {
-                foreach (string old in Directory.GetFiles(Site.MapDirectory, "*.dat"))
+                string maps = Site.MapDirectory;
+                foreach (string old in Directory.GetFiles(maps, "*.dat"))
                 {
                     File.Delete(old);
                 }
                 string datFile = CoordinateSystem.CoordinateDatFile.FileName;
-                File.Copy(datFile, Site.MapDirectory + Path.GetFileName(datFile));
+                File.Copy(datFile, maps + Path.GetFileName(datFile));
                 UserSettingsService.Save();
             }
             SetState("Done");

@@ -593,17 +593,17 @@ namespace SiteFID_Monitor
             get { return m_trackPositionBreadcrumbs; }
             set
             {
+                // Tracking that runs already goes on: only a change to true starts a thread.
+                bool start = value && !m_trackPositionBreadcrumbs;
                 m_trackPositionBreadcrumbs = value;
-                if (m_trackPositionBreadcrumbs)
+                if (start)
                 {
-                    // Each set to true starts a new thread. The setter does not check whether one
-                    // is already running.
                     m_positionTrackingThread = new Thread(new ThreadStart(this.PositionTracking));
                     m_positionTrackingThread.Priority = ThreadPriority.BelowNormal;
                     m_positionTrackingThread.Name = "FIDService Position Tracking Thread";
                     m_positionTrackingThread.Start();
                 }
-                else
+                else if (!value)
                 {
                     // With the default 2000 ms interval the wait is 300 ms. The last breadcrumb is
                     // then marked as a stop point. This expects SiteEventHeader to be set whenever

@@ -22,8 +22,7 @@ namespace SiteFID_Monitor
         {
             UserSettings settings = UserSettingsService.Settings;
             UserSettings edited = m_TempUserSettings;
-            bool sensorChanged = settings.SensorDeviceName != edited.SensorDeviceName ||
-                settings.SensorBTAddress != edited.SensorBTAddress || settings.SelectedWDA != edited.SelectedWDA;
+            bool sensorChanged = !settings.UsesSameSensorAs(edited);
 
             settings.SensorDeviceName = edited.SensorDeviceName;
             settings.SelectedWDA = edited.SelectedWDA;

@@ -20,10 +20,7 @@ namespace SiteFID_Monitor
             {
                 FIDService.IntegratedScanInitiated = true;
                 service.StartIntegratedScan();
-                if (!service.TrackPositionBreadcrumbs)
-                {
-                    service.TrackPositionBreadcrumbs = true;
-                }
+                service.TrackPositionBreadcrumbs = true;
             }
             else if (FIDService.CurrentScan.IsRunning)
             {

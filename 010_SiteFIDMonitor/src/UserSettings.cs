@@ -992,6 +992,13 @@ namespace SiteFID_Monitor
             }
         }
 
+        /// <summary>The same sensor: kind, Bluetooth address and WDA mode.</summary>
+        public bool UsesSameSensorAs(UserSettings other)
+        {
+            return SensorDeviceName == other.SensorDeviceName && SensorBTAddress == other.SensorBTAddress &&
+                SelectedWDA == other.SelectedWDA;
+        }
+
         public bool UsingSiteFIDDevice
         {
             get

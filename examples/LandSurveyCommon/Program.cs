@@ -31,6 +31,7 @@ namespace LandSurveyCommonExample
         private static LoginResult s_login;
         private static ActiveInternetConnection s_connection;
         private static readonly History s_history = new History();
+        private const string ServersKey = @"HKEY_LOCAL_MACHINE\Software\Brimeto Mobile\Servers";
 
         /// <summary>
         /// The example's translation manager: registered for the example's assembly, it loads the
@@ -58,7 +59,7 @@ namespace LandSurveyCommonExample
                 if (name == "language")
                     Microsoft.Win32.Registry.CurrentUser.CreateSubKey(VersionRegistry.VersionSpecific_BrimetoAccessKey()).SetValue("DefaultLanguage", value);
                 else
-                    Microsoft.Win32.Registry.SetValue(@"HKEY_LOCAL_MACHINE\Software\Brimeto Mobile\Servers", name, value);
+                    Microsoft.Win32.Registry.SetValue(ServersKey, name, value);
             }
             ExampleTranslationManager.Register();
             ShutdownClient.Shutdown += delegate (ShutdownEventArgs a) { Console.WriteLine("event: shutdown notification"); };
@@ -93,7 +94,7 @@ namespace LandSurveyCommonExample
             switch (w[0])
             {
                 case "server":
-                    Microsoft.Win32.Registry.SetValue(@"HKEY_LOCAL_MACHINE\Software\Brimeto Mobile\Servers", w[1], w[2]);
+                    Microsoft.Win32.Registry.SetValue(ServersKey, w[1], w[2]);
                     return w[1] + " = " + SurveyLocalServiceQuery.GetServerUrl(w[1]);
                 case "log":
                     LoggingClient.Log((Severity)Enum.Parse(typeof(Severity), w[1]), Rest(line, 2));

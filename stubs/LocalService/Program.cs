@@ -44,7 +44,7 @@ namespace LocalService
         }
 
         private static readonly object s_lock = new object();
-        private static readonly Dictionary<string, IntPtr> s_counters = new Dictionary<string, IntPtr>();
+        private static readonly Dictionary<string, CrossProcessEventCounter> s_counters = new Dictionary<string, CrossProcessEventCounter>();
         private static readonly List<AlertEntry> s_alerts = new List<AlertEntry>();
         private static readonly Dictionary<string, List<KeyValuePair<int, string>>> s_alertEvents = new Dictionary<string, List<KeyValuePair<int, string>>>();
         private static int s_lastAlertId;
@@ -397,11 +397,10 @@ namespace LocalService
 
         private static void Notify(string service)
         {
-            IntPtr counter;
+            CrossProcessEventCounter counter;
             if (!s_counters.TryGetValue(service, out counter))
-                s_counters[service] = counter = NativeMethods.CreateSemaphore(0, 100, int.MaxValue, "LocalServiceEventCounter_" + service);
-            int previous;
-            NativeMethods.ReleaseSemaphore(counter, 1, out previous);
+                s_counters[service] = counter = new CrossProcessEventCounter("LocalServiceEventCounter_" + service);
+            counter.Increment();
         }
     }
 }

@@ -412,9 +412,24 @@ namespace MapEngineStandIn
             return feature;
         }
 
+        private static bool IsJob(Overlay o)
+        {
+            return Path.GetExtension(o.Path).Equals(".JOB", StringComparison.OrdinalIgnoreCase);
+        }
+
+        /// <summary>
+        /// A job overlay lives in its file: once the file is deleted (MapView's tpsClearOverlay),
+        /// the overlay starts again empty when it is next changed.
+        /// </summary>
+        private static void DropIfDeleted(Overlay o)
+        {
+            if (IsJob(o) && !File.Exists(o.Path))
+                o.Features.Clear();
+        }
+
         private void SaveJob(Overlay o)
         {
-            if (!Path.GetExtension(o.Path).Equals(".JOB", StringComparison.OrdinalIgnoreCase))
+            if (!IsJob(o))
                 return;
             StringBuilder sb = new StringBuilder();
             foreach (Feature f in o.Features)
@@ -432,10 +447,7 @@ namespace MapEngineStandIn
         public void AddMapPoint(int over, int ptnum, double east, double north, double level, string code, int style, double size)
         {
             Overlay o = _overlays[over];
-            // A job overlay lives in its file: once the file is deleted (MapView's
-            // tpsClearOverlay), the overlay starts again empty.
-            if (Path.GetExtension(o.Path).Equals(".JOB", StringComparison.OrdinalIgnoreCase) && !File.Exists(o.Path))
-                o.Features.Clear();
+            DropIfDeleted(o);
             Feature feature = Put(o, ptnum, east, north, level, code, style);
             SaveJob(o);
             _reply = feature.Id.ToString(Inv);
@@ -450,6 +462,7 @@ namespace MapEngineStandIn
             Overlay o = FindOverlay(job);
             if (o != null)
             {
+                DropIfDeleted(o);
                 foreach (string line in lines)
                     AddRecord(o, line);
                 SaveJob(o);
@@ -470,6 +483,7 @@ namespace MapEngineStandIn
         public void RemovePointNum(int over, object id)
         {
             Overlay o = _overlays[over];
+            DropIfDeleted(o);
             string s = Convert.ToString(id, Inv);
             int number;
             if (int.TryParse(s, NumberStyles.Integer, Inv, out number))

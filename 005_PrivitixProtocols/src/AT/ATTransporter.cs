@@ -273,12 +273,10 @@ namespace Privitix.Protocols.AT
 				{	
 					// A Cancel also closes the stream, so an abort ends up here and returns null
 					// instead of throwing. The flag is read before ending the operation clears it.
-					if( m_blAborted == true )
-					{
-						m_inOperation = false;
-						return null;
-					}
+					bool aborted = m_blAborted;
 					m_inOperation = false;
+					if( aborted )
+						return null;
 					if( m_timeOutRead == true )
 					{
 						// Whatever was read so far is joined into the timeout message so the
@@ -345,12 +343,11 @@ namespace Privitix.Protocols.AT
 								throw new EndOfStreamException();
 						}catch( Exception ex )
 						{
-							if( m_blAborted == true )
-							{
-								m_inOperation = false;
-								return null;
-							}
+							// The flag is read before ending the operation clears it.
+							bool aborted = m_blAborted;
 							m_inOperation = false;
+							if( aborted )
+								return null;
 							if( m_timeOutRead == true )
 							{
 								string[] strarrayResult = new string[ 0 ];

@@ -162,13 +162,16 @@ namespace Privitix.Protocols.SMS
 			return m_textMessage;
 		}
 
+		/// <summary>The GSM 7-bit default alphabet: a character's position is its code.</summary>
+		private const string GsmAlphabet = "@£$¥èéùìòÇ\nØø\rÅåΔ_ΦΓΛΩΠΨΣΘΞ ÆæßÉ !\"#¤%&'()*+,-./0123456789:;<=>?¡ABCDEFGHIJKLMNOPQRSTUVWXYZÄÖÑÜ§¿abcdefghijklmnopqrstuvwxyzäöñüà";
+
 		/// <summary>
 		/// Replaces each character with its index in the lookup table, so the string keeps its
 		/// length but holds table positions instead of characters.
 		/// </summary>
 		internal void ConvMessageToSMS_ASCII()
 		{
-			string lookup = "@£$¥èéùìòÇ\nØø\rÅåΔ_ΦΓΛΩΠΨΣΘΞ ÆæßÉ !\"#¤%&'()*+,-./0123456789:;<=>?¡ABCDEFGHIJKLMNOPQRSTUVWXYZÄÖÑÜ§¿abcdefghijklmnopqrstuvwxyzäöñüà";
+			string lookup = GsmAlphabet;
 
 			int iPos=0;
 			char[] content = new char[m_textMessage.Length];
@@ -204,7 +207,7 @@ namespace Privitix.Protocols.SMS
 		/// </summary>
 		internal void ConvMessageTo8bitASCII()
 		{
-			string lookup = "@£$¥èéùìòÇ\nØø\rÅåΔ_ΦΓΛΩΠΨΣΘΞ ÆæßÉ !\"#¤%&'()*+,-./0123456789:;<=>?¡ABCDEFGHIJKLMNOPQRSTUVWXYZÄÖÑÜ§¿abcdefghijklmnopqrstuvwxyzäöñüà";
+			string lookup = GsmAlphabet;
 
 			char[] look = lookup.ToCharArray();
 			char[] content = new char[m_textMessage.Length];

@@ -388,15 +388,14 @@ namespace Privitix.Protocols.Obex.OBEXService
                 {
                     case 0x00://Backup and Create
                         {
-                            System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
-                            string folderName = encode.GetString(name, 0, name.Length - 2);
+                            string folderName = m_decodeName(name);
                             if (!m_isSingleName(folderName))
                             {
                                 m_TxQueue.Add(new ObexMsg(StatusCode.BadRequest));
                                 break;
                             }
                             ObexFolder folder = new ObexFolder(folderName,
-                                m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + folderName);
+                                m_childPath(folderName));
                             folder.ParrentFolder = m_obexSession.CurrentFolder;
                             
                             switch (OnFolderCreateRequest(m_obexSession, folder))
@@ -449,15 +448,14 @@ namespace Privitix.Protocols.Obex.OBEXService
                             ObexFolder folder = null;
                             if (name.Length > 0)
                             {
-                                System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
-                                string folderName = encode.GetString(name, 0, name.Length - 2);
+                                string folderName = m_decodeName(name);
                                 if (!m_isSingleName(folderName))
                                 {
                                     m_TxQueue.Add(new ObexMsg(StatusCode.BadRequest));
                                     break;
                                 }
                                 folder = new ObexFolder(folderName,
-                                    m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + folderName);
+                                    m_childPath(folderName));
                                 folder.ParrentFolder = m_obexSession.CurrentFolder;
                             }
                             else
@@ -673,9 +671,7 @@ namespace Privitix.Protocols.Obex.OBEXService
             if (m_currentRxMsg.HeaderExists(Header.NAME))
             {
                 //extract filename
-                System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
-                
-                string filename = encode.GetString(m_currentRxMsg.GetHeader(Header.NAME), 0, m_currentRxMsg.GetHeader(Header.NAME).Length - 2);
+                string filename = m_decodeName(m_currentRxMsg.GetHeader(Header.NAME));
                 if (!m_isSingleName(filename))
                 {
                     m_TxQueue.Add(new ObexMsg(StatusCode.BadRequest));
@@ -683,7 +679,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                     return;
                 }
                 m_obexFile = new ObexFile(filename,
-                    m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + filename);
+                    m_childPath(filename));
                 m_obexStream = new ObexStream();
                 
                 ThreadPool.QueueUserWorkItem(new WaitCallback(m_IOThreadWrapper), ThreadStateObject.GET);                
@@ -759,9 +755,7 @@ namespace Privitix.Protocols.Obex.OBEXService
             if (m_currentRxMsg.HeaderExists(Header.NAME))
             {
                 //extract filename
-                byte[] data = m_currentRxMsg.GetHeader(Header.NAME);
-                System.Text.UnicodeEncoding encode = new System.Text.UnicodeEncoding(true, false);
-                filename = encode.GetString(data, 0, data.Length - 2);
+                filename = m_decodeName(m_currentRxMsg.GetHeader(Header.NAME));
             }
 
             if (!m_isSingleName(filename))
@@ -776,7 +770,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                     {
                         ObexFolderItem folderItem = new ObexFolderItem(
                             filename,
-                            m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + filename);
+                            m_childPath(filename));
 
                         switch (OnDeleteRequest(m_obexSession, folderItem))
                         {
@@ -819,7 +813,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                         m_obexStream = new ObexStream();
                         m_obexStream.IsDone = false;
                         m_obexFile = new ObexFile(filename,
-                        m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + filename);
+                        m_childPath(filename));
                         m_obexFile.Size = length;
                         if(debug)
                             Console.WriteLine("Starting thread");
@@ -1061,6 +1055,18 @@ namespace Privitix.Protocols.Obex.OBEXService
             len.CopyTo(retVal, 0);
             array.CopyTo(retVal, len.Length);
             return retVal;
+        }
+
+        /// <summary>A NAME header's text: UTF-16 big-endian without its closing null.</summary>
+        private static string m_decodeName(byte[] name)
+        {
+            return new System.Text.UnicodeEncoding(true, false).GetString(name, 0, name.Length - 2);
+        }
+
+        /// <summary>The path of an item named in the current folder.</summary>
+        private string m_childPath(string name)
+        {
+            return m_obexSession.CurrentFolder.Path + System.IO.Path.DirectorySeparatorChar + name;
         }
 
         private bool m_isSingleName(string name)
