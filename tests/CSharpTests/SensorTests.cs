@@ -75,6 +75,7 @@ namespace CSharpTests
             UserSettingsService.Settings.SensorDeviceName = "TVA1000";
             UserSettingsService.Settings.SelectedWDA = "WDA 2000 Basic";
             UserSettingsService.Settings.SensorBTAddress = "00A0B0C0D002";
+            Directory.CreateDirectory(SiteMasterData.ProgramDataDirectory); // as the program's log start does
             FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
             engine.BTAddress = "00A0B0C0D002";
             string error = null;
