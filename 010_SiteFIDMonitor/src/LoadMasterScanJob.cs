@@ -47,31 +47,25 @@ namespace SiteFID_Monitor
             IntegratedScan followUpMaster;
             ExternalFileReference masterReference;
 
-            // The initial master is looked up by MasterInitialFileName, while the in-memory check
-            // and the follow-up file both use MasterFileName.
             tempMasterFilePath = IntegratedScan.MasterFileDirectory.ToString() + Path.DirectorySeparatorChar +
                 this.SiteEventHeader.MasterInitialFileName + @".exml";
 
-            // the requested master is already loaded in memory
-            if (FIDService.InMemoryLoadedJob.LoadedReferenceFile.FileName.Equals(this.SiteEventHeader.MasterFileName + @".exml") &&
+            // the initial master is already loaded in memory: it stands for its file below
+            if (FIDService.InMemoryLoadedJob.LoadedReferenceFile.FileName.Equals(this.SiteEventHeader.MasterInitialFileName + @".exml") &&
                 FIDService.CurrentScan != null &&
-                FIDService.CurrentScan.SiteEventHeader.MasterFileName.Equals(this.SiteEventHeader.MasterFileName, StringComparison.CurrentCultureIgnoreCase))
+                FIDService.CurrentScan.SiteEventHeader.MasterFileName.Equals(this.SiteEventHeader.MasterInitialFileName, StringComparison.CurrentCultureIgnoreCase))
             {
-                this.ScanMaster = FIDService.CurrentScan;
-                if (this.SiteEventHeader.Event.ToLower() == "init") SetState("WARN_Init_MasterExists");
-                else SetState("Done");
-                return;
+                oldMaster = FIDService.CurrentScan;
             }
-
             // release the scan currently held in memory
-            if (FIDService.CurrentScan != null)
+            else if (FIDService.CurrentScan != null)
             {
                 FIDService.CurrentScan.SiteEventHeader.ClearForMemRelease();
                 FIDService.CurrentScan = null;
                 GC.Collect();
             }
 
-            if (File.Exists(tempMasterFilePath))
+            if (oldMaster == null && File.Exists(tempMasterFilePath))
             {
                 LoggingService.Log('I', "Loading master data file:" + tempMasterFilePath);
                 oldMaster = IntegratedScan.FromXML(tempMasterFilePath);

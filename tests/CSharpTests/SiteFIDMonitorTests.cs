@@ -273,6 +273,26 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void TheNextScanOverTheMasterInMemoryTakesTheSetUpsHeaderAndAPointCheckStartsWithNoRowsOfTheLast()
+        {
+            Site site = NewSite("7", "Memory Cell " + Guid.NewGuid().ToString("N"), "A");
+            foreach (string eventCode in new string[] { "Init", "PC" })
+            {
+                LoadMasterScanJob first = new LoadMasterScanJob { SiteEventHeader = NewHeader(site, eventCode) };
+                first.Start();
+                new SetIntegratedScanJob { ScanMaster = first.ScanMaster }.Start();
+                first.ScanMaster.AddIntegratedMeasurement(new Measurement { PPM = 30, ExceedancePPM = 25 });
+                first.ScanMaster.ToXML();
+
+                LoadMasterScanJob next = new LoadMasterScanJob { SiteEventHeader = NewHeader(site, eventCode) };
+                next.Start();
+                Assert.Same(next.SiteEventHeader, next.ScanMaster.SiteEventHeader);
+                Assert.Equal(eventCode == "Init" ? 1 : 0, next.SiteEventHeader.IntegratedMeasurements.Count);
+            }
+            FIDService.CurrentScan = null;
+        }
+
+        [Fact]
         public void PeriodExportFindsTheSavedMasterByNameAndEndsTheCsvWithTheChecksumOfWhatPrecedesIt()
         {
             Site site = NewSite("6", "East Cell " + Guid.NewGuid().ToString("N"), "A");
