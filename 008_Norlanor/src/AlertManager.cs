@@ -387,6 +387,8 @@ namespace Norlanor
             if (_currentAudibleOnlyPlaysRemaining == 0)
             {
                 _currentAudibleOnlyTimer.Enabled = false;
+                // Played out: as after a single play, the next registration plays at once.
+                _currentAudibleOnlyAlert = null;
                 if (_audibleOnlyPendingAlerts.Count > 0)
                 {
                     do

@@ -171,12 +171,19 @@ namespace Norlanor
         }
 
         /// <summary>
+        /// Mono plays through ALSA, whose playback devices are /dev/snd/pcmC*D*p; with none, its
+        /// player never ends and keeps a thread busy.
+        /// </summary>
+        private static readonly bool HasSoundOutput = Environment.OSVersion.Platform != PlatformID.Unix ||
+            (Directory.Exists("/dev/snd") && Directory.GetFiles("/dev/snd", "pcmC*p").Length > 0);
+
+        /// <summary>
         /// Plays a WAV file (SND_FILENAME); with SND_ASYNC it returns at once. False when the file
-        /// cannot be played.
+        /// cannot be played or the machine has no sound output.
         /// </summary>
         public static bool PlaySound(string pszSound, IntPtr hmod, int fdwSound)
         {
-            if (!File.Exists(pszSound))
+            if (!File.Exists(pszSound) || !HasSoundOutput)
                 return false;
             try
             {

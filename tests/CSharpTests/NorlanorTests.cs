@@ -220,6 +220,20 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void AnAudibleAlertAfterARepeatingOneHasPlayedOutPlaysAtOnce()
+        {
+            AlertManager alerts = NorlanorCore.Instance.AlertManager;
+            alerts.RegisterAlert(new Alert { Name = "Repeating", Audible = true, MaxPlayCount = 2, PlayIntervalSeconds = 2 });
+            typeof(AlertManager).GetMethod("currentAudibleOnlyTimer_Tick", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .Invoke(alerts, new object[] { null, EventArgs.Empty });
+
+            Alert next = new Alert { Name = "Next", Audible = true, MaxPlayCount = 2, PlayIntervalSeconds = 2 };
+            alerts.RegisterAlert(next);
+            Assert.Same(next, alerts.CurrentAudibleOnlyAlert);
+            alerts.RemoveAlertByName("Next");
+        }
+
+        [Fact]
         public void SecondInstanceOfTheProgramReturnsAtOnce()
         {
             string exe = Path.GetFullPath(Path.Combine(NorlanorCore.Instance.EnvironmentManager.AppPath,
