@@ -1171,7 +1171,6 @@ namespace SiteFID_Monitor
 
 
             settings.SensorBTNameFilter = this.SensorBTNameFilter;
-            settings.DefaultGNSSContact = this.DefaultGNSSContact.Clone();
 
             settings.PlayAudio = this.PlayAudio;
             settings.PlayAudioExceedance = this.PlayAudioExceedance;
@@ -1216,7 +1215,7 @@ namespace SiteFID_Monitor
             settings.Year = this.Year;
 
             //GPS Checks
-            settings.DefaultGNSSContact = this.DefaultGNSSContact;
+            settings.DefaultGNSSContact = this.DefaultGNSSContact.Clone();
             settings.SSFileName = this.SSFileName;
 
             settings.IsLicenceVerified = this.IsLicenceVerified;
