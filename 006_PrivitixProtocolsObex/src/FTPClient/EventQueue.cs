@@ -140,14 +140,19 @@ namespace Privitix.Protocols.Obex.FTPClient
 		/// </summary>
 		private void CleanUp()
 		{
-			lock(m_objectBusySynchronize)
+			bool runNext;
+			lock(m_EventQueue.SyncRoot)
 			{
-				m_busy = false;
+				runNext = !Dead && m_EventQueue.Count > 0;
+				lock(m_objectBusySynchronize)
+				{
+					m_busy = runNext;
+				}
 			}
 
 			// While Dead is true (m_alive set), queued operations stay in the queue and are not
 			// started.
-			if(!Dead)
+			if(runNext)
 			{
 				//Run next event if there is one.
 				m_HandleEvents();
