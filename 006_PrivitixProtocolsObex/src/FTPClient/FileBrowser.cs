@@ -1937,7 +1937,14 @@ namespace Privitix.Protocols.Obex.FTPClient
                                     byteCount = Convert.ToInt32(this.MaximumBufferSize -obexHeaderLength);
 
                                 bodyArray = new byte[byteCount];
-                                input.Read(bodyArray, 0, byteCount);
+                                int bytesRead = 0;
+                                while(bytesRead < byteCount)
+                                {
+                                    int readCount = input.Read(bodyArray, bytesRead, byteCount - bytesRead);
+                                    if(readCount == 0)
+                                        break;
+                                    bytesRead += readCount;
+                                }
                                 sourcePosition += byteCount;
                             }
                             else
