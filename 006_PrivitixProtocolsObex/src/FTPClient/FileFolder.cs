@@ -96,7 +96,7 @@ namespace Privitix.Protocols.Obex.FTPClient
 
 				// try to parse dates for more info on the file
 
-				if (nodeData.Attributes["created"] != null)
+				if (nodeData.Attributes["created"] != null || nodeData.Attributes["modified"] != null || nodeData.Attributes["accessed"] != null)
 				{
 					string[] parseformats = {	"yyyyMMddTHHmmssZ",
 												"yyyyMMddTHHmmss"};
