@@ -57,12 +57,14 @@ namespace Privitix.Protocols.Obex.FTPClient
 			ObexQueueEvent obexevent = (ObexQueueEvent)obj;
 			System.IO.Stream streamLocal=null;
 			string strLocal=null;
+			try
+			{
 			switch(obexevent.operation)
 			{
 				// The parameters are positional: Push expects [obex stream, local stream, name],
 				// Connect expects [obex stream], Get and Put expect [local stream, name], and
-				// Delete, SetPath and CreateDirectory expect [name]. A wrong cast throws, and in
-				// that case CleanUp is not reached.
+				// Delete, SetPath and CreateDirectory expect [name]. A wrong cast throws, and
+				// CleanUp still runs afterwards.
 				case(StatusCode.Push):
 					m_streamObexStream= (System.IO.Stream)obexevent.param[0];
 					streamLocal = (System.IO.Stream)obexevent.param[1];
@@ -113,9 +115,19 @@ namespace Privitix.Protocols.Obex.FTPClient
 				case(StatusCode.Abort):
 					break;
 			}
-			// CleanUp runs only if the operation returns normally. If it throws, Busy stays set.
-			if(m_CleanUp!=null)
-				m_CleanUp();
+			}
+			catch(System.Exception)
+			{
+				// On a pool thread there is no caller to receive the exception.
+				if(obexevent.synchronized)
+					throw;
+			}
+			finally
+			{
+				// CleanUp runs whether the operation returns normally or throws, so Busy is cleared.
+				if(m_CleanUp!=null)
+					m_CleanUp();
+			}
 		}
 	}
 }
