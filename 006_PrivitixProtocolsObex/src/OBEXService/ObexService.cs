@@ -18,10 +18,14 @@ namespace Privitix.Protocols.Obex.OBEXService
 		private static ushort m_maxBufferSize = 0x1000;
 
 		/// <summary>
-		/// Static, so the last instance constructed sets the root used by IsWithinRootFolder for
-		/// every instance.
+		/// Static, so the last instance constructed sets the root returned by RootFolder.
 		/// </summary>
 		private  static ObexFolder m_rootFolder;
+
+		/// <summary>
+		/// The root folder of this service instance
+		/// </summary>
+		private ObexFolder m_serviceRootFolder;
 
 		/// <summary>
 		/// SDP attribute id of the Bluetooth profile descriptor list
@@ -108,6 +112,7 @@ namespace Privitix.Protocols.Obex.OBEXService
 			
 					//	Root
 					m_rootFolder = rootFolder;
+					m_serviceRootFolder = rootFolder;
 			
 					//	OBEX Service Type
 					m_obexServiceType = obexServiceType;
@@ -183,8 +188,11 @@ namespace Privitix.Protocols.Obex.OBEXService
 		{
 			try
 			{
-				// Handlers are added on every call, so calling Start twice attaches each handler
-				// twice.
+				// Handlers are detached before being added, so each is attached only once.
+				m_service.Advertised -= new BlueToolsEventHandler(OnAdvertised);
+				m_service.Deadvertised -= new BlueToolsEventHandler(OnDeadvertised);
+				m_service.ClientConnected -= new BlueToolsEventHandler(OnClientConnected);
+				m_service.ClientDisconnected -= new BlueToolsEventHandler(OnClientDisconnect);
 				m_service.Advertised += new BlueToolsEventHandler(OnAdvertised);
 				m_service.Deadvertised += new BlueToolsEventHandler(OnDeadvertised);
 				m_service.ClientConnected += new BlueToolsEventHandler(OnClientConnected);
@@ -634,8 +642,8 @@ namespace Privitix.Protocols.Obex.OBEXService
 				switch (obexException.ErrorCode)
 				{
 					case ErrorCode.StreamError:
-						ObexServiceSession obexServiceSession = (ObexServiceSession)sender;
-						if (m_obexSessions.Contains(obexServiceSession.ConnectionID))
+						ObexServiceSession obexServiceSession = sender as ObexServiceSession;
+						if (obexServiceSession != null && m_obexSessions.Contains(obexServiceSession.ConnectionID))
 						{
 							m_obexSessions.Remove(obexServiceSession.ConnectionID);
 						}
@@ -657,14 +665,14 @@ namespace Privitix.Protocols.Obex.OBEXService
 		/// <summary>
 		/// Checks that a path lies inside the root folder of the service
 		/// </summary>
-		private static bool IsWithinRootFolder(string path)
+		private bool IsWithinRootFolder(string path)
 		{
 			// A path counts as inside only if its full form equals the root or starts with the
 			// root plus one separator, compared without case; trimming the root's trailing
 			// separators keeps "C:\share\" and "C:\share" equal. Any ".." segment is refused
 			// outright, and the separator suffix stops a sibling such as "C:\shared" from matching
 			// the root "C:\share".
-			string root = new DirectoryInfo(RootFolder.Path).FullName.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
+			string root = new DirectoryInfo(m_serviceRootFolder.Path).FullName.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
 			string full = new FileInfo(path).FullName;
 			foreach (string part in full.Split(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar))
 			{
@@ -705,12 +713,12 @@ namespace Privitix.Protocols.Obex.OBEXService
 				// Needed since this will just be an ongoing session
 				// Must remove the ServiceSession when the client disconnects
 		
-				ObexServiceSession obexServiceSession = new ObexServiceSession(args.Session, RootFolder, m_obexServiceType);
+				ObexServiceSession obexServiceSession = new ObexServiceSession(args.Session, m_serviceRootFolder, m_obexServiceType);
 
 				// Store the instance to the hashtable list
 				// The session's connection id is used as key
 
-				ObexSession obexSession = new ObexSession(RootFolder, args.Session.RemoteDevice);					
+				ObexSession obexSession = new ObexSession(m_serviceRootFolder, args.Session.RemoteDevice);					
 				// The key comes from a fresh ObexSession, and Add throws if that id is already
 				// present.
 				m_obexSessions.Add(obexSession.ConnectionID, obexServiceSession);
