@@ -25,6 +25,7 @@ namespace Privitix.Protocols.Obex.OBEXService
         Stream m_stream = null;
         Privitix.BlueTools.Session m_session = null;
         ObexSession m_obexSession = null;
+        ObexFolder m_rootFolder = null;
         Privitix.BlueTools.RemoteDevice m_remoteDevice = null;
         ObexMsg m_currentRxMsg = null;
         ushort m_iClientBuf = 0;
@@ -59,11 +60,12 @@ namespace Privitix.Protocols.Obex.OBEXService
 		{
             m_session = session;
             m_remoteDevice = m_session.RemoteDevice;
+            m_rootFolder = rootFolder;
             m_obexSession = new ObexSession(rootFolder, m_remoteDevice);
             m_stream = session.Stream;
             m_obexStream = new ObexStream();
             m_obexServiceType = obexServiceType;
-            m_TxQueue = new ArrayList();
+            m_TxQueue = ArrayList.Synchronized(new ArrayList());
             m_PutGetWaiter = new AutoResetEvent(false);
 		}
 
@@ -156,6 +158,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                 }
                 catch (Exception exc)
                 {
+                    m_currentRxMsg = null;
                     Console.WriteLine(exc.Message);
                 }
 
@@ -460,7 +463,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                             }
                             else
                             {
-                                folder = ObexService.RootFolder;
+                                folder = m_rootFolder;
                             }
                             switch (OnSetPathRequest(m_obexSession, folder))
                             {
