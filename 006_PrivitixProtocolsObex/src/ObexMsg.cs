@@ -267,6 +267,26 @@ namespace Privitix.Protocols.Obex
 			return length;
 		}
 
+		/// <summary>
+		/// Skips a header according to its encoding and returns the number of bytes it occupied
+		/// </summary>
+		private static UInt16 skipHeader(BigEndianBinaryReader reader, Header head, long consumedBytes, UInt16 packetSize)
+		{
+			switch ((int)head & 0xC0)
+			{
+				case 0x80:
+					reader.ReadByteArray(1);
+					return 2;
+				case 0xC0:
+					reader.ReadByteArray(4);
+					return 5;
+				default:
+					UInt16 length = readHeaderLength(reader, consumedBytes, packetSize);
+					reader.ReadByteArray(length - 3);
+					return length;
+			}
+		}
+
 
 		/// <summary>
 		/// Parses data from the input stream
@@ -347,7 +367,7 @@ namespace Privitix.Protocols.Obex
 									break;
 
 								default:
-									reader.ReadByteArray(psize - 3);
+									consumedBytes += skipHeader(reader, head, consumedBytes, psize);
 									break;
 							}
 						}
@@ -394,7 +414,7 @@ namespace Privitix.Protocols.Obex
 
 								// Buffer anything that does not have a byte length
 								default:
-									reader.ReadByteArray(psize - 3);
+									consumedBytes += skipHeader(reader, head, consumedBytes, psize);
 									break;
 							}
 						}

@@ -65,6 +65,9 @@ namespace CSharpTests
             ObexMsg parsed = new ObexMsg(new MemoryStream(bytes), -1);
             Assert.Equal(new byte[] { 0x20, 0x00 }, parsed.GetHeader(Header.MAXBUF));
             Assert.Equal(new byte[] { 0xAB, 0xCD }, parsed.GetHeader(Header.TARGET));
+            // A header the connect does not keep, here a connection id, is stepped over.
+            byte[] withConnectionId = { 0x80, 0x00, 0x11, 0x10, 0x00, 0x20, 0x00, 0xCB, 0x00, 0x00, 0x00, 0x01, 0x46, 0x00, 0x05, 0xAB, 0xCD };
+            Assert.Equal(new byte[] { 0xAB, 0xCD }, new ObexMsg(new MemoryStream(withConnectionId), -1).GetHeader(Header.TARGET));
 
             ObexMsg put = new ObexMsg(StatusCode.Delete);
             put.AddHeader(Header.NAME, Encoding.BigEndianUnicode.GetBytes("a.txt\0"));
