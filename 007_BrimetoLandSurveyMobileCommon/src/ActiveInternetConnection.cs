@@ -404,7 +404,7 @@ namespace Brimeto.LandSurveyMobile.Common
                 }
             }
 
-            return true;
+            return registeredDeviceHandle != IntPtr.Zero;
         }
 
         /// <summary>
