@@ -325,7 +325,7 @@ namespace Brimeto.LandSurveyMobile.Common
                         // change the instances list during iteration.
                         foreach (Alert alert in instances.ToArray())
                         {
-                            if (alert.alertId == alertId && alert.eventHandler != null)
+                            if (alert.alertId == alertId)
                             {
                                 // Several queued events arrive as one ';'-separated string, for
                                 // example "Click;AutoDismiss". Each event is delivered in order,
@@ -335,7 +335,8 @@ namespace Brimeto.LandSurveyMobile.Common
                                     string[] eventsList = events.Split(';');
                                     foreach (string anEvent in eventsList)
                                     {
-                                        alert.eventHandler(alert, new HyperlinkEventArgs(anEvent));
+                                        if (alert.eventHandler != null)
+                                            alert.eventHandler(alert, new HyperlinkEventArgs(anEvent));
 
                                         if (anEvent == "AutoDismiss")
                                             Remove(alert);
@@ -343,7 +344,8 @@ namespace Brimeto.LandSurveyMobile.Common
                                 }
                                 else
                                 {
-                                    alert.eventHandler(alert, new HyperlinkEventArgs(events));
+                                    if (alert.eventHandler != null)
+                                        alert.eventHandler(alert, new HyperlinkEventArgs(events));
 
                                     if (events == "AutoDismiss")
                                             Remove(alert);

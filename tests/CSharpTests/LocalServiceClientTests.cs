@@ -102,6 +102,14 @@ namespace CSharpTests
             Assert.False(alert.Displayed);
             Alert.SendAlertChangeEvent();
             Assert.Equal(0, state.TotalAlerts);
+
+            // One without a click handler is gone after its dismissal too.
+            Alert plain = new Alert("Battery low", AlertUrgency.Critical, true);
+            Assert.True(plain.Display());
+            plain.Dismiss();
+            for (int i = 0; i < 50 && plain.Displayed; i++)
+                Thread.Sleep(100);
+            Assert.False(plain.Displayed);
         }
 
         [Fact]
