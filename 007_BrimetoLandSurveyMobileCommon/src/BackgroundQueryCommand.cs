@@ -86,21 +86,38 @@ namespace Brimeto.LandSurveyMobile.Common
                 lock (commandLock)
                 {
                     // This command with either call the complete query event, or ignore it. Then clean it up.
-                    if (querydoneHandler != null)
-                    {
-                        querydoneHandler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Complete, command.Result));
-                    }
-
-                    // Handlers are cleared after completion, so a second Start would raise no
-                    // events unless subscribers are added again.
+                    // Handlers are cleared before completion is raised, so a second Start would raise no
+                    // events unless subscribers are added again, and a failing handler gets no Cancelled.
+                    EventHandler<QueryEventArgs> handler = querydoneHandler;
                     querydoneHandler = null;
+                    if (handler != null)
+                    {
+                        handler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Complete, command.Result));
+                    }
                 }
             }
             catch (Exception ex)
             {
-                // Exceptions from the command or from a handler are only logged, so subscribers
-                // get no Complete event on failure.
+                // Exceptions from the command or from a handler are logged, and subscribers
+                // get a Cancelled event on failure before the handlers are cleared.
                 LoggingClient.Log(Severity.Error, ex.Message);
+
+                lock (commandLock)
+                {
+                    EventHandler<QueryEventArgs> handler = querydoneHandler;
+                    querydoneHandler = null;
+                    if (handler != null)
+                    {
+                        try
+                        {
+                            handler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Cancelled, QueryResult.Empty));
+                        }
+                        catch (Exception handlerEx)
+                        {
+                            LoggingClient.Log(Severity.Error, handlerEx.Message);
+                        }
+                    }
+                }
             }
             
         }
