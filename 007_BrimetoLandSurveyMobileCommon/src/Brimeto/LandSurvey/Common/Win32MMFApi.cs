@@ -31,8 +31,8 @@ namespace Brimeto.LandSurvey.Common
         public static extern IntPtr CreateFileMapping(IntPtr hFile,
 											  IntPtr lpAttributes,
 											  int flProtect,
-											  int dwMaximumSizeLow,
 											  int dwMaximumSizeHigh,
+											  int dwMaximumSizeLow,
 											  String lpName);
 
         [DllImport("kernel32", SetLastError = true)]
