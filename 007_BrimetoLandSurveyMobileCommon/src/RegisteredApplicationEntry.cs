@@ -99,7 +99,7 @@ namespace Brimeto.LandSurveyMobile.Common
             // This is a direct cast, so a non-string value throws here, unlike the "as" reads
             // around it.
             SurveyCoreLaunch = (string)key.GetValue("SurveyCoreLaunch", "");
-            InstrumentRequired = ((key.GetValue("InstrumentRequired", IsSurveyCoreApp.ToString()) as string) == "true");
+            InstrumentRequired = ((key.GetValue("InstrumentRequired", IsSurveyCoreApp ? "true" : "false") as string) == "true");
 
 
             string sVal = key.GetValue("LauncherPosition", "") as string;
@@ -431,7 +431,8 @@ namespace Brimeto.LandSurveyMobile.Common
             }
             catch (Exception e)
             {
-                // Only the message is logged, and the launch flag is not cleared on this path.
+                // Only the message is logged, and the launch flag is cleared so later launches work.
+                launchInProgress = false;
                 LoggingClient.Log(Severity.Error, e.Message);
             }
         }
