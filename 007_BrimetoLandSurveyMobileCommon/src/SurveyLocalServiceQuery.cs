@@ -211,6 +211,10 @@ namespace Brimeto.LandSurveyMobile.Common
                                     responseInnerXml = reader.ReadInnerXml();
                                 }
                             }
+                            else
+                            {
+                                throw new IOException("No Response element received from local service.");
+                            }
                         }
                         response.Close();
 
@@ -404,15 +408,18 @@ namespace Brimeto.LandSurveyMobile.Common
         {
             byte[] data = new byte[1024];
             int bytesRead = 0;
-            // Reads until no more bytes are waiting. A reply that arrives in separate bursts can
-            // therefore be cut short. A multi-byte UTF-8 character split across two 1024-byte
-            // reads is decoded as two invalid halves.
+            Decoder decoder = Encoding.UTF8.GetDecoder();
+            char[] chars = new char[Encoding.UTF8.GetMaxCharCount(data.Length)];
+            // Reads until the Response element is complete and no more bytes are waiting, or the
+            // connection is closed. The decoder keeps a multi-byte UTF-8 character split across
+            // two reads intact.
             do
             {
                 bytesRead = nws.Read(data, 0, data.Length);
-                message = message.Append(Encoding.UTF8.GetString(data, 0, bytesRead));
+                int charCount = decoder.GetChars(data, 0, bytesRead, chars, 0);
+                message = message.Append(chars, 0, charCount);
             }
-            while (nws.DataAvailable);
+            while (bytesRead > 0 && (nws.DataAvailable || !IsComplete(message.ToString())));
 
             // A leading U+FEFF byte-order mark is skipped so that the reader sees the Response
             // element first.
@@ -424,6 +431,15 @@ namespace Brimeto.LandSurveyMobile.Common
             {
                 msgIndex = 0;
             }
+        }
+
+        private static bool IsComplete(string text)
+        {
+            string trimmed = text.TrimEnd();
+            if (trimmed.EndsWith("</Response>"))
+                return true;
+            int start = trimmed.IndexOf("<Response");
+            return start >= 0 && trimmed.EndsWith("/>") && trimmed.IndexOf('<', start + 1) < 0;
         }
 
         public override int Read()
