@@ -265,9 +265,8 @@ namespace Brimeto.LandSurveyMobile.Common
 
                 if (prop != null)
                 {
-                    // A property that returns null throws here, as ToString is called on the
-                    // result before the empty check; an empty string falls through to the default.
-                    string result = prop.GetValue(ti, null).ToString();
+                    // A property that returns null or an empty string falls through to the default.
+                    string result = Convert.ToString(prop.GetValue(ti, null));
                     if (!string.IsNullOrEmpty(result)) return result;
                 }
             }
