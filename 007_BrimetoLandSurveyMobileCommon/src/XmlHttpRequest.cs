@@ -242,6 +242,9 @@ namespace Brimeto.LandSurveyMobile.Common
             }
             catch (WebException e)
             {
+                if (e.Response != null)
+                    e.Response.Close();
+
                 if (string.IsNullOrEmpty(WebCertificatePolicy.LastError))
                     throw;
                 else
