@@ -398,7 +398,7 @@ namespace Norlanor
 						System.Reflection.Assembly assembly = null;
 						try
 						{
-							assembly = System.Reflection.Assembly.LoadFrom(plugInTypeInfo.AssemblyName);
+							assembly = System.Reflection.Assembly.LoadFrom(this.EnvironmentManager.AppPath + plugInTypeInfo.AssemblyName);
 						}
 						catch (Exception ex)
 						{
@@ -541,15 +541,18 @@ namespace Norlanor
 			StatusMessage(Norlanor.CultureManager.GetString("System.ClosingAppMsg"), Norlanor.CultureManager.GetString("System.ShuttingDownMgrsMsg"));
 
 			// Waits up to 6 s for the save loop and writes any pending settings.
-			_userSettingsManager.Dispose();
+			if (_userSettingsManager != null)
+				_userSettingsManager.Dispose();
 			_userSettingsManager = null;
 
-			_themeManager.Dispose();
+			if (_themeManager != null)
+				_themeManager.Dispose();
 			_themeManager = null;
 
 			_environmentManager = null;
 
-			_workflowManager.Dispose();
+			if (_workflowManager != null)
+				_workflowManager.Dispose();
 			_workflowManager = null;
 
 			this.DeviceManager.TASKBAR_Show();

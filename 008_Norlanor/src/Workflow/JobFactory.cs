@@ -19,7 +19,7 @@ namespace Norlanor.Workflow
             {
                 // Load failures are rethrown with the assembly and job names so a bad template
                 // entry can be traced; the original exception is kept as the inner one.
-                asm = Assembly.LoadFrom(jt.AssemblyName);
+                asm = Assembly.LoadFrom(NorlanorCore.Instance.EnvironmentManager.AppPath + jt.AssemblyName);
             }
             catch (System.Exception ex)
             {
