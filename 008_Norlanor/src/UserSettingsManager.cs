@@ -86,10 +86,10 @@ namespace Norlanor
 			_settingList.ListChanged += new ListChangedEventHandler(_settingList_ListChanged);
 
 			_settingDictionary.Clear();
-			// Dictionary.Add throws on duplicate keys in the file. Lookups lower-case the key, so
-			// only entries whose Key is lower case can be found.
+			// Dictionary.Add throws on duplicate keys in the file. Keys are stored lower-cased, as
+			// lookups lower-case the key.
 			for (int i = 0; i < _settingList.Count; i++)
-				_settingDictionary.Add(_settingList[i].Key, _settingList[i]);
+				_settingDictionary.Add(_settingList[i].Key.ToLower(), _settingList[i]);
 
 			// Reset before the thread starts, so Dispose waits for this loop to finish.
 			_saveLoopExitedFlag.Reset();
@@ -129,9 +129,11 @@ namespace Norlanor
 			// Calls to Save from the loop and from Dispose run one at a time.
 			lock (_settingList)
 			{
+				// Cleared first, so a change made while the list is written marks it dirty again.
+				_isSettingListDirty = false;
 				retVal = XMLUtil.ToXMLFile<BindingList<Setting>>(_settingList, _filePath);
-				if (retVal)
-					_isSettingListDirty = false;
+				if (!retVal)
+					_isSettingListDirty = true;
 			}
 
 			return retVal;
@@ -143,11 +145,14 @@ namespace Norlanor
 		/// </summary>
 		public bool AddUserSetting(Setting userSetting)
 		{
-			if (_settingDictionary.ContainsKey(userSetting.Key))
-				return false;
+			lock (_settingList)
+			{
+				if (_settingDictionary.ContainsKey(userSetting.Key.ToLower()))
+					return false;
 
-			_settingList.Add(userSetting);
-			_settingDictionary.Add(userSetting.Key, userSetting);
+				_settingList.Add(userSetting);
+				_settingDictionary.Add(userSetting.Key.ToLower(), userSetting);
+			}
 			return true;
 		}
 
