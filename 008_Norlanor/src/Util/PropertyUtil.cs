@@ -71,7 +71,8 @@ namespace Norlanor.Util
 		{
 			Type retVal = null;
 			
-			List<PropertyInfoEx> propertyInfoExList = GetPropertyInfoExList(GetRootObject(dataObject, ref propertyPath), propertyPath);
+			object rootObject = GetRootObject(dataObject, ref propertyPath);
+			List<PropertyInfoEx> propertyInfoExList = (rootObject != null) ? GetPropertyInfoExList(rootObject, propertyPath) : new List<PropertyInfoEx>();
 
 			if (propertyInfoExList.Count > 0)
 			{
