@@ -19,7 +19,7 @@ namespace Norlanor.Util
         public static Bitmap ToBitmap(string signatureData, Color forecolor, Color backcolor)
         {
             SignatureMetaData meta = new SignatureMetaData(signatureData);
-            Bitmap image = new Bitmap(meta.Width, meta.Height);
+            Bitmap image = new Bitmap(Math.Max(1, meta.Width), Math.Max(1, meta.Height));
             using (Graphics gx = Graphics.FromImage(image)) 
             {
                 gx.Clear(backcolor);
