@@ -58,8 +58,9 @@ namespace Norlanor.Util
                 if (File.Exists(filePath))
                     File.Delete(filePath);
                 // Missing parent directories are created so the writer can open the file.
-                if (!Directory.Exists(Path.GetDirectoryName(filePath)))
-                    Directory.CreateDirectory(Path.GetDirectoryName(filePath));
+                string directoryName = Path.GetDirectoryName(filePath);
+                if (!String.IsNullOrEmpty(directoryName) && !Directory.Exists(directoryName))
+                    Directory.CreateDirectory(directoryName);
                 // Set Up Serialize Object
                 XmlSerializer aSerializer = GetXmlSerializer(typeof(T));
                 // Create Writer
