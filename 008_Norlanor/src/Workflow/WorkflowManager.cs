@@ -87,7 +87,10 @@ namespace Norlanor.Workflow
 				// The key is only the lower-cased file name, so the folder is ignored and names
 				// differing only in case share one entry.
 				string workflowFileName = Path.GetFileName(workflowTemplatePath).ToLower();
-				if(! _workflowTemplateCache.ContainsKey(workflowFileName))
+				bool cached;
+				lock (_cacheLock)
+					cached = _workflowTemplateCache.ContainsKey(workflowFileName);
+				if(! cached)
 				{
 					WorkflowTemplate workflowTemplate = XMLUtil.FromXMLFile<WorkflowTemplate>(workflowTemplatePath);
                     if (workflowTemplate == null)
@@ -98,7 +101,7 @@ namespace Norlanor.Workflow
 					{
 						lock (_cacheLock)
 						{
-							// Checked again under the lock because the check above is unlocked.
+							// Checked again because another thread may have added it meanwhile.
 							// The background loader and a caller may both parse the same file, and
 							// only the first add counts; the other returns false.
 							if(! _workflowTemplateCache.ContainsKey(workflowFileName))
@@ -167,19 +170,19 @@ namespace Norlanor.Workflow
 		{
 			WorkflowTemplate templateToRun = null; ;
 			string workflowFileName = workflowTemplateFileName.ToLower();
-			if(_workflowTemplateCache.ContainsKey(workflowFileName))
+			lock (_cacheLock)
 			{
-				templateToRun = _workflowTemplateCache[workflowFileName];
+				_workflowTemplateCache.TryGetValue(workflowFileName, out templateToRun);
 			}
-			else
+			if(templateToRun == null)
 			{
 				// Loads using the caller's casing, then looks up the lower-cased key. Null is
 				// returned if loading fails.
 				LoadWorkflowTemplate(_workflowDirectory + workflowTemplateFileName);
 
-				if (_workflowTemplateCache.ContainsKey(workflowFileName))
+				lock (_cacheLock)
 				{
-					templateToRun = _workflowTemplateCache[workflowFileName];
+					_workflowTemplateCache.TryGetValue(workflowFileName, out templateToRun);
 				}				
 			}
 
