@@ -75,6 +75,7 @@ namespace SiteFID_Monitor
 
             if (m_workThread == null)
             {
+                m_cancel = false;
                 m_workThread = new System.Threading.Thread(this.DoWork);
                 m_workThread.IsBackground = true;
                 m_workThread.Name = this.GetType().FullName + "_DoWork";
@@ -83,8 +84,8 @@ namespace SiteFID_Monitor
         }
 
         /// <summary>
-        /// Releasing the reference does not stop the thread: DoWork keeps looping until Cancel
-        /// becomes true, and the next activation starts another one.
+        /// Sets Cancel so DoWork leaves its loop, then releases the reference; the next
+        /// activation starts a new work thread.
         /// </summary>
         protected override void OnDeactivate(System.EventArgs e)
         {
@@ -94,6 +95,7 @@ namespace SiteFID_Monitor
 
             m_animationSequence = 0;
 
+            m_cancel = true;
             m_workThread = null;
 
             GC.Collect();
