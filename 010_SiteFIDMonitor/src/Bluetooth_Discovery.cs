@@ -369,7 +369,15 @@ namespace SiteFID_Monitor
             // Runs on the discovery thread, not the UI thread. The collection is stored before the
             // running flag is cleared, so the wait-animation tick only reads m_btDevices after it
             // has been set.
-            this.m_btDevices = DISCOVER_DEVICES();
+            try
+            {
+                this.m_btDevices = DISCOVER_DEVICES();
+            }
+            catch (System.Exception ex)
+            {
+                this.m_btDevices = null;
+                LogManager.Log(LogLevel.ERROR, "bt discovery", "Error in " + this.GetType().FullName + ".RunDeviceDiscoveryThread(). Exception: " + ex.Message);
+            }
 
             // Clearing this flag is the only signal the UI gets that discovery has finished. The
             // wait-animation tick polls it every 200 ms and then calls PostDeviceDiscovery on the
