@@ -192,7 +192,9 @@ namespace SiteFID_Monitor
             m_body = (UIList)GetExtendedAttribute("grid_Body");
             m_actionBar = (UIPanel)GetExtendedAttribute("dp_Action");
 
+            m_actionBar.FieldClicked -= new UIPanel.FieldClickedEventHandler(m_actionBar_FieldClicked);
             m_actionBar.FieldClicked += new UIPanel.FieldClickedEventHandler(m_actionBar_FieldClicked);
+            m_body.FieldClicked -= new UIList.FieldClickedEventHandler(m_body_FieldClicked);
             m_body.FieldClicked += new UIList.FieldClickedEventHandler(m_body_FieldClicked);
             
             List<ValidValue> validValues = null;
