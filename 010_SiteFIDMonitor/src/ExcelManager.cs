@@ -84,6 +84,8 @@ namespace SiteFID_Monitor
                 Directory.CreateDirectory(tempFolderName);
             }
 
+            CleanupWorkbooks();
+
             // The temporary writers below open in append mode, so leftovers from an earlier export
             // must be deleted here or their rows would precede the new ones.
             if (File.Exists(tempFolderName + Path.DirectorySeparatorChar + summaryTempFileName))
@@ -371,7 +373,7 @@ namespace SiteFID_Monitor
                 foreach (var value in rowData)
                 {
                     WriteToFileStream("<ss:Cell>", streamType);
-                    WriteToFileStream("<ss:Data ss:Type=\"String\">" + value + "</ss:Data>", streamType);
+                    WriteToFileStream("<ss:Data ss:Type=\"String\">" + System.Security.SecurityElement.Escape(value) + "</ss:Data>", streamType);
                     WriteToFileStream("</ss:Cell>", streamType);
                 }
                 WriteToFileStream("</ss:Row>", streamType);
