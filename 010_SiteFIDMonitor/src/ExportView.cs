@@ -242,6 +242,11 @@ namespace SiteFID_Monitor
             if (System.IO.File.Exists(targetFile))
             {                
                 loadedScan = IntegratedScan.FromXML(targetFile);
+                if (loadedScan == null)
+                {
+                    LoggingService.Log('I', "Loading Master Scan File Complete - Failed to load from XML");
+                    return null;
+                }
                 //Add assumption in here of the external file reference that updates the header to the file that comes from the selected filename
                 lsRef = new ExternalFileReference();
                 lsRef.FileName = loadedScan.SiteEventHeader.MasterFileName + ".exml";
@@ -2070,9 +2075,9 @@ namespace SiteFID_Monitor
         {
             try
             {
-                // Bytes are hashed in the system default encoding. A checker has to hash the file
-                // with that same encoding to get the same sum.
-                byte[] barr = System.Text.Encoding.Default.GetBytes(str);
+                // Bytes are hashed as UTF-8, the encoding the StreamWriters write, so the sum
+                // covers the same bytes that are in the file.
+                byte[] barr = System.Text.Encoding.UTF8.GetBytes(str);
                 hasher.TransformBlock(barr, 0, barr.Length, barr, 0);
             }
             catch (Exception)
