@@ -331,15 +331,16 @@ namespace SiteFID_Monitor
 
                 SiteFID_Monitor.WDA_ConnectionManager.Log(string.Format("Bluetooth Radio State: {0}", SystemService.BluetoothRadioState));
 
+                BluetoothClient newClient = null;
                 try
                 {
                     BluetoothEndPoint serverEndPoint = new BluetoothEndPoint(parsedAddress, serialGuid);
 
                     // Now we can get our bluetooth client connection to our sensor
-                    m_btClient = new BluetoothClient();
+                    newClient = new BluetoothClient();
 
                     SiteFID_Monitor.WDA_ConnectionManager.Log(deviceName + ": Attempting connection to BT endpoint address:" + serverEndPoint.Address);
-                    m_btClient.BeginConnect(serverEndPoint, new AsyncCallback(AsyncConnect), pairedDeviceToConnect);
+                    newClient.BeginConnect(serverEndPoint, new AsyncCallback(AsyncConnect), pairedDeviceToConnect);
 
                     // wait for a period of time before verifying that we connected.
                     int connectDelay = 10;
@@ -351,13 +352,17 @@ namespace SiteFID_Monitor
                         Thread.Sleep(1000);
                     }
 
-                    if (!m_btClient.Connected)
+                    if (!newClient.Connected)
                     {
                         // The empty exception sends control to the catch below, which reports the
                         // generic cannot-connect message.
                         throw new Exception();
                     }
                     {
+                        // The old link is closed only now, so a failed attempt leaves its stream
+                        // to the reconnect loop's check for data still arriving.
+                        this.DisposeBluetoothConnection();
+                        m_btClient = newClient;
                         m_dataStream = m_btClient.GetStream();
                         m_streamReader = new StreamReader(m_dataStream, Encoding.ASCII);
                     }
@@ -369,6 +374,8 @@ namespace SiteFID_Monitor
 
                     SiteFID_Monitor.WDA_ConnectionManager.Log("SiteFID: Connect Error:" + ex.Message);
                     errorMessage = this.cantConnectMessage;
+                    if (newClient != null && newClient != m_btClient)
+                        newClient.Dispose();
                     return false;
                 }
 
