@@ -200,10 +200,10 @@ namespace SiteFID_Monitor
         //adds a point at a given coordinate
         public static void AddPlacemarkOnTheFly(String name, String description, String styleURL, String coordinates)
         {
-            // Text is inserted into the XML as given, without escaping.
+            // Name and description are escaped before being inserted into the XML.
             WriteToFileStream("<Placemark>");
-            WriteToFileStream("<name>" + name + "</name>");
-            WriteToFileStream("<description>" + description + "</description>");
+            WriteToFileStream("<name>" + System.Security.SecurityElement.Escape(name) + "</name>");
+            WriteToFileStream("<description>" + System.Security.SecurityElement.Escape(description) + "</description>");
             WriteToFileStream("<styleUrl>" + styleURL + "</styleUrl>");
             WriteToFileStream("<Point>");
             WriteToFileStream("<coordinates>" + coordinates + "</coordinates>");

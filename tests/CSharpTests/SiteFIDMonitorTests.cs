@@ -299,7 +299,7 @@ namespace CSharpTests
             IntegratedScan scan = new IntegratedScan { SiteEventHeader = NewHeader(site, "Init") };
             scan.AddIntegratedMeasurement(new Measurement { PPM = 30, ExceedancePPM = 25 });
             FIDService.CurrentScan = scan;
-            SaveInstant(901.5, 45.0, -75.0);
+            SaveInstant(901.5, 45.0, -75.0).Comment = "Vent <3> & crack";
             scan.ToXML();
             FIDService.CurrentScan = null;
 
@@ -316,6 +316,17 @@ namespace CSharpTests
             Assert.Contains("901.5", text);
             string sum = Convert.ToBase64String(System.Security.Cryptography.MD5.Create().ComputeHash(file, 0, end));
             Assert.Equal(sum, text.Substring(end));
+
+            // The workbook and the KML keep a comment with markup characters as its text.
+            foreach (string format in new string[] { "XML", "KML" })
+            {
+                view.SiteEventHeader.SelectedMasterDataFileExportFormat = format;
+                view.OutputFileName = period + "." + format;
+                Assert.True(view.ExportMasterDataFilesToSingleExportFile(period));
+                System.Xml.XmlDocument document = new System.Xml.XmlDocument();
+                document.Load(IntegratedScan.ExportFileDirectory + "/" + view.OutputFileName);
+                Assert.Contains("Vent <3> & crack", document.InnerText);
+            }
         }
         [Fact]
         public void TheNextScanOpensOnTheLastUsedSiteEventAndGridWithTheGridsTeam()
