@@ -18,7 +18,7 @@ namespace SiteFID_Monitor
 		/// US survey foot: 3937 / 1200.
 		/// </summary>
 		public const double SURVEY_FEET_PER_METER = 3.2808333333357;
-		public const double METER_PER_SURVEY_FEET = 0.0;
+		public const double METER_PER_SURVEY_FEET = 1200.0 / 3937.0;
 
         // The following data points are calculated
         private double m_AverageValue;
@@ -82,9 +82,13 @@ namespace SiteFID_Monitor
         public double TargetLevel
         {
             get { return m_TargetLevel; }
-            // Unlike the other setters, this one does not call PropertyChanged, so changing only
-            // the target level leaves IsDirty unchanged.
-            set { m_TargetLevel = value; }
+            // Like the other setters, this one calls PropertyChanged, so changing only
+            // the target level sets IsDirty.
+            set
+            {
+                m_TargetLevel = value;
+                PropertyChanged();
+            }
         }
 
         /// <summary>
