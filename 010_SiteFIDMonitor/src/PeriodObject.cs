@@ -59,10 +59,15 @@ namespace SiteFID_Monitor
                 case PeriodObjectType.Weekly:
                     try 
                     {
-                        // Week N is taken as N-1 weeks after 1 January, so week 3 of a year starts
-                        // on 15 January. SetPeriodDate then works the week number back out under
-                        // the current culture's week rule.
-                        SetPeriodDate(System.Globalization.CultureInfo.CurrentCulture.Calendar.AddWeeks(new DateTime(year, 1, 1), (int)periodValue - 1), PeriodObjectType.Weekly);
+                        // Week N is first taken as N-1 weeks after 1 January, and moved on one week
+                        // when the current culture's week rule puts 1 January in the previous year's
+                        // last week. SetPeriodDate then works the week number back out under that rule.
+                        System.Globalization.Calendar cal = System.Globalization.CultureInfo.CurrentCulture.Calendar;
+                        System.Globalization.DateTimeFormatInfo dfi = System.Globalization.DateTimeFormatInfo.CurrentInfo;
+                        DateTime weekDate = cal.AddWeeks(new DateTime(year, 1, 1), (int)periodValue - 1);
+                        if (cal.GetWeekOfYear(weekDate, dfi.CalendarWeekRule, dfi.FirstDayOfWeek) != periodValue)
+                            weekDate = cal.AddWeeks(weekDate, 1);
+                        SetPeriodDate(weekDate, PeriodObjectType.Weekly);
                     }
                     catch(Exception ex) 
                     {
@@ -136,8 +141,7 @@ namespace SiteFID_Monitor
 
         /// <summary>
         /// Only Monthly and Quarterly come from localized labels. Daily, Weekly and Annual are
-        /// fixed English, so for those types this getter's output is not guaranteed to parse back
-        /// through the setter.
+        /// fixed English, which the setter takes too.
         /// </summary>
         public string PeriodTypeString
         {
@@ -185,16 +189,17 @@ namespace SiteFID_Monitor
         }
 
         /// <summary>
-        /// Compares exactly with the current culture's labels. Any string that matches none of
+        /// Compares exactly with the current culture's labels, and with the fixed names that
+        /// PeriodTypeString gives for Daily, Weekly and Annual. Any string that matches none of
         /// them, including an empty one, gives Quarterly. A null argument throws.
         /// </summary>
         public PeriodObjectType GetPeriodTypeFromString(string periodType)
         {
-            if (periodType.Equals(Norlanor.CultureManager.GetString("LBL.Daily")))
+            if (periodType.Equals(Norlanor.CultureManager.GetString("LBL.Daily")) || periodType == "Daily")
             {
                 return PeriodObjectType.Daily;
             }
-            else if (periodType.Equals(Norlanor.CultureManager.GetString("LBL.Weekly")))
+            else if (periodType.Equals(Norlanor.CultureManager.GetString("LBL.Weekly")) || periodType == "Weekly")
             {
                 return PeriodObjectType.Weekly;
             }
@@ -202,7 +207,7 @@ namespace SiteFID_Monitor
             {
                 return PeriodObjectType.Monthly;
             }
-            else if (periodType.Equals(Norlanor.CultureManager.GetString("LBL.Annual")))
+            else if (periodType.Equals(Norlanor.CultureManager.GetString("LBL.Annual")) || periodType == "Annual")
             {
                 return PeriodObjectType.Annual;
             }
