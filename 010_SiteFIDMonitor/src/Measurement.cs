@@ -1,5 +1,6 @@
 using System;
 using System.Collections.Generic;
+using System.Globalization;
 using System.Xml.Serialization;
 
 namespace SiteFID_Monitor
@@ -65,23 +66,23 @@ namespace SiteFID_Monitor
         [XmlIgnore]
         public string LatitudeStringValue
         {
-            get { return Lat.Equals(0.0) ? "N/A" : Lat.ToString("#0.000000"); }
+            get { return Lat.Equals(0.0) ? "N/A" : Lat.ToString("#0.000000", CultureInfo.InvariantCulture); }
         }
 
         [XmlIgnore]
         public string LongitudeStringValue
         {
-            get { return Lon.Equals(0.0) ? "N/A" : Lon.ToString("#0.000000"); }
+            get { return Lon.Equals(0.0) ? "N/A" : Lon.ToString("#0.000000", CultureInfo.InvariantCulture); }
         }
 
         private string PPMStringValue
         {
-            get { return m_PPM == double.MinValue ? Sample.DefaultReadingAsNotAvailable : m_PPM.ToString("#0.0"); }
+            get { return m_PPM == double.MinValue ? Sample.DefaultReadingAsNotAvailable : m_PPM.ToString("#0.0", CultureInfo.InvariantCulture); }
         }
 
         private static string StringValue(double value)
         {
-            return value.Equals(0.0) ? "N/A" : value.ToString("#0.000");
+            return value.Equals(0.0) ? "N/A" : value.ToString("#0.000", CultureInfo.InvariantCulture);
         }
 
         /// <summary>Column labels of CSV_Data (instantaneous readings).</summary>
@@ -103,8 +104,8 @@ namespace SiteFID_Monitor
             get
             {
                 return String.Join(",", new string[] {
-                    m_ID, TimeStamp.ToString("yyyy-MM-dd hh:mm:ss tt"), PPMStringValue, BackgroundOffsetPPM.ToString("#0.0"),
-                    ExceedancePPM.ToString("#0.0"), IsExceedance ? "YES" : "NO", StringValue(Northing), StringValue(Easting),
+                    m_ID, TimeStamp.ToString("yyyy-MM-dd hh:mm:ss tt"), PPMStringValue, BackgroundOffsetPPM.ToString("#0.0", CultureInfo.InvariantCulture),
+                    ExceedancePPM.ToString("#0.0", CultureInfo.InvariantCulture), IsExceedance ? "YES" : "NO", StringValue(Northing), StringValue(Easting),
                     LatitudeStringValue, LongitudeStringValue, StringValue(Elevation), PDOP ?? "N/A", HDOP ?? "N/A", VDOP ?? "N/A",
                     SatellitesUsed ?? "N/A", UTC ?? "N/A", SiteTeam == null ? "" : SiteTeam.Name, m_Comment.Replace(',', ';') });
             }

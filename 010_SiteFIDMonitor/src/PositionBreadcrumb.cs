@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.Windows.Forms;
 using System.Xml.Serialization;
+using System.Globalization;
 
 namespace SiteFID_Monitor
 {
@@ -42,7 +43,7 @@ namespace SiteFID_Monitor
                 // gives "45.123457".
                 if (!m_Lat.Equals(0.0))
                 {
-                    return m_Lat.ToString("#0.000000");
+                    return m_Lat.ToString("#0.000000", CultureInfo.InvariantCulture);
                 }
                 else { return "N/A"; }
             }
@@ -59,7 +60,7 @@ namespace SiteFID_Monitor
             {
                 if (!m_Lon.Equals(0.0))
                 {
-                    return m_Lon.ToString("#0.000000");
+                    return m_Lon.ToString("#0.000000", CultureInfo.InvariantCulture);
                 }
                 else { return "N/A"; }
             }
@@ -76,7 +77,7 @@ namespace SiteFID_Monitor
             {
                 if (!m_Northing.Equals(0.0))
                 {
-                    return m_Northing.ToString("#0.000000");
+                    return m_Northing.ToString("#0.000000", CultureInfo.InvariantCulture);
                 }
                 else { return "N/A"; }
             }
@@ -93,7 +94,7 @@ namespace SiteFID_Monitor
             {
                 if (!m_Easting.Equals(0.0))
                 {
-                    return m_Easting.ToString("#0.000000");
+                    return m_Easting.ToString("#0.000000", CultureInfo.InvariantCulture);
                 }
                 else { return "N/A"; }
             }
