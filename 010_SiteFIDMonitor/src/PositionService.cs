@@ -648,12 +648,14 @@ namespace SiteFID_Monitor
             /// </summary>
             public override bool IsPositionValid()
             {
-                return m_currentPosition != null && m_currentPosition.LatitudeValid && m_currentPosition.LongitudeValid && this.Fix() > 0;
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                return pos != null && pos.LatitudeValid && pos.LongitudeValid && this.Fix() > 0;
             }
 
             public override double Lat()
             {
-                if (m_currentPosition != null  && m_currentPosition.LatitudeValid)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null  && pos.LatitudeValid)
                 {
                     // A loaded debug latitude wins over the engine, but only while the engine
                     // itself reports a valid latitude.
@@ -663,7 +665,7 @@ namespace SiteFID_Monitor
                     }
                     else
                     {
-                        return m_currentPosition.Latitude;
+                        return pos.Latitude;
                     }
                 }
                 return 0.0;
@@ -671,7 +673,8 @@ namespace SiteFID_Monitor
 
             public override double Lon()
             {
-                if (m_currentPosition != null && m_currentPosition.LongitudeValid)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null && pos.LongitudeValid)
                 {
                     if (testLongitude != 1000.0)
                     {
@@ -679,7 +682,7 @@ namespace SiteFID_Monitor
                     }
                     else
                     {
-                        return m_currentPosition.Longitude;
+                        return pos.Longitude;
                     }
                 }
                 return 0.0;
@@ -687,38 +690,42 @@ namespace SiteFID_Monitor
 
             public override double Elevation()
             {
-                if (m_currentPosition != null && m_currentPosition.SeaLevelAltitudeValid)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null && pos.SeaLevelAltitudeValid)
                 {
-                    return m_currentPosition.SeaLevelAltitude;
+                    return pos.SeaLevelAltitude;
                 }
                 return 0.0;
             }
 
             public override string LatDegMinSec()
             {
-                if (m_currentPosition != null && m_currentPosition.LatitudeValid)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null && pos.LatitudeValid)
                 {
                     if (testLatitude != 1000.0)
                         return ToDegMinSec(testLatitude, true);
-                    return ToDegMinSec(m_currentPosition.Latitude, true);
+                    return ToDegMinSec(pos.Latitude, true);
                 }
                 return "not available";
             }
 
             public override string LonDegMinSec()
             {
-                if (m_currentPosition != null && m_currentPosition.LongitudeValid)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null && pos.LongitudeValid)
                 {
                     if (testLongitude != 1000.0)
                         return ToDegMinSec(testLongitude, false);
                     else
-                        return ToDegMinSec(m_currentPosition.Longitude, false);
+                        return ToDegMinSec(pos.Longitude, false);
                 }
                 return "not available";
             }
 
             public override string Status()
             {
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
                 string gpsStr = null;
 
                 // The checks run from the most basic failure to the most specific fix state. The
@@ -731,19 +738,19 @@ namespace SiteFID_Monitor
                 {
                     gpsStr = "GPS_STATUS.NOT_OPEN";
                 }
-                else if (m_currentPosition == null)
+                else if (pos == null)
                 {
                     gpsStr = "GPS_STATUS.AQUIRING_FIX";
                 }
-                else if (m_currentPosition.PositionFixType == FixType.NotAvailable)
+                else if (pos.PositionFixType == FixType.NotAvailable)
                 {
                     gpsStr = "GPS_STATUS.AQUIRING_FIX";
                 }
-                else if (m_currentPosition.PositionFixType == FixType.TwoDimensional)
+                else if (pos.PositionFixType == FixType.TwoDimensional)
                 {
                     gpsStr = "GPS_STATUS.2DFIX";
                 }
-                else if (m_currentPosition.PositionFixType == FixType.ThreeDimensional)
+                else if (pos.PositionFixType == FixType.ThreeDimensional)
                 {
                     gpsStr = "GPS_STATUS.3DFIX";
                 }
@@ -757,9 +764,10 @@ namespace SiteFID_Monitor
 
             public override string SatsUsed()
             {
-                if (m_currentPosition != null && m_currentPosition.SatelliteCountValid)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null && pos.SatelliteCountValid)
                 {
-                    return m_currentPosition.SatelliteCount.ToString();
+                    return pos.SatelliteCount.ToString();
                 }
                 return "not available";
             }
@@ -782,11 +790,12 @@ namespace SiteFID_Monitor
 
             public override string UTC_String()
             {
-                if (m_currentPosition != null && m_currentPosition.TimeValid)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null && pos.TimeValid)
                 {
                     // "hh" with "tt" gives a 12-hour clock with an AM/PM marker. The value is the
                     // engine's reported time as stored.
-                    return m_currentPosition.Time.ToString("yyyy-MM-dd hh:mm:ss tt");
+                    return pos.Time.ToString("yyyy-MM-dd hh:mm:ss tt");
                 }
                 return "N/A";
             }
@@ -797,11 +806,12 @@ namespace SiteFID_Monitor
             /// </summary>
             public override int Fix()
             {
-                if (m_currentPosition == null)
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos == null)
                     return 0;
                 else
                 {
-                    switch (m_currentPosition.PositionFixType) {
+                    switch (pos.PositionFixType) {
                         case FixType.NotAvailable:
                             return 0;
                         case FixType.TwoDimensional:
@@ -815,27 +825,31 @@ namespace SiteFID_Monitor
 
             public override bool Has3DFix()
             {
-                return m_currentPosition != null && m_currentPosition.PositionFixType == FixType.ThreeDimensional;
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                return pos != null && pos.PositionFixType == FixType.ThreeDimensional;
             }
 
             public override string HDOP()
             {
-                if (m_currentPosition != null)
-                    return m_currentPosition.HorizontalDilutionOfPrecision.ToString();
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null)
+                    return pos.HorizontalDilutionOfPrecision.ToString();
                 return "N/A";
             }
 
             public override string VDOP()
             {
-                if (m_currentPosition != null)
-                    return m_currentPosition.VerticalDilutionOfPrecision.ToString();
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null)
+                    return pos.VerticalDilutionOfPrecision.ToString();
                 return "N/A";
             }
 
             public override string PDOP()
             {
-                if (m_currentPosition != null)
-                    return m_currentPosition.PositionDilutionOfPrecision.ToString();
+                ENG.GPS.WM.GpsPosition pos = m_currentPosition;
+                if (pos != null)
+                    return pos.PositionDilutionOfPrecision.ToString();
                 return "N/A";
             }
             public override int GPSSignal()
@@ -1585,7 +1599,7 @@ namespace SiteFID_Monitor
                 {
                     list = ValidValueManager.GetValidValues("BaseType");
                 }
-                catch (Exception) { }
+                catch (Exception) { list = new List<ValidValue>(); }
 
                 // Only the "SingleBase" and "VRS" codes are mapped. The first code equal to the
                 // saved base type sets the source base; any other saved type leaves the receiver's
