@@ -383,7 +383,7 @@ namespace SiteFID_Monitor
 
 			// Overlays 0 and 1 hold points and path, so layers start at index 2. HasMaps therefore
 			// needs more than 2 overlays, and the zoom goes to overlay 2.
-			if (OverlayCount > 1)
+			if (OverlayCount > 2)
 			{
 				m_mapView.tpsZoomToOverlay(2);
 			}
@@ -743,6 +743,7 @@ namespace SiteFID_Monitor
 			// next activation starts a new one.
 			if (m_workThread == null)
 			{
+				m_cancel = false;
 				m_workThread = new System.Threading.Thread(new System.Threading.ThreadStart(DoWork));
 				m_workThread.IsBackground = true;
 				m_workThread.Name = this.GetType().FullName + "_DoWork";
@@ -775,6 +776,7 @@ namespace SiteFID_Monitor
 
 			m_AnimationTimer.Enabled = false;
 			m_animationSequence = 0;
+			m_cancel = true;
 			m_workThread = null;
 
 			GC.Collect();
