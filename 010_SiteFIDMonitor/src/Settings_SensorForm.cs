@@ -271,9 +271,8 @@ namespace SiteFID_Monitor
 
         #region WORKER THREAD STUFF
         /// <summary>
-        /// The thread is created only once per activation. OnDeactivate drops the reference but
-        /// never stops it, and m_cancel is never set, so each reactivation leaves one more sleeping
-        /// thread behind.
+        /// The thread is created only once per activation. OnDeactivate sets m_cancel, so the thread
+        /// ends, and drops the reference.
         /// </summary>
         protected override void OnActivated(EventArgs e)
         {
@@ -284,6 +283,7 @@ namespace SiteFID_Monitor
             m_AnimationTimer.Enabled = true;
             if (m_workThread == null)
             {
+                m_cancel = false;
                 m_workThread = new System.Threading.Thread(new ThreadStart(DoWork));
                 m_workThread.IsBackground = true;
                 m_workThread.Name = (this.GetType().FullName + @"_DoWork");
@@ -297,6 +297,7 @@ namespace SiteFID_Monitor
 
             m_AnimationTimer.Enabled = false;
             m_animationSequence = 0;
+            m_cancel = true;
             m_workThread = null;
             GC.Collect();
         }
@@ -380,7 +381,7 @@ namespace SiteFID_Monitor
 
 
         /// <summary>
-        /// Loops until Cancel becomes true; nothing in this class sets it.
+        /// Loops until Cancel becomes true; OnDeactivate sets it.
         /// </summary>
         protected virtual void DoWork()
         {
