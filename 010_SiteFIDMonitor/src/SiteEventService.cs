@@ -272,8 +272,15 @@ namespace SiteFID_Monitor
                     fsRead = new FileStream(siteListFilePath, FileMode.Open, FileAccess.Read);
                     xmlRead = new XmlSerializer(typeof(List<Site>));
 
-                    // A stream left open by a deserialisation failure is not closed on this path.
-                    s_siteList = (List<Site>)xmlRead.Deserialize(fsRead);
+                    // The stream is closed even when deserialisation fails.
+                    try
+                    {
+                        s_siteList = (List<Site>)xmlRead.Deserialize(fsRead);
+                    }
+                    finally
+                    {
+                        fsRead.Close();
+                    }
 
                     fsRead.Close();
                     fsRead = null;
@@ -320,7 +327,14 @@ namespace SiteFID_Monitor
                         fsRead = new FileStream(siteListFilePath, FileMode.Open, FileAccess.Read);
                         xmlRead = new XmlSerializer(typeof(List<Site>));
 
-                        s_siteList = (List<Site>)xmlRead.Deserialize(fsRead);
+                        try
+                        {
+                            s_siteList = (List<Site>)xmlRead.Deserialize(fsRead);
+                        }
+                        finally
+                        {
+                            fsRead.Close();
+                        }
 
                         fsRead.Close();
                         fsRead = null;
