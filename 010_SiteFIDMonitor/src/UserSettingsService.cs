@@ -55,9 +55,15 @@ namespace SiteFID_Monitor
 					FileStream fileStream = null;
 					XmlSerializer serializer = null;
 					fileStream = new FileStream(sFile, FileMode.Open, FileAccess.Read);
-					serializer = new XmlSerializer(typeof(UserSettings));
-					s_Settings = (UserSettings)serializer.Deserialize(fileStream);
-					fileStream.Close();
+					try
+					{
+						serializer = new XmlSerializer(typeof(UserSettings));
+						s_Settings = (UserSettings)serializer.Deserialize(fileStream);
+					}
+					finally
+					{
+						fileStream.Close();
+					}
 					fileStream = null;
 					serializer = null;
 					// Freshly loaded settings match the file on disk, so they start out clean.

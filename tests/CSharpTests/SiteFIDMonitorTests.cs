@@ -120,6 +120,15 @@ namespace CSharpTests
             Assert.Equal("127.0.0.1", loaded.DefaultGNSSContact.NtripServerAddress);
             Assert.Equal(2101, loaded.DefaultGNSSContact.NtripServerPort);
             Assert.Equal("ann", loaded.SiteGlobalConfig.LastUser.NameLast);
+
+            // A corrupt file gives the defaults, and the next save writes over it.
+            File.WriteAllText(SiteMasterData.ProgramDataDirectory + Path.DirectorySeparatorChar + "UserSettings.xml", "<UserSettings><");
+            UserSettingsService.Load();
+            Assert.Equal(new UserSettings().Integrated_SampleRate_Seconds, UserSettingsService.Settings.Integrated_SampleRate_Seconds);
+            UserSettingsService.Settings.Integrated_SampleRate_Seconds = 7;
+            UserSettingsService.Save();
+            UserSettingsService.Load();
+            Assert.Equal(7, UserSettingsService.Settings.Integrated_SampleRate_Seconds);
         }
 
         [Fact]
