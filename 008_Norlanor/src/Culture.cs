@@ -111,19 +111,19 @@ namespace Norlanor
             if (string.IsNullOrEmpty(filePath))
                 throw new ArgumentException("File Path is null or empty");
 
-            Culture ctme;
+            Culture culture;
 
             try
             {
-                ctme = XMLUtil.FromXMLFile<Culture>(filePath);
+                culture = XMLUtil.FromXMLFile<Culture>(filePath);
             }
             catch (Exception ex)
             {
-                ctme = null;
+                culture = null;
                 LogManager.Log(LogLevel.ERROR, LOGGER_NAME, @"Unknown error detected, see exception", ex);
             }
 
-            if (ctme == null)
+            if (culture == null)
             {
                 LogManager.Log(LogLevel.WARN, LOGGER_NAME, string.Format(@"Unable to load culture with file name[{0}].", filePath));
             }
@@ -131,11 +131,11 @@ namespace Norlanor
             {
                 // The dictionary can only be built here. The serializer fills CategoriesData
                 // through the setter after the constructor has run.
-                ctme._filePath = filePath;
-                ctme.InitializeDictionary();
+                culture._filePath = filePath;
+                culture.InitializeDictionary();
             }
 
-            return ctme;
+            return culture;
         }
 
         public bool ToXMLFile(string filePath)
