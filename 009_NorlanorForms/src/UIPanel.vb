@@ -1441,40 +1441,40 @@ Public Class UIPanel
                     Exit Sub
                 End If
 
-                Dim her As Norlanor.Forms.ShowSipEventArgs = New Norlanor.Forms.ShowSipEventArgs
+                Dim sipArgs As Norlanor.Forms.ShowSipEventArgs = New Norlanor.Forms.ShowSipEventArgs
 
                 Select Case d.EditMask
                     Case EditMask.None
-                        her.SipType = SipType.ShowStandard
+                        sipArgs.SipType = SipType.ShowStandard
                     Case EditMask.Dates
-                        her.SipType = SipType.ShowDate
-                        her.DateFormatString = d.FormatString
+                        sipArgs.SipType = SipType.ShowDate
+                        sipArgs.DateFormatString = d.FormatString
                     Case EditMask.Times
-                        her.SipType = SipType.ShowTime
-                        her.DateFormatString = d.FormatString
+                        sipArgs.SipType = SipType.ShowTime
+                        sipArgs.DateFormatString = d.FormatString
                     Case EditMask.DateTimes
-                        her.SipType = SipType.ShowDateTime
-                        her.DateFormatString = d.FormatString
+                        sipArgs.SipType = SipType.ShowDateTime
+                        sipArgs.DateFormatString = d.FormatString
                     ' Any other mask gets the numeric input panel.
                     Case Else ' Defaults to Numeric
-                        her.SipType = SipType.ShowNumeric
+                        sipArgs.SipType = SipType.ShowNumeric
                 End Select
 
-                her.TargetPropertyType = d.PropertyType
-                her.TargetDataSource = m_dataContainer.DataObject
-                her.TargetPropertyName = d.PropertyName
-                her.TextRK = d.FieldDisplayNameRK
+                sipArgs.TargetPropertyType = d.PropertyType
+                sipArgs.TargetDataSource = m_dataContainer.DataObject
+                sipArgs.TargetPropertyName = d.PropertyName
+                sipArgs.TextRK = d.FieldDisplayNameRK
 
-                her.Mask = d.EditMask
-                her.MaxLen = d.EditMaxLength
+                sipArgs.Mask = d.EditMask
+                sipArgs.MaxLen = d.EditMaxLength
 
-                her.PasswordChar = d.PasswordChar
+                sipArgs.PasswordChar = d.PasswordChar
 
-                her.EditFullScreen = True
+                sipArgs.EditFullScreen = True
 
                 ' The ShowSip handler opens the full-screen editor with the target data. The
                 ' panel itself writes no value here.
-                RaiseEvent ShowSip(Me, her)
+                RaiseEvent ShowSip(Me, sipArgs)
 
             End If
 
@@ -1490,28 +1490,28 @@ Public Class UIPanel
                     Exit Sub
                 End If
 
-                Dim her As Norlanor.Forms.ShowSipEventArgs = New Norlanor.Forms.ShowSipEventArgs
+                Dim sipArgs As Norlanor.Forms.ShowSipEventArgs = New Norlanor.Forms.ShowSipEventArgs
 
 
-                her.TargetPropertyName = s.PropertyName
-                her.TargetDataSource = m_dataContainer.DataObject
-                her.TextRK = s.FieldDisplayNameRK
+                sipArgs.TargetPropertyName = s.PropertyName
+                sipArgs.TargetDataSource = m_dataContainer.DataObject
+                sipArgs.TextRK = s.FieldDisplayNameRK
 
                 ' Editable signatures get the capture sip, others a read-only sip
                 If s.IsEditable AndAlso s.EditConditions.EvaluateByLogicalOperator(m_dataContainer.DataObject) Then
                     If s.Validate(m_dataContainer.DataObject) = False Then
-                        her.AutoClearSignature = True
+                        sipArgs.AutoClearSignature = True
                     End If
-                    her.SipType = SipType.ShowSignature
+                    sipArgs.SipType = SipType.ShowSignature
                 Else
-                    her.SipType = SipType.ShowSignatureReadOnly
+                    sipArgs.SipType = SipType.ShowSignatureReadOnly
                 End If
 
-                her.TargetPropertyType = GetType(String)
+                sipArgs.TargetPropertyType = GetType(String)
 
-                her.EditFullScreen = True
+                sipArgs.EditFullScreen = True
 
-                RaiseEvent ShowSip(Me, her)
+                RaiseEvent ShowSip(Me, sipArgs)
 
             Else
                 ' In-place capture stays open until CancelEditSignatureElement.
@@ -1751,22 +1751,22 @@ Public Class UIPanel
         ' Stays set until CancelEditSignatureElement raises HideSip.
         m_editingSignature = True
 
-        Dim her2 As Norlanor.Forms.ShowSipEventArgs = New Norlanor.Forms.ShowSipEventArgs
+        Dim sipArgs As Norlanor.Forms.ShowSipEventArgs = New Norlanor.Forms.ShowSipEventArgs
 
-        her2.SignaturePropertyName = s.PropertyName
-        her2.SignatureDataSource = FC.DataObject
+        sipArgs.SignaturePropertyName = s.PropertyName
+        sipArgs.SignatureDataSource = FC.DataObject
 
         ' Editable signatures get the capture sip, others a read-only sip
         If s.IsEditable AndAlso s.EditConditions.EvaluateByLogicalOperator(FC.DataObject) Then
             If s.Validate(FC.DataObject) = False Then
-                her2.AutoClearSignature = True
+                sipArgs.AutoClearSignature = True
             End If
-            her2.SipType = SipType.ShowSignature
+            sipArgs.SipType = SipType.ShowSignature
         Else
-            her2.SipType = SipType.ShowSignatureReadOnly
+            sipArgs.SipType = SipType.ShowSignatureReadOnly
         End If
 
-        RaiseEvent ShowSip(Me, her2)
+        RaiseEvent ShowSip(Me, sipArgs)
     End Sub
 
     Private Sub CancelEditSignatureElement()
