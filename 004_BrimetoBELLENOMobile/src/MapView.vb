@@ -893,18 +893,18 @@ Public Class MapView
     Private Sub ZoomOverXYXY(ByVal strXYXY As String, ByVal dScale As Double)
         Dim dx As Double
         Dim dy As Double
-        Dim dOvN As pt3d
+        Dim centre As pt3d
 
         dx = pocUtils.nef(2, strXYXY) - pocUtils.nef(0, strXYXY)
         dy = pocUtils.nef(3, strXYXY) - pocUtils.nef(1, strXYXY)
 
-        dOvN.x = (pocUtils.nef(2, strXYXY) + pocUtils.nef(0, strXYXY)) / 2
-        dOvN.y = (pocUtils.nef(3, strXYXY) + pocUtils.nef(1, strXYXY)) / 2
+        centre.x = (pocUtils.nef(2, strXYXY) + pocUtils.nef(0, strXYXY)) / 2
+        centre.y = (pocUtils.nef(3, strXYXY) + pocUtils.nef(1, strXYXY)) / 2
 
         If dy > dx Then dx = dy
         dx *= 1.1
         If dx < dScale Then dx = dScale
-        tpsSetMapCentre(dOvN.x, dOvN.y, dx)
+        tpsSetMapCentre(centre.x, centre.y, dx)
     End Sub
     Public Function tpsZoomToID(ByVal iOver As Integer, ByVal bIsLinear As Boolean, ByVal iPtID As Integer, Optional ByVal dMinScale As Double = -1) As Boolean
         Dim s As String
