@@ -324,9 +324,7 @@ namespace SiteFID_Monitor
 
                 ICSIB csib = (ICSIB)unknown;
 
-                byte[] barray = ReadBinaryInfoDatFile(m_CoordinateDatFile.FileName);
-                byte[] dobarray2 = barray;
-                byte[] barray2;
+                byte[] zoneBytes = ReadBinaryInfoDatFile(m_CoordinateDatFile.FileName);
 
                 // Must be reset first: a previous run leaves it false, and the loop below would
                 // never run.
@@ -334,16 +332,15 @@ namespace SiteFID_Monitor
                 // Each pass replaces the first occurrence of the two-byte sequence with one zero
                 // byte. For example, 100 bytes holding 3 occurrences end as 97 bytes. The loop
                 // stops once ReplaceBytes finds none.
-                dobarray2 = ReplaceBytes(dobarray2, new byte[] { 0x5f, 0x30 }, new byte[] { 0x00 });
+                zoneBytes = ReplaceBytes(zoneBytes, new byte[] { 0x5f, 0x30 }, new byte[] { 0x00 });
                 while (keepgoing)
                 {
-                    barray2 = ReplaceBytes(dobarray2, new byte[] { 0x5f, 0x30 }, new byte[] { 0x00 });
-                    dobarray2 = barray2;
+                    zoneBytes = ReplaceBytes(zoneBytes, new byte[] { 0x5f, 0x30 }, new byte[] { 0x00 });
                 }
 
                 // A record that is not a zone makes zrec null; the next lines then throw, and the
                 // catch logs it.
-                IRecord recRead = csib.Read(dobarray2 as Object);
+                IRecord recRead = csib.Read(zoneBytes);
                 IZoneRecord zrec = recRead as IZoneRecord;
                 SelectedZoneRecord = new ZoneRecord(zrec);
                 // Assigns the inner record directly, bypassing the SelectedSystemRecord setter, so
