@@ -36,37 +36,37 @@ namespace SiteFID_Monitor
             m_lastException = null;
             m_calibrationFileDate = DateTime.MinValue;
             Boolean noFileFound = false;
-            string calibrationFilePath;
+            string calibrationFolder;
 
             try
             {
-                calibrationFilePath = CalibrationSummary.ExportFileDirectory;
+                calibrationFolder = CalibrationSummary.ExportFileDirectory;
 
-                if (!Directory.Exists(calibrationFilePath))
+                if (!Directory.Exists(calibrationFolder))
                 {
                     noFileFound = true;
                 }
                 if (!noFileFound)
                 {
-                    string[] readFilePath;
+                    string[] calibrationFiles;
                     string targetReadFilePathFilter;
                     targetReadFilePathFilter = CalibrationSummary.ExportFilePrefix(UserSettingsService.Settings.SensorBTAddress);
                     // Only files whose name starts with the prefix for the configured sensor
                     // Bluetooth address are considered.
-                    readFilePath = Directory.GetFiles(calibrationFilePath, targetReadFilePathFilter + "*.csv");
-                    if (readFilePath.Count() == 0)
+                    calibrationFiles = Directory.GetFiles(calibrationFolder, targetReadFilePathFilter + "*.csv");
+                    if (calibrationFiles.Count() == 0)
                     {
                         noFileFound = true;
                     }
                     else
                     {
-                        if (readFilePath.Count() > 1)
+                        if (calibrationFiles.Count() > 1)
                         {
                             // The last file in ordinal name order is taken as the newest, which
                             // holds only if the names sort by date.
-                            Array.Sort(readFilePath);
+                            Array.Sort(calibrationFiles);
                         }
-                        String filePath = readFilePath[readFilePath.Count() - 1];
+                        String filePath = calibrationFiles[calibrationFiles.Count() - 1];
                         using (StreamReader fileReader = new StreamReader(filePath))
                         {
                             string sLine = "";
