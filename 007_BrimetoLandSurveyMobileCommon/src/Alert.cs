@@ -390,7 +390,7 @@ namespace Brimeto.LandSurveyMobile.Common
 
             private static bool InternalRunQuery(SurveyLocalServiceQuery query, string innerHtml)
             {
-                query["ClientId"] = MyClientId.ToString();
+                query["ClientId"] = MyClientId;
                 // A transport failure and an empty Result are both treated as failure without
                 // logging. Only an explicit non-OK result is logged.
                 if (!query.RunQuery(innerHtml))

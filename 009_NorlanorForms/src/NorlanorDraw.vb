@@ -9,7 +9,7 @@ Public Class NorlanorDraw
     ''' ScaleCoordinate call and then cached, so later changes to the environment's factor are
     ''' not seen.
     ''' </summary>
-    Private Shared _screenScaleFactor As Double = CDbl(Double.MinValue)
+    Private Shared _screenScaleFactor As Double = Double.MinValue
 
     Public Shared Function ScaleCoordinate(ByVal coord As Integer) As Integer
         If _screenScaleFactor = Double.MinValue Then

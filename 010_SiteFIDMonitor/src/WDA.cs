@@ -355,7 +355,7 @@ namespace SiteFID_Monitor
                 }
                 else if (reading.m_nInstReadingType == (int)WDA_READING_TYPE.WDA_READING_TYPE_OVERFLOW)
                 {
-                    fRead = (double)999999.99;
+                    fRead = 999999.99;
                 }
                 else
                 {
@@ -1612,7 +1612,7 @@ namespace SiteFID_Monitor
 
             int timeSpent = t.Minutes * 60 + DateTime.Now.Subtract(WDA_ConnectionManager.CWDA.StartTime).Seconds;
 
-            if (Math.IEEERemainder((double)timeSpent, 30.00) == 0.00)
+            if (Math.IEEERemainder(timeSpent, 30.00) == 0.00)
             {
                 WDA_ConnectionManager.Log("Refreshing stale WDA connection");
 

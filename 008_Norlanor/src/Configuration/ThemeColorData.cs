@@ -45,7 +45,7 @@ namespace Norlanor.Configuration
         public Color ToColor()
         {
             // The three-argument FromArgb gives an opaque colour, with alpha always 255.
-            return Color.FromArgb((int)_red, (int)_green, (int)_blue);
+            return Color.FromArgb(_red, _green, _blue);
         }
     }
 }
