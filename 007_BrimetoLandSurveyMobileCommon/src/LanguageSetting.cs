@@ -42,9 +42,7 @@ namespace Brimeto.LandSurveyMobile.Common
             string languageName = Language + "." + assemblyName;
             if (!string.IsNullOrEmpty(overrideDirectory))
                 directory = overrideDirectory;
-            string resultAssemblyPath = Path.Combine(directory, languageName + ".dll");
-
-          return resultAssemblyPath;
+            return Path.Combine(directory, languageName + ".dll");
         }
         private static void QueryCurrentLanguage()
         {

@@ -50,8 +50,7 @@ namespace Brimeto.LandSurveyMobile.Common
           Type type = types[i];
           if (type.Name == typeName || type.FullName == typeName)
           {
-            object instance = assembly.CreateInstance(type.FullName);
-            return instance;
+            return assembly.CreateInstance(type.FullName);
           }
         }
       }

@@ -300,8 +300,7 @@ namespace Brimeto.LandSurveyMobile.Common
 
                 string ServiceRegistryKey = "HKEY_LOCAL_MACHINE\\Software\\Brimeto Mobile\\Servers";
                 // Returns null if the value is missing, not a string, or cannot be read.
-                string url = Registry.GetValue(ServiceRegistryKey, serviceName, null) as string;
-                return url;
+                return Registry.GetValue(ServiceRegistryKey, serviceName, null) as string;
             }
             catch
             {

@@ -148,8 +148,7 @@ namespace SiteFID_Monitor
         {
             // Each null character is replaced by "_0" before the settings text is compared and
             // loaded.
-            string tmpsettings = TempSettings.Replace("\0", "_0");
-            return tmpsettings;
+            return TempSettings.Replace("\0", "_0");
         }
 
         public static void UpdateCurrentCoordinateSystem(string rawData)

@@ -1939,9 +1939,7 @@ namespace SiteFID_Monitor
                     return 0;
                 }
 
-                double current = m_currentPositionPFToolKit.EstimatedAccuracy;
-
-                return current;
+                return m_currentPositionPFToolKit.EstimatedAccuracy;
             }
             #endregion
 

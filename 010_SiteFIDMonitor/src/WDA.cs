@@ -1535,12 +1535,8 @@ namespace SiteFID_Monitor
         /// </summary>
         private char getCharFromByte(byte bHex)
         {
-            char out1;
-
             int x = Convert.ToInt32(bHex.ToString());
-            out1 = System.Convert.ToChar(x);
-
-            return out1;
+            return System.Convert.ToChar(x);
         }
 
         /// <summary>
