@@ -400,7 +400,7 @@ Public Class PrintReportHeader
                         Dim numImageBytesWritten As Long = 0
                         Dim bytesToRead As Integer
                         Do
-                            bytesToRead = If(numImageBytesWritten < imgRef.ImgFilePreZipLen - 4096, cDefaultBufferSize, (imgRef.ImgFilePreZipLen - numImageBytesWritten))
+                            bytesToRead = If(numImageBytesWritten < imgRef.ImgFilePreZipLen - cDefaultBufferSize, cDefaultBufferSize, (imgRef.ImgFilePreZipLen - numImageBytesWritten))
                             numImageBytesRead = binaryInput.Read(outputBuffer, 0, bytesToRead)
                             If numImageBytesRead <= 0 AndAlso numImageBytesWritten < imgRef.ImgFilePreZipLen Then
                                 oPrintFile.Close()
