@@ -58,7 +58,7 @@ namespace CSharpTests
             ObexMsg connect = new ObexMsg(StatusCode.Connect);
             connect.AddHeader(Header.OBEXVERSION, new byte[] { 0x10 });
             connect.AddHeader(Header.FLAGS, new byte[] { 0x00 });
-            connect.AddHeader(Header.VAR2, new byte[] { 0x20, 0x00 });
+            connect.AddHeader(Header.MAXBUF, new byte[] { 0x20, 0x00 });
             connect.AddHeader(Header.TARGET, new byte[] { 0x00, 0x05, 0xAB, 0xCD });
             byte[] bytes = connect.GetBytes();
             Assert.Equal(new byte[] { 0x80, 0x00, 0x0C, 0x10, 0x00, 0x20, 0x00, 0x46, 0x00, 0x05, 0xAB, 0xCD }, bytes);

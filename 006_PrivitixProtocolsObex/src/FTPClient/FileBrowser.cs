@@ -1039,7 +1039,7 @@ namespace Privitix.Protocols.Obex.FTPClient
                 // Add the target are (Folder Browser)
                 msgPack.AddHeader(Header.OBEXVERSION,new byte[]{0x10});
                 msgPack.AddHeader(Header.FLAGS,new byte[]{0x00});
-                msgPack.AddHeader(Header.VAR2,new byte[]{0xFF,0xFF});
+                msgPack.AddHeader(Header.MAXBUF,new byte[]{0xFF,0xFF});
                 msgPack.AddHeader(Header.TARGET, new byte[]{0x00, 0x13, 0xF9, 0xEC, 0x7B, 0xC4, 
                                                             0x95, 0x3C, 0x11, 0xD2, 0x98, 0x4E, 
                                                             0x52, 0x54, 0x00, 0xDC, 0x9E, 0x09});
@@ -1239,7 +1239,7 @@ namespace Privitix.Protocols.Obex.FTPClient
                 // Add the connect headers
                 msgPack.AddHeader(Header.OBEXVERSION,new byte[]{0x10});
                 msgPack.AddHeader(Header.FLAGS,new byte[]{0x00});
-                msgPack.AddHeader(Header.VAR2,new byte[]{0xFF,0xFF});
+                msgPack.AddHeader(Header.MAXBUF,new byte[]{0xFF,0xFF});
 
                 try
                 {
@@ -1493,7 +1493,7 @@ namespace Privitix.Protocols.Obex.FTPClient
                     msgPack.AddHeader(Header.NAME,dataArray);
                     msgPack.AddHeader(Header.FLAGS,new byte[]{0x02});
                 }
-                msgPack.AddHeader(Header.VAR1,new byte[]{0x00});
+                msgPack.AddHeader(Header.CONSTANTS,new byte[]{0x00});
                 if(m_byteArrayConnID != null)
                     msgPack.AddHeader(Header.CONNID,m_byteArrayConnID);
 
@@ -1575,7 +1575,7 @@ namespace Privitix.Protocols.Obex.FTPClient
                 
                 // Add the path to be created
                 msgPack.AddHeader(Header.NAME,dataArray);
-                msgPack.AddHeader(Header.VAR1,new byte[]{0x00});
+                msgPack.AddHeader(Header.CONSTANTS,new byte[]{0x00});
                 if(m_byteArrayConnID != null)
                     msgPack.AddHeader(Header.CONNID,m_byteArrayConnID);
 

@@ -312,7 +312,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                         { 
                             byte[] target = m_currentRxMsg.GetHeader(Header.TARGET);
                             ObexMsg responseMsg = new ObexMsg(StatusCode.OkFinal);
-                            responseMsg.AddHeader(Header.NCONNID, new byte[1] {0x00});
+                            responseMsg.AddHeader(Header.FLAGS, new byte[1] {0x00});
                             responseMsg.AddHeader(Header.VERSION, new byte[1] {0x10});
                             responseMsg.AddHeader(Header.MAXBUF, BitConverter.GetBytes(m_WriteBigEndianUInt16(ObexService.MaxBufferSize)));
                             
@@ -328,7 +328,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                     case Response.DENIED:
                         {
                             ObexMsg responseMsg = new ObexMsg(StatusCode.Forbidden);
-                            responseMsg.AddHeader(Header.NCONNID, new byte[1] { 0x00 });
+                            responseMsg.AddHeader(Header.FLAGS, new byte[1] { 0x00 });
                             responseMsg.AddHeader(Header.VERSION, new byte[1] {0x10});
                             m_TxQueue.Add(responseMsg);
                             
