@@ -83,18 +83,8 @@ namespace Brimeto.LandSurveyMobile.Common
                 // executes.
                 command.Start();
 
-                lock (commandLock)
-                {
-                    // This command with either call the complete query event, or ignore it. Then clean it up.
-                    // Handlers are cleared before completion is raised, so a second Start would raise no
-                    // events unless subscribers are added again, and a failing handler gets no Cancelled.
-                    EventHandler<QueryEventArgs> handler = querydoneHandler;
-                    querydoneHandler = null;
-                    if (handler != null)
-                    {
-                        handler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Complete, command.Result));
-                    }
-                }
+                // This command with either call the complete query event, or ignore it. Then clean it up.
+                RaiseQueryDone(new QueryEventArgs(QueryEventArgs.StateEnum.Complete, command.Result));
             }
             catch (Exception ex)
             {
@@ -102,24 +92,34 @@ namespace Brimeto.LandSurveyMobile.Common
                 // get a Cancelled event on failure before the handlers are cleared.
                 LoggingClient.Log(Severity.Error, ex.Message);
 
-                lock (commandLock)
+                try
                 {
-                    EventHandler<QueryEventArgs> handler = querydoneHandler;
-                    querydoneHandler = null;
-                    if (handler != null)
-                    {
-                        try
-                        {
-                            handler(this, new QueryEventArgs(QueryEventArgs.StateEnum.Cancelled, QueryResult.Empty));
-                        }
-                        catch (Exception handlerEx)
-                        {
-                            LoggingClient.Log(Severity.Error, handlerEx.Message);
-                        }
-                    }
+                    RaiseQueryDone(new QueryEventArgs(QueryEventArgs.StateEnum.Cancelled, QueryResult.Empty));
+                }
+                catch (Exception handlerEx)
+                {
+                    LoggingClient.Log(Severity.Error, handlerEx.Message);
                 }
             }
             
+        }
+
+        /// <summary>
+        /// Raises the query's end once: the handlers are cleared before it is raised, so a second
+        /// Start raises no events unless subscribers are added again, and a handler that throws on
+        /// Complete is not sent a Cancelled as well.
+        /// </summary>
+        private void RaiseQueryDone(QueryEventArgs args)
+        {
+            lock (commandLock)
+            {
+                EventHandler<QueryEventArgs> handler = querydoneHandler;
+                querydoneHandler = null;
+                if (handler != null)
+                {
+                    handler(this, args);
+                }
+            }
         }
 
 
