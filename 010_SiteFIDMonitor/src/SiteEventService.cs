@@ -282,7 +282,6 @@ namespace SiteFID_Monitor
                         fsRead.Close();
                     }
 
-                    fsRead.Close();
                     fsRead = null;
                     xmlRead = null;
 
@@ -336,7 +335,6 @@ namespace SiteFID_Monitor
                             fsRead.Close();
                         }
 
-                        fsRead.Close();
                         fsRead = null;
                         xmlRead = null;
                     }
