@@ -46,7 +46,7 @@ namespace CSharpTests
             UserSettingsService.Settings.SensorDeviceName = kind;
             UserSettingsService.Settings.SelectedWDA = wda;
             int flameOutCode = UserSettingsService.Settings.FlameOutCode;
-            FIDEngine engine = new FIDEngine();
+            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
             engine.BTAddress = address;
             string error = null;
             Assert.True(engine.StartPolling(ref error), error);
@@ -116,16 +116,27 @@ namespace CSharpTests
                 precision.IsComplete = true;
             }
             calibration.CurrentMeasurementIndex = 1;
-            for (int i = 0; i < 200 && engine.LastReading.PPM != 12.5; i++)
-                Thread.Sleep(50);
-            Assert.Equal(12.5, engine.LastReading.PPM);
+            // A flame-out ends the capture, and it polls each second: the gas here rises from
+            // 12.5 to 503 for longer than that, and the capture starts as 12.5 comes.
+            Instrument.Program.SetReadings(new double[] { 12.5, 12.5, 503, 503 }, 0.6);
+            try
+            {
+                foreach (double ppm in new[] { 503, 12.5 })
+                    for (int i = 0; i < 200 && engine.LastReading.PPM != ppm; i++)
+                        Thread.Sleep(20);
+                Assert.Equal(12.5, engine.LastReading.PPM);
 
-            new StartResponseTimeJob { CalibrationSummary = calibration }.Start();
-            for (int i = 0; i < 200 && !service.CaptureComplete; i++)
-                Thread.Sleep(100);
-            new SaveResponseTimeMeasurementJob { CalibrationSummary = calibration }.Start();
-            new StopResponseTimeJob().Start();
-            engine.StopPolling();
+                new StartResponseTimeJob { CalibrationSummary = calibration }.Start();
+                for (int i = 0; i < 200 && !service.CaptureComplete; i++)
+                    Thread.Sleep(100);
+                new SaveResponseTimeMeasurementJob { CalibrationSummary = calibration }.Start();
+                new StopResponseTimeJob().Start();
+                engine.StopPolling();
+            }
+            finally
+            {
+                Instrument.Program.SetReadings(Readings, 0.6);
+            }
 
             Assert.Equal(450, calibration.TargetResponseTimePPM);
             Assert.Equal(12.5, calibration.ResponseTime1.StartingPPM);
