@@ -5,10 +5,10 @@ Imports System.Collections.Generic
 Public Class Language
     Private _Language As String
     ''' <summary>
-    ''' Shared by every instance, so languages loaded by different instances merge into one cache,
+    ''' Held per instance, so each instance caches only its own language,
     ''' and each write saves all of it under this instance's language.
     ''' </summary>
-    Private Shared _Dict As New Dictionary(Of String, String)
+    Private _Dict As New Dictionary(Of String, String)
     Private _createFiles As Boolean = False
     Private _bEnglish As Boolean = False
 
