@@ -330,7 +330,7 @@ Public Class MapView
             sStyleAsName = pocUtils.jfn(sFile)
             sStyleInATP = GetATPembeddedStyle(sFile)
             If sStyleInATP <> "" Then
-                If sStyleFileContent.IndexOf(sStyleAsName.ToUpper & "=" & sStyleInATP) < 0 Then
+                If sStyleFileContent.IndexOf(vbCrLf & sStyleAsName.ToUpper & "=" & sStyleInATP) < 0 Then
                     pocUtils.SetSetting(sStyleAsName, sStyleInATP, sStyleFile)
                 End If
             End If
@@ -391,7 +391,7 @@ Public Class MapView
             MsgBox("No LatLng")
             dlat = 53
             dlng = -2.5
-            bRet = True
+            bRet = False
         End If
 
 
@@ -453,8 +453,9 @@ Public Class MapView
         strTemp = gstrTemp & "\temp.tmp"
         pocUtils.pbFileKill(strTemp)
         pocUtils.pbFileKill(strTarget)
+        Dim webresponse As WebResponse = Nothing
         Try
-            Dim webresponse As WebResponse = webreq.GetResponse()
+            webresponse = webreq.GetResponse()
             dataStream = webresponse.GetResponseStream()
 
             Dim mstream As New MemoryStream
@@ -482,6 +483,8 @@ Public Class MapView
             mstream.Close()
 
         Catch
+        Finally
+            If webresponse IsNot Nothing Then webresponse.Close()
         End Try
 
         If File.Exists(strTemp) Then
@@ -1495,6 +1498,7 @@ Public Class MapView
             If giBatchOverlay <> iOver Then
                 tpsRedraw()
             End If
+            tpsCloseFeature = True
         End If
 
     End Function
@@ -1841,6 +1845,7 @@ Public Class MapView
             If gBatchWriter Is Nothing Then Exit Sub
             gBatchWriter.Close()
             gBatchWriter = Nothing
+            giBatchOverlay = -1
             If pocUtils.pbfilelen(sBatchFile) <= 0 Then Exit Sub
 
             vOver = GetOverlayAtIndex(iOver)
@@ -1851,7 +1856,6 @@ Public Class MapView
 
             CEPlan1_QuickImport(vOver, sBatchFile)
             CEPlan1_ReApplyStyles(vOver)
-            giBatchOverlay = -1
         End If
     End Sub
 
