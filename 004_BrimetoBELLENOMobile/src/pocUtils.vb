@@ -169,6 +169,7 @@ Module pocUtils
             i = 4
         Catch ex As Exception
             MsgBox("Unable to move:" & i & vbCrLf & sSource & vbCrLf & sTarget)
+            Return False
         End Try
         Return True
     End Function
@@ -201,9 +202,14 @@ Module pocUtils
         mkunique = ""
         i = 1
         strT = extChange(strFile, "")
+        Dim sExt As String = "." & jext(strFile)
+        If InStrRev(strFile, ".") <= Math.Max(InStrRev(strFile, "\"), InStrRev(strFile, "/")) Then
+            strT = strFile
+            sExt = ""
+        End If
         Do
             ' "\d\log.txt" gives "\d\log(1).txt", then "(2)" and so on until the name is free.
-            strNewFile = strT & "(" & i & ")." & jext(strFile)
+            strNewFile = strT & "(" & i & ")" & sExt
             i += 1
             If Not System.IO.File.Exists(strNewFile) Then
                 mkunique = strNewFile
@@ -279,7 +285,7 @@ Module pocUtils
             Dim strNew As String
             ' Keys are stored upper-cased, and GetSetting upper-cases its key too, so lookups
             ' ignore case.
-            iStart = strT.IndexOf(strSetting & "=")
+            iStart = (vbCrLf & strT).IndexOf(vbCrLf & strSetting & "=")
             Dim s As String
             If iStart <> -1 Then
                 'Setting already exists - change it 

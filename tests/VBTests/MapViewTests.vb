@@ -20,6 +20,9 @@ Public Class MapViewTests
         Assert.Equal("P", m_map.tpsGetFeatureClassType("PPM-OK"))
         Assert.Equal("A", m_map.tpsGetFeatureClassType("WELL(4)"))
         Assert.Equal("", pocUtils.GetSetting("OK", styles))
+        m_map.tpsSetFeatureClassType("OK", "S", 255, 2)
+        Assert.Equal("S,2,255,0,3,1,1,0,1,999,-1", pocUtils.GetSetting("OK", styles))
+        Assert.Equal("P,16,32768,0,1,1,1,0,0,999,-1", pocUtils.GetSetting("PPM-OK", styles))
 
         m_map.tpsSetFeatureClassType("PATH", "S", 65280, 3)
         Assert.Equal("S,3,65280,0,3,1,1,0,1,999,-1", pocUtils.GetSetting("PATH", styles))
