@@ -31,8 +31,7 @@ Public Class ButtonElement
   Private m_rectInteriorPressed As Rectangle
 
   ''' <summary>
-  ''' Both offsets start at Int32.MinValue, so the first OnDrawBackground computes the rectangles
-  ''' unless both offsets passed in are exactly that value.
+  ''' Both offsets start at Int32.MinValue, so the first OnDrawBackground computes the rectangles.
   ''' </summary>
   Private m_prevOffsetX As Int32 = Int32.MinValue
   Private m_prevOffsetY As Int32 = Int32.MinValue
@@ -245,8 +244,8 @@ Public Class ButtonElement
   ''' <summary>
   ''' Worked example at scale 1, with Bounds (10,20,100,40) and offset 0: normal (10,20,100,40),
   ''' pressed (13,23,97,37), interior (14,24,91,31), pressed interior (17,27,91,31).
-  ''' OnDrawBackground recalculates only when the offset changes, so these rectangles reflect
-  ''' Bounds as they were at that call.
+  ''' OnDrawBackground recalculates when the offset or Bounds change, so these rectangles follow
+  ''' the current Bounds.
   ''' </summary>
   Private Sub CalculateRectangles(ByVal offsetX As Int32, ByVal offsetY As Int32)
     Dim startX As Int32 = offsetX + Me.Bounds.X
@@ -282,7 +281,7 @@ Public Class ButtonElement
 #Region " OnDrawBackground "
   Protected Overrides Sub OnDrawBackground(ByVal gx As Graphics, ByVal offsetX As Int32, ByVal offsetY As Int32, ByVal dataSource As Object)
 
-    If Not (offsetY.Equals(Me.m_prevOffsetY) AndAlso offsetX.Equals(Me.m_prevOffsetX)) Then
+    If Not (offsetY.Equals(Me.m_prevOffsetY) AndAlso offsetX.Equals(Me.m_prevOffsetX) AndAlso Me.m_rectNormal.Equals(New Rectangle(offsetX + Me.Bounds.X, offsetY + Me.Bounds.Y, Me.Bounds.Width, Me.Bounds.Height))) Then
       CalculateRectangles(offsetX, offsetY)
       Me.m_prevOffsetX = offsetX
       Me.m_prevOffsetY = offsetY
@@ -425,9 +424,9 @@ Public Class ButtonElement
         If String.IsNullOrEmpty(elementData.FormatStringRK) Then
           substitutionValues(i) = bindingValue.ToString
         Else
-          ' FormatStringRK is passed straight to String.Format as the format string, with the
+          ' The resource text for FormatStringRK is used as the format string, with the
           ' bound value as {0}.
-          substitutionValues(i) = String.Format(elementData.FormatStringRK, bindingValue)
+          substitutionValues(i) = String.Format(CultureManager.GetString(elementData.FormatStringRK), bindingValue)
         End If
 
       End If
