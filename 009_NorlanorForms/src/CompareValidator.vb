@@ -29,7 +29,7 @@ Public Class CompareValidator
 
         ' A property name, when set, is shown instead of the fixed value, which is the same
         ' precedence Validate uses.
-        If m_propertyToCompare.Length > 0 Then
+        If Not String.IsNullOrEmpty(m_propertyToCompare) Then
           strTemp = m_propertyToCompare
         Else
           ' The text "[null]", in any letter case, stands for a null comparison and is shown as
