@@ -19,6 +19,7 @@ Namespace Config
         Private m_forecolorConditions As cConditionCollection
         Private m_fontConditions As cConditionCollection
         Private m_fieldDisplayNameRK As String
+        Private m_editFullScreenTextRK As String
         Private m_validators As cValidators
 
 #End Region
@@ -137,10 +138,10 @@ Namespace Config
 		'''     [tag1]\t[tag2] - Sets the Separator character to a Tab</summary>
 		<XmlAttribute("EditFullScreenTextRK")> Public Property EditFullScreenTextRK() As String
 			Get
-				Return m_fieldDisplayNameRK
+				Return m_editFullScreenTextRK
 			End Get
 			Set(ByVal value As String)
-				m_fieldDisplayNameRK = value
+				m_editFullScreenTextRK = value
 			End Set
 		End Property
 
