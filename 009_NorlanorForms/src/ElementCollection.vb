@@ -144,6 +144,16 @@ Public Class ElementCollection : Inherits CollectionBase
             ResetMaxRight()
         End If
 
+        Dim newElem As UIElementBase = CType(newValue, UIElementBase)
+
+        If newElem.Bounds.Bottom > m_maxBottom Then
+            m_maxBottom = newElem.Bounds.Bottom
+        End If
+
+        If newElem.Bounds.Right > m_maxRight Then
+            m_maxRight = newElem.Bounds.Right
+        End If
+
         MyBase.OnSetComplete(index, oldValue, newValue)
 
         ' Then Raise a ListChanged event.
