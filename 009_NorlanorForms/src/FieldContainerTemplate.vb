@@ -217,6 +217,9 @@ Public Class FieldContainerTemplate
     Protected Overridable Overloads Sub Dispose(ByVal disposing As Boolean)
         Try
             If disposing Then
+                m_BackBrush.Dispose()
+                m_BackSelectedBrush.Dispose()
+                m_FocusPen.Dispose()
                 If Not (m_fields Is Nothing) Then
                     Dim field As UIElementBase
                     For Each field In m_fields
