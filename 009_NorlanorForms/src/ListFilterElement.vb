@@ -75,6 +75,7 @@ Public Class ListFilterElement
       ' Right padding leaves room for the icon so the text drawn by the base call does not run
       ' under it. It must be set before that call.
       Me.Padding.Right = iconFilter.Width - 4
+      iconFilter.Dispose()
     End If
 
     MyBase.OnDrawContent(gx, offsetX, offsetY, dataSource)
