@@ -122,6 +122,7 @@ Public Class ListSeekElement
     End Sub
     Protected Overrides Sub OnDrawContent(ByVal gx As System.Drawing.Graphics, ByVal offsetX As Integer, ByVal offsetY As Integer, ByVal dataSource As Object)
         Dim img As Bitmap = Nothing
+        Dim ownsImg As Boolean = False
         If Not String.IsNullOrEmpty(m_iconSK) Then
             img = ThemeManager.CurrentTheme.GetImage(m_iconSK)
         End If
@@ -129,6 +130,7 @@ Public Class ListSeekElement
         ' search_16, below 34 search_24, below 50 search_32, otherwise search_48. A
         ' 30-pixel-high element gets search_24.
         If img Is Nothing Then
+            ownsImg = True
             Dim elementBounds As Rectangle = Me.Bounds
             If elementBounds.Height < 22 Then
                 img = My.Resources.search_16
@@ -194,6 +196,9 @@ Public Class ListSeekElement
         ' area, inset by a scaled 2 at the top and 3 on the right; pixels in the theme's
         ' transparent colour are not drawn.
         NorlanorDraw.DrawImageAligned(img, Alignment.TopRight, New Rectangle(Me.Bounds.X + offsetX, Me.Bounds.Y + offsetY + NorlanorDraw.ScaleCoordinate(2), Me.Bounds.Width - NorlanorDraw.ScaleCoordinate(3), Me.Bounds.Height - NorlanorDraw.ScaleCoordinate(3)), gx, ThemeManager.CurrentTheme.GetColor("transparent"))
+        If ownsImg Then
+            img.Dispose()
+        End If
 
 
     End Sub
