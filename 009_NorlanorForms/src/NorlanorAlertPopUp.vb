@@ -81,7 +81,7 @@ Public Class NorlanorAlertPopUp
            SetState("Done")
        End Sub
 
-       Protected Overridable Overloads Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
+       Protected Overrides Sub OnClosing(ByVal e As System.ComponentModel.CancelEventArgs)
            MyBase.OnClosing(e)
 
            ' Kill Alert
