@@ -202,6 +202,10 @@ Public Class NorlanorDialogBase
 
            ' The child panel covers exactly the interior and uses its colour, so the controls sit
            ' flush on the drawn fill.
+           If (m_Panel Is Nothing) Then
+               m_Panel = New Panel
+               m_Panel.Parent = Me
+           End If
            m_Panel.Bounds = rectInterior
            m_Panel.BackColor = m_brInterior.Color
        End Sub
