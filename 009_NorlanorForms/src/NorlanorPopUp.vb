@@ -180,8 +180,8 @@ End Class
 
 
 ''' <summary>
-''' Wait pop-up that starts DoWork on a new thread each time it is activated and animates while
-''' the work runs. When the work ends it moves to "Done", unless it was cancelled, failed or is
+''' Wait pop-up that starts DoWork on a new thread each time it is activated with no earlier work
+''' still running, and animates while the work runs. When the work ends it moves to "Done", unless it was cancelled, failed or is
 ''' set to pause.
 ''' </summary>
 Public MustInherit Class NorlanorPopUp_WaitScreenBase
@@ -362,8 +362,12 @@ Public MustInherit Class NorlanorPopUp_WaitScreenBase
 
   Protected Overrides Sub OnActivated(ByVal e As System.EventArgs)
     MyBase.OnActivated(e)
-    ' These are reset on every activation, so a screen that is shown again starts uncancelled
-    ' and without the old message.
+    If Not m_workThread Is Nothing AndAlso m_workThread.IsAlive Then
+      m_AnimationTimer.Enabled = True
+      Exit Sub
+    End If
+    ' These are reset on each activation that starts new work, so a screen that is shown again
+    ' starts uncancelled and without the old message.
     m_cancel = False
     m_completeMessage = String.Empty
     m_working = True
@@ -422,8 +426,13 @@ Public MustInherit Class NorlanorPopUp_WaitScreenBase
   ''' interval later (200 ms by default), and any state change happens there.
   ''' </summary>
   Private Sub DoWorkWrapper()
-    DoWork()
-    IsWorking = False
+    Try
+      DoWork()
+    Catch ex As Exception
+      HasError = True
+    Finally
+      IsWorking = False
+    End Try
   End Sub
 
   ''' <summary>
