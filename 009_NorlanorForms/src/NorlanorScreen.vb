@@ -1109,7 +1109,7 @@ Public Class NorlanorScreen
 
     Public Function GetExtendedAttributeType(ByVal key As String) As System.Type Implements IExtendedAttributeSupporter.GetExtendedAttributeType
         Dim t As Type = Nothing
-        If m_htDataObjects.Contains(key) Then
+        If m_htDataObjects.Contains(key) AndAlso Not m_htDataObjects(key) Is Nothing Then
             t = m_htDataObjects(key).GetType
         End If
         Return t
