@@ -841,6 +841,12 @@ Public Class NorlanorSip
             ' and 240x80 gives exactly 3, so it falls to the last set. A zero height uses 1.0
             ' to avoid dividing by zero.
             m_AspectRatio = If(m_rectKeyboard.Height > 0, m_rectKeyboard.Width / m_rectKeyboard.Height, 1.0)
+            If Not m_fontAlpha Is Nothing Then m_fontAlpha.Dispose()
+            If Not m_fontAlphaMode Is Nothing Then m_fontAlphaMode.Dispose()
+            If Not m_fontNumeric Is Nothing Then m_fontNumeric.Dispose()
+            If Not m_fontNumericSymbol Is Nothing Then m_fontNumericSymbol.Dispose()
+            If Not m_fontDatePrimary Is Nothing Then m_fontDatePrimary.Dispose()
+            If Not m_fontDateSecondary Is Nothing Then m_fontDateSecondary.Dispose()
             m_fontAlpha = New Font(FontFamily.GenericSansSerif, 10, FontStyle.Regular)
             m_fontAlphaMode = New Font(FontFamily.GenericSansSerif, 10, FontStyle.Bold)
             m_fontNumeric = New Font(FontFamily.GenericSansSerif, 12, FontStyle.Bold)
