@@ -47,6 +47,7 @@ Public Class NorlanorSipFull
             If Me.m_args IsNot Nothing Then
                 ' Mode and key layout are set first: GetDataValue below branches on m_currentMode,
                 ' and InitializeKeyDate reads Args.Mask, which is already stored.
+                Me.LoadDateFormats()
                 If Me.m_args.SipType = SipType.ShowStandard Then
                     Me.m_currentMode = ModeEnum.MODE_ALPHA
                     Me.InitializeKeyAlpha()
@@ -1157,19 +1158,7 @@ Public Class NorlanorSipFull
 
                 m_strCancel = CultureManager.GetString("System.Cancel")
                 m_strOK = CultureManager.GetString("System.OK")
-                m_strFormatDate = CultureManager.GetString("System.DateFormat")
-                ' When the lookup returns the key itself, a built-in format is used.
-                If m_strFormatDate.Equals("System.DateFormat") Then
-                    m_strFormatDate = "yyyy-MMM-dd (ddd)"
-                End If
-                m_strFormatTime = CultureManager.GetString("System.TimeFormat")
-                If m_strFormatTime.Equals("System.TimeFormat") Then
-                    m_strFormatTime = "hh:mm tt"
-                End If
-                m_strFormatDateTime = CultureManager.GetString("System.DateTimeFormat")
-                If m_strFormatDateTime.Equals("System.DateTimeFormat") Then
-                    m_strFormatDateTime = "yyyy-MMM-dd hh:mm tt (ddd)"
-                End If
+                Me.LoadDateFormats()
 
 
                 ' Rebuilding clears the buffer, so the signature box has to be redrawn.
@@ -1246,7 +1235,9 @@ Public Class NorlanorSipFull
         End If
 
         'Draw signature box
-        NorlanorDraw.FillRoundedRectangle(m_gxBuffer, New SolidBrush(Color.White), New Rectangle(Me.m_rectSignature.X - 10, Me.m_rectSignature.Y - 10, Me.m_rectSignature.Width + 20, Me.m_rectSignature.Height + 20), 7)
+        Using boxBrush As New SolidBrush(Color.White)
+            NorlanorDraw.FillRoundedRectangle(m_gxBuffer, boxBrush, New Rectangle(Me.m_rectSignature.X - 10, Me.m_rectSignature.Y - 10, Me.m_rectSignature.Width + 20, Me.m_rectSignature.Height + 20), 7)
+        End Using
 
     End Sub
 
@@ -1445,8 +1436,8 @@ Public Class NorlanorSipFull
         End If
 
         If Me.m_currentMode = ModeEnum.MODE_DATETIME Then
-            ' Action keys 10 to 13 do not auto-repeat.
-            If Me.m_selectedKeyIndex >= 10 Then
+            ' A press outside any key (-1) and the action keys 10 to 13 do not auto-repeat.
+            If Me.m_selectedKeyIndex < 0 OrElse Me.m_selectedKeyIndex >= 10 Then
                 Exit Sub
             End If
             ' m_mouseHoldInterval holds a DateInterval code (Year 0, Month 2, Day 4, Hour 7,
@@ -1880,6 +1871,22 @@ Public Class NorlanorSipFull
 #End Region
 
 #Region " Private Methods "
+    Private Sub LoadDateFormats()
+        m_strFormatDate = CultureManager.GetString("System.DateFormat")
+        ' When the lookup returns the key itself, a built-in format is used.
+        If m_strFormatDate.Equals("System.DateFormat") Then
+            m_strFormatDate = "yyyy-MMM-dd (ddd)"
+        End If
+        m_strFormatTime = CultureManager.GetString("System.TimeFormat")
+        If m_strFormatTime.Equals("System.TimeFormat") Then
+            m_strFormatTime = "hh:mm tt"
+        End If
+        m_strFormatDateTime = CultureManager.GetString("System.DateTimeFormat")
+        If m_strFormatDateTime.Equals("System.DateTimeFormat") Then
+            m_strFormatDateTime = "yyyy-MMM-dd hh:mm tt (ddd)"
+        End If
+    End Sub
+
     Private Sub AdjustDate(ByVal interval As DateInterval, ByVal value As Integer)
         Try
             ' DateAdd throws when the result leaves the Date range, for example adding a year to
