@@ -126,7 +126,7 @@ Public Class PrintReportHeader
             For Each imageFileRef As PrintReportImageFileRef In subject._imageFileRefCollection
                 fileNameAndPath = encoder.GetBytes(imageFileRef.ImgFileNameAndPath)
                 pos += fileNameAndPath.Length
-                fileNameAndPathLen = encoder.GetBytes(imageFileRef.ImgFileNameAndPath.Length.ToString(cLenFormat))
+                fileNameAndPathLen = encoder.GetBytes(fileNameAndPath.Length.ToString(cLenFormat))
                 pos += fileNameAndPathLen.Length
                 If imageFileRef.ImgFilePreZipLen > 0 Then
                     filePreZipLen = encoder.GetBytes(imageFileRef.ImgFilePreZipLen.ToString(cLenFormat))
@@ -207,16 +207,19 @@ Public Class PrintReportHeader
                 Dim strmImage As Stream
                 Dim imageFileInfo As New FileInfo(subject._imageFileRefCollection(imageLoop).ImgFileNameAndPath)
                 strmImage = imageFileInfo.OpenRead()
-                Dim inputBuffer(cDefaultBufferSize - 1) As Byte
-                Dim numImageBytesRead As Integer
-                ' this will do the compresssion
-                Do
-                    numImageBytesRead = strmImage.Read(inputBuffer, 0, inputBuffer.Length)
-                    If numImageBytesRead > 0 Then
-                        stmZipped.Write(inputBuffer, 0, numImageBytesRead)
-                    End If
-                Loop While numImageBytesRead > 0
-                strmImage.Close()
+                Try
+                    Dim inputBuffer(cDefaultBufferSize - 1) As Byte
+                    Dim numImageBytesRead As Integer
+                    ' this will do the compresssion
+                    Do
+                        numImageBytesRead = strmImage.Read(inputBuffer, 0, inputBuffer.Length)
+                        If numImageBytesRead > 0 Then
+                            stmZipped.Write(inputBuffer, 0, numImageBytesRead)
+                        End If
+                    Loop While numImageBytesRead > 0
+                Finally
+                    strmImage.Close()
+                End Try
             End If
         Next
 
@@ -314,8 +317,7 @@ Public Class PrintReportHeader
 
             bCompressed = deserializationStream.ReadByte()
             currentStep = "Encoded Header Length"
-            Dim preHeaderLenByte(cLenFormat.Length - 1) As Byte
-            deserializationStream.Read(preHeaderLenByte, 0, preHeaderLenByte.Length)
+            Dim preHeaderLenByte As Byte() = ReadBlock(deserializationStream, cLenFormat.Length)
             ignoreLen = Integer.Parse(decoder.GetString(preHeaderLenByte, 0, preHeaderLenByte.Length))
 
             Dim binaryInput As Stream
@@ -396,20 +398,23 @@ Public Class PrintReportHeader
                     End If
                     If Not bCachedExists Then
                         Dim oPrintFile As New FileStream(imgRef.ImgLocalFileNameAndPath, FileMode.Create, FileAccess.Write)
-                        Dim numImageBytesRead As Integer
-                        Dim numImageBytesWritten As Long = 0
-                        Dim bytesToRead As Integer
-                        Do
-                            bytesToRead = If(numImageBytesWritten < imgRef.ImgFilePreZipLen - cDefaultBufferSize, cDefaultBufferSize, (imgRef.ImgFilePreZipLen - numImageBytesWritten))
-                            numImageBytesRead = binaryInput.Read(outputBuffer, 0, bytesToRead)
-                            If numImageBytesRead <= 0 AndAlso numImageBytesWritten < imgRef.ImgFilePreZipLen Then
-                                oPrintFile.Close()
-                                Throw New EndOfStreamException("Bytes requested: " & imgRef.ImgFilePreZipLen & " Bytes returned: " & numImageBytesWritten)
-                            End If
-                            numImageBytesWritten += numImageBytesRead
-                            oPrintFile.Write(outputBuffer, 0, numImageBytesRead)
-                        Loop While numImageBytesWritten < imgRef.ImgFilePreZipLen
-                        oPrintFile.Close()
+                        Try
+                            Dim numImageBytesRead As Integer
+                            Dim numImageBytesWritten As Long = 0
+                            Dim bytesToRead As Integer
+                            Do
+                                bytesToRead = If(numImageBytesWritten < imgRef.ImgFilePreZipLen - cDefaultBufferSize, cDefaultBufferSize, (imgRef.ImgFilePreZipLen - numImageBytesWritten))
+                                numImageBytesRead = binaryInput.Read(outputBuffer, 0, bytesToRead)
+                                If numImageBytesRead <= 0 AndAlso numImageBytesWritten < imgRef.ImgFilePreZipLen Then
+                                    oPrintFile.Close()
+                                    Throw New EndOfStreamException("Bytes requested: " & imgRef.ImgFilePreZipLen & " Bytes returned: " & numImageBytesWritten)
+                                End If
+                                numImageBytesWritten += numImageBytesRead
+                                oPrintFile.Write(outputBuffer, 0, numImageBytesRead)
+                            Loop While numImageBytesWritten < imgRef.ImgFilePreZipLen
+                        Finally
+                            oPrintFile.Close()
+                        End Try
                     End If
                 End If
                 ' attach the image file reference to the collection
@@ -578,6 +583,7 @@ Public Class PrintReportHeader
                 Dim imageFileRef As PrintReportImageFileRef = _imageFileRefCollection.Item(name)
                 If Not imageFileRef Is Nothing Then
                     If Not imageFileRef.ImgStream Is Nothing Then
+                        imageFileRef.ImgStream.Position = 0
                         image = New Bitmap(imageFileRef.ImgStream)
                     ElseIf File.Exists(imageFileRef.ImgLocalFileNameAndPath) Then
                         image = New Bitmap(imageFileRef.ImgLocalFileNameAndPath)
