@@ -200,16 +200,16 @@ Public Class SliderElement
     ' Calculate the length of the track
     Dim TrackLength As Integer = m_MaxValuePixel - m_MinValuePixel
 
-    ' The offset is measured from the bounds edge, not the track start. For a vertical slider
+    ' The offset is measured from the track start, the left or top end of the track. For a vertical slider
     ' TrackLength is negative, so the offset is negative and counts down from MaxValue. With
-    ' bounds 100 high at y 0, TrackLength is -80; in range 0 to 100, a touch at y 40 gives -0.5
-    ' and a value of 50.
-    Dim OffsetPct As Double = (If(Not m_IsVertical, CDbl(mouseX - m_bounds.X), CDbl(mouseY - m_bounds.Y))) / TrackLength
+    ' bounds 100 high at y 0, TrackLength is -80 and the track starts at y 10; in range 0 to 100,
+    ' a touch at y 50 gives -0.5 and a value of 50.
+    Dim OffsetPct As Double = (If(Not m_IsVertical, CDbl(mouseX - m_MinValuePixel), CDbl(mouseY - m_MaxValuePixel))) / TrackLength
     Dim ValueRange As Integer = m_MaxValue - m_MinValue
     m_value = (If(Not m_IsVertical, CInt(m_MinValue + ValueRange * OffsetPct), CInt(m_MaxValue + ValueRange * OffsetPct)))
 
-    ' Needed because the offset can exceed the track length: a touch at y 100 gives -1.25, that is
-    ' -25, clamped to 0.
+    ' Needed because the offset can exceed the track length: a touch at y 100 gives -1.125, that is
+    ' -12, clamped to 0.
     If m_value < m_MinValue Then m_value = m_MinValue
     If m_value > m_MaxValue Then m_value = m_MaxValue
 
