@@ -178,9 +178,9 @@ Public MustInherit Class TextElementBase
     End Sub
 
     Private Shared Sub RenderBarcode(ByVal gx As System.Drawing.Graphics, ByVal text As String, ByVal r As Rectangle, ByVal barcodeSymbology As String, ByVal contentAlignment As Alignment)
-        ' BarcodeSymbology must not be Nothing when IsBarcode is set, because ToLower is
-        ' called on it. Both branches render Code 39.
-        If (barcodeSymbology.ToLower = "code39") Then
+        ' BarcodeSymbology may be Nothing when IsBarcode is set; ToLower is called only when
+        ' it is set. Both branches render Code 39.
+        If (barcodeSymbology IsNot Nothing AndAlso barcodeSymbology.ToLower = "code39") Then
             RenderCode39(gx, text, r, contentAlignment)
         Else
             RenderCode39(gx, text, r, contentAlignment)
@@ -349,12 +349,17 @@ Public MustInherit Class TextElementBase
         ' GettingText is not raised here, so the printed text is the data text without handler
         ' changes.
         Dim text As String = GetTextFromData(dataSource)
-        ' m_padding is used without a Nothing check and borders are not subtracted, so padding
-        ' must be set before printing.
-        Dim x As Integer = (offsetX + Bounds.Left + m_padding.Left)
-        Dim y As Integer = (offsetY + Bounds.Top + m_padding.Top)
-        Dim w As Integer = (Bounds.Width - m_padding.Horizontal)
-        Dim h As Integer = (Bounds.Height - m_padding.Vertical)
+        ' Borders are not subtracted here.
+        Dim x As Integer = (offsetX + Bounds.Left)
+        Dim y As Integer = (offsetY + Bounds.Top)
+        Dim w As Integer = Bounds.Width
+        Dim h As Integer = Bounds.Height
+        If Not m_padding Is Nothing Then
+            x += m_padding.Left
+            y += m_padding.Top
+            w -= m_padding.Horizontal
+            h -= m_padding.Vertical
+        End If
         If text Is Nothing OrElse text.Length <= 0 Then Return
         If IsBarcode Then
             AppendPrintContentXMLBarcode(sb, text, New Rectangle(x, y, w, h), BarcodeSymbology, ContentAlignment)
@@ -447,7 +452,7 @@ Public MustInherit Class TextElementBase
     End Sub
 
     Private Shared Sub AppendPrintContentXMLBarcode(ByVal sb As System.Text.StringBuilder, ByVal text As String, ByVal r As Rectangle, ByVal barcodeSymbology As String, ByVal contentAlignment As Alignment)
-        If (barcodeSymbology.ToLower = "code39") Then
+        If (barcodeSymbology IsNot Nothing AndAlso barcodeSymbology.ToLower = "code39") Then
             AppendPrintContentXMLCode39(sb, text, r, contentAlignment)
         Else
             AppendPrintContentXMLCode39(sb, text, r, contentAlignment)
@@ -459,7 +464,7 @@ Public MustInherit Class TextElementBase
             InitializeCode39Translations()
         End If
 
-        Dim barcodeText As String = "*" + text + "*"
+        Dim barcodeText As String = "*" + text.Replace("*", "") + "*"
 
         Dim lineHeight As Integer = r.Height
         ' The printed barcode adds no 20-unit quiet zone and starts at r.X. "*AB*" is 63
