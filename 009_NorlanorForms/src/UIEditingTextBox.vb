@@ -15,7 +15,8 @@ Friend Class UIEditingTextBox
     Private m_isDirty As Boolean
     ''' <summary>
     ''' This list is indexed by CInt(m_mask), so the order of the entries must follow the
-    ''' EditMask values. Only seven entries exist.
+    ''' EditMask values. Only seven entries exist; Dates, Times and DateTimes have none and are
+    ''' not validated.
     ''' </summary>
     Private m_masks As List(Of Regex)
 
@@ -304,8 +305,8 @@ Friend Class UIEditingTextBox
 
                     Case Keys.Left, Keys.Right, Keys.Up, Keys.Down
 
-                        'Allow arrow keys
-                        skipValidation = True
+                        'These codes are printable characters here, so they follow the mask
+                        skipValidation = m_mask = EditMask.None
 
                     Case Else
                         ' ignore characters less than a space character
@@ -313,7 +314,7 @@ Friend Class UIEditingTextBox
 
                 End Select
 
-                If Not skipValidation Then
+                If Not skipValidation AndAlso CInt(m_mask) < m_masks.Count Then
 
                     Dim match As Match
 

@@ -93,6 +93,7 @@ Public Class NorlanorFormsTests
         Assert.True(box.Accepts("4"c))
         Assert.False(box.Accepts("-"c))
         Assert.False(box.Accepts("a"c))
+        Assert.False(box.Accepts("%"c))
 
         box.Text = ""
         box.Mask = EditMask.SignedCurrency
@@ -103,6 +104,9 @@ Public Class NorlanorFormsTests
         Assert.False(box.Accepts("9"c))
         Assert.False(box.Accepts("."c))
         Assert.Equal("-1.25", box.Text)
+
+        box.Mask = EditMask.Dates
+        Assert.True(box.Accepts("1"c))
     End Sub
 
     <Fact>
