@@ -371,6 +371,8 @@ Public MustInherit Class UIElementBase
         ' and not by this element's area.
         gx.ResetClip()
         gx.Clip = clipReg
+        newReg.Dispose()
+        clipReg.Dispose()
 
     End Sub
 
