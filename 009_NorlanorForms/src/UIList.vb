@@ -1245,12 +1245,12 @@ Public Class UIList
 		If m_CurrentEditSeekElement.AutoWildcardStart AndAlso Not sentence.StartsWith("*") Then sentence = "*" + sentence
 		If m_CurrentEditSeekElement.AutoWildcardEnd AndAlso Not sentence.EndsWith("*") Then sentence += "*"
 		' Wildcards become ".*"; for example, "ab(c" with AutoWildcardEnd gives "ab[(]c.*".
-		Dim regexp As String = sentence.Replace("*", ".*")
+		Dim regexp As String = System.Text.RegularExpressions.Regex.Escape(sentence).Replace("\*", ".*")
 		' "]" is escaped before "(" and ")" because their replacements contain "]"; in the
 		' other order "[(]" would become "[([]]".
 		regexp = regexp.Replace("]", "[]]")
-		regexp = regexp.Replace("(", "[(]")
-		regexp = regexp.Replace(")", "[)]")
+		regexp = regexp.Replace("\(", "[(]")
+		regexp = regexp.Replace("\)", "[)]")
 
 		Dim cond As New Condition
 		cond.PropertyName = m_CurrentEditSeekElement.PropertyName
@@ -1334,7 +1334,7 @@ Public Class UIList
 				m_scrollBorderBrush = New SolidBrush(ThemeManager.CurrentTheme.GetColor("border"))
 			End If
 
-			Dim moveYRange As Integer = m_offsetY * m_recBody.Height - m_scrollPositionIndicatorHeight
+			Dim moveYRange As Integer = m_offsetY * (m_recBody.Height - m_scrollPositionIndicatorHeight)
 			Dim y3 As Integer = CInt(moveYRange / m_offsetYMAX + m_recBody.Top)
 
 			Dim scrollPosition As New Rectangle
@@ -1373,7 +1373,9 @@ Public Class UIList
 				' over it with the theme's transparency, and the result is blended at alpha
 				' 40, so the content shows through.
 				m_gxArrow.DrawImage(m_bmpBuffer, source, desty, GraphicsUnit.Pixel)
-				m_gxArrow.DrawImage(New Bitmap(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("uparrow_64.png")), source, 0, 0, source.Width, source.Height, GraphicsUnit.Pixel, ThemeManager.CurrentTheme.TransImageAttributes)
+				Using arrowStream As System.IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("uparrow_64.png"), arrowImage As New Bitmap(arrowStream)
+					m_gxArrow.DrawImage(arrowImage, source, 0, 0, source.Width, source.Height, GraphicsUnit.Pixel, ThemeManager.CurrentTheme.TransImageAttributes)
+				End Using
 				NorlanorDraw.DrawImageAlpha(e.Graphics, m_bmpArrow, desty.X, desty.Y, 40)
 				' The arrow rectangles are kept for hit testing in OnMouseUp.
 				Me.m_recArrowUp = desty
@@ -1390,7 +1392,9 @@ Public Class UIList
 					desty = New Rectangle((Me.m_recBody.Width - m_bmpArrow.Width) \ 2, Me.m_recBody.Top + (Me.m_recBody.Height \ 2) + 5, m_bmpArrow.Width, m_bmpArrow.Height)
 				End If
 				m_gxArrow.DrawImage(m_bmpBuffer, source, desty, GraphicsUnit.Pixel)
-				m_gxArrow.DrawImage(New Bitmap(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("downarrow_64.png")), source, 0, 0, source.Width, source.Height, GraphicsUnit.Pixel, ThemeManager.CurrentTheme.TransImageAttributes)
+				Using arrowStream As System.IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("downarrow_64.png"), arrowImage As New Bitmap(arrowStream)
+					m_gxArrow.DrawImage(arrowImage, source, 0, 0, source.Width, source.Height, GraphicsUnit.Pixel, ThemeManager.CurrentTheme.TransImageAttributes)
+				End Using
 				NorlanorDraw.DrawImageAlpha(e.Graphics, m_bmpArrow, desty.X, desty.Y, 40)
 				Me.m_recArrowDown = desty
 				Me.m_ShowingArrowDown = True
@@ -1410,7 +1414,7 @@ Public Class UIList
 		If Me.m_tempSetSelectedDataSourceIndex >= 0 Then
 			' The setter stores every accepted index in m_tempSetSelectedDataSourceIndex, so
 			' the paint after any selection runs one more full repaint here. Resetting it to
-			' -1 first keeps the synchronous Refresh from entering this branch again.
+			' -1 first, and the setter ignoring a repeated index, keeps this from repeating.
 			Dim tempsetdsindex As Integer = Me.m_tempSetSelectedDataSourceIndex
 			Me.m_tempSetSelectedDataSourceIndex = -1 'kick out this value so we don't infinite recurse
 			Me.SelectedDataSourceIndex = tempsetdsindex
@@ -2251,7 +2255,10 @@ Public Class UIList
 			If Not Focused Then MyBase.Focus()
 			m_CurrentEditFilterElement = CType(FC.Template.Fields(FieldIndex), ListFilterElement)
 			ListFilterDialog.Initialize(m_CurrentEditFilterElement.FilterSets, m_CurrentEditFilterElement.CurrentFilterIndex)
-			If New ListFilterDialog(Nothing).ShowDialog() <> System.Windows.Forms.DialogResult.OK Then Exit Sub
+			Dim filterDialog As New ListFilterDialog(Nothing)
+			Dim filterResult As System.Windows.Forms.DialogResult = filterDialog.ShowDialog()
+			filterDialog.Dispose()
+			If filterResult <> System.Windows.Forms.DialogResult.OK Then Exit Sub
 			' Cancelling, choosing nothing or choosing the current set leaves the filters as
 			' they are.
 			If ListFilterDialog.SelectedIndex < 0 OrElse ListFilterDialog.SelectedIndex = m_CurrentEditFilterElement.CurrentFilterIndex Then Exit Sub
@@ -2745,6 +2752,12 @@ Public Class UIList
 				.SelectAll()
 				m_CurrentEditControl = m_txtEdit
 			End With
+		Else
+			' No inline editor exists for these types, so nothing opens.
+			m_CurrentEditDataElement = Nothing
+			m_CurrentEditContainer = Nothing
+			m_CurrentEditFieldIndex = -1
+			Exit Sub
 		End If
 
 		With m_CurrentEditControl
@@ -2806,7 +2819,7 @@ Public Class UIList
 				End If
 			End If
 
-			Dim modified As Boolean = True
+			Dim modified As Boolean = False
 			If (newValue Is Nothing AndAlso Not propertyValue Is Nothing) Then
 				modified = True
 			ElseIf (propertyValue Is Nothing AndAlso Not newValue Is Nothing) Then
