@@ -485,6 +485,16 @@ Public Class UIPanel
                     m_dataContainer = Nothing
                 End If
 
+                If Not m_scrollBodyBrush Is Nothing Then
+                    m_scrollBodyBrush.Dispose()
+                    m_scrollBodyBrush = Nothing
+                End If
+
+                If Not m_scrollBorderBrush Is Nothing Then
+                    m_scrollBorderBrush.Dispose()
+                    m_scrollBorderBrush = Nothing
+                End If
+
                 DisposeGraphicsBuffers()
             End If
         Catch ex As Exception
@@ -676,11 +686,12 @@ Public Class UIPanel
             m_offsetYMAX = m_offsetYMAX * -1
         End If
 
-        If m_offsetXMAX = 0 Then
+        If m_offsetYMAX = 0 Then
             m_offsetY = 0
-            Invalidate()
-            Exit Sub
+        ElseIf m_offsetY < m_offsetYMAX Then
+            m_offsetY = m_offsetYMAX
         End If
+        Invalidate()
 
 
     End Sub
@@ -878,8 +889,8 @@ Public Class UIPanel
             Dim recOnScreen As Rectangle
             ' The indicator top follows the scroll offset scaled to the body height. For a
             ' 300-pixel body, a 112-pixel indicator, m_offsetYMAX of -500 and m_offsetY of
-            ' -250: (-75000 - 112) / -500 + 0 gives 150.
-            Dim screenLocationY As Integer = CInt((((Me.m_offsetY * Me.m_recBody.Height) - m_scrollPositionIndicatorHeight) / Me.m_offsetYMAX) + Me.m_recBody.Top)
+            ' -250: (-250 * (300 - 112)) / -500 + 0 gives 94.
+            Dim screenLocationY As Integer = CInt(((Me.m_offsetY * (Me.m_recBody.Height - m_scrollPositionIndicatorHeight)) / Me.m_offsetYMAX) + Me.m_recBody.Top)
 
             If m_ScrollArrowsCentered = False Then
                 recOnScreen = New Rectangle((Me.m_recBody.Width - m_scrollPositionIndicatorWidth), _
@@ -1906,6 +1917,11 @@ Public Class UIPanel
 
             ' Assign which control to use before we call show
             Me.m_CurrentEditControl = Me.m_txtEdit
+        ElseIf m_CurrentEditDataElement.ValidValueKey.Length = 0 Then
+            ' No inline editor exists for enum types, so nothing opens.
+            m_CurrentEditDataElement = Nothing
+            m_CurrentEditFieldIndex = -1
+            Exit Sub
         End If
 
 
@@ -2229,7 +2245,7 @@ Public Class UIPanel
         m_tmrInertialScroll.Interval += CInt(m_tmrInertialScroll.Interval * 0.1)
 
         ' Decrement the movement toward the target each cycle
-        If m_InertialTargetX <= 10 Then
+        If m_InertialOffsetX <= 10 Then
             m_InertialOffsetX -= 1
             If m_InertialOffsetX < 1 Then
                 m_InertialOffsetX = 1
