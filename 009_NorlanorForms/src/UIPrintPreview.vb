@@ -149,6 +149,7 @@ Public Class UIPrintPreview
                 gx.DrawImage(m_icon(i), iconDest, iconSource, GraphicsUnit.Pixel)
 
             Next
+            gx.Dispose()
 
         End If
 
@@ -158,7 +159,9 @@ Public Class UIPrintPreview
             m_report.Draw(m_gxReportBuffer, m_zoomFactor, m_offsetX, m_offsetY, m_rectPreview.Width, m_rectPreview.Height, Color.White, Color.Black)
 
             NorlanorDraw.DrawImageAlpha(m_gxReportBuffer, m_bmpIconBuffer, m_rectPreview.Left, m_rectPreview.Bottom - m_bmpIconBuffer.Height, 60)
-            m_gxReportBuffer.DrawRectangle(New Pen(Color.Black) With {.Width = 6}, 0, 0, m_rectPreview.Width, m_rectPreview.Height)
+            Using borderPen As New Pen(Color.Black) With {.Width = 6}
+                m_gxReportBuffer.DrawRectangle(borderPen, 0, 0, m_rectPreview.Width, m_rectPreview.Height)
+            End Using
             e.Graphics.DrawImage(m_bmpReportBuffer, m_rectPreview.X, m_rectPreview.Y)
 
         End If
