@@ -193,7 +193,7 @@ Public Class UITab
             Next
 
             ' // Find out how far left we have to move to show the selected tab
-            If Not _autoWidth Then
+            If Not _autoWidth AndAlso _selectedIndex >= 0 AndAlso _selectedIndex < m_TabPages.Count Then
                 Dim startX As Integer
                 ' When AutoWidth is off, this scrolls one tab at a time until the selected tab
                 ' lies inside the visible window [startX, endX]. startX is the leftmost shown
@@ -222,6 +222,9 @@ Public Class UITab
                         ' to 181 and the third tab forces a scroll right.
                         endX -= m_TabPages(j - 1).TabRect.Width
                     End If
+
+                    ' // A selected tab that is already leftmost is as far into view as it can get
+                    If _leftmostTab = _selectedIndex Then Exit Do
 
                     ' // Find the tab to the left
                     If m_TabPages(_selectedIndex).TabRect.Left < startX Then
@@ -384,6 +387,8 @@ Public Class UITab
                 SelectedIndex = i
             End If
         End If
+
+        MyBase.OnMouseUp(e)
     End Sub
 
     Private Sub DrawTabs()
@@ -415,7 +420,7 @@ Public Class UITab
         End If
         ' The selected tab is drawn last, after the separator line, so it covers that line and
         ' sits on top of both neighbours.
-        DrawSingleTab((_selectedIndex))
+        If _selectedIndex >= 0 AndAlso _selectedIndex < m_TabPages.Count Then DrawSingleTab((_selectedIndex))
 
         ' // Draw the right and left buttons
         _ShowLeftArrow = _leftmostTab > 0
@@ -435,17 +440,19 @@ Public Class UITab
 
         If _ShowArrows AndAlso (_ShowLeftArrow Or _ShowRightArrow) AndAlso ((m_bmpLeft IsNot Nothing) And (m_bmpRight IsNot Nothing)) Then
 
+            Dim brushArrowBack As New SolidBrush(Color.LightGray)
             If _tabPosition = TabStyle.Top Then
                 ' // Clear the area between the arrows of any previous arrows
-                m_gxTabs.FillRectangle(New SolidBrush(Color.LightGray), 206, 2, 34, _tabAreaHeight - 2)
+                m_gxTabs.FillRectangle(brushArrowBack, Width - NorlanorDraw.ScaleCoordinate(34), NorlanorDraw.ScaleCoordinate(2), NorlanorDraw.ScaleCoordinate(34), _tabAreaHeight - NorlanorDraw.ScaleCoordinate(2))
                 ' // Draw a box around the panel
-                m_gxTabs.DrawRectangle(m_penLine, 205, 1, 34, _tabAreaHeight - 2)
+                m_gxTabs.DrawRectangle(m_penLine, Width - NorlanorDraw.ScaleCoordinate(35), NorlanorDraw.ScaleCoordinate(1), NorlanorDraw.ScaleCoordinate(34), _tabAreaHeight - NorlanorDraw.ScaleCoordinate(2))
             Else
                 ' // Clear the area between the arrows of any previous arrows
-                m_gxTabs.FillRectangle(New SolidBrush(Color.LightGray), Width - NorlanorDraw.ScaleCoordinate(34), NorlanorDraw.ScaleCoordinate(1), NorlanorDraw.ScaleCoordinate(34), _tabAreaHeight - NorlanorDraw.ScaleCoordinate(2))
+                m_gxTabs.FillRectangle(brushArrowBack, Width - NorlanorDraw.ScaleCoordinate(34), NorlanorDraw.ScaleCoordinate(1), NorlanorDraw.ScaleCoordinate(34), _tabAreaHeight - NorlanorDraw.ScaleCoordinate(2))
                 ' // Draw a box around the panel
                 m_gxTabs.DrawRectangle(m_penLine, Width - NorlanorDraw.ScaleCoordinate(35), 0, NorlanorDraw.ScaleCoordinate(34), _tabAreaHeight - NorlanorDraw.ScaleCoordinate(2))
             End If
+            brushArrowBack.Dispose()
 
             ' // Draw the left arrow
             m_gxTabs.DrawImage(m_bmpLeft, _rectLeftArrow, 0, 0, m_bmpLeft.Width, m_bmpLeft.Height, GraphicsUnit.Pixel, m_imgAtt)
@@ -915,9 +922,10 @@ Public Class UITab
 
         ' Arrow bitmaps are drawn with the theme's "transparent" colour keyed out, replacing
         ' the DeepPink key set in the constructor.
-        If m_imgAtt IsNot Nothing Then
-            m_imgAtt.SetColorKey(ThemeManager.CurrentTheme.GetColor("transparent"), ThemeManager.CurrentTheme.GetColor("transparent"))
+        If m_imgAtt Is Nothing Then
+            m_imgAtt = New System.Drawing.Imaging.ImageAttributes()
         End If
+        m_imgAtt.SetColorKey(ThemeManager.CurrentTheme.GetColor("transparent"), ThemeManager.CurrentTheme.GetColor("transparent"))
     End Sub
 
     Public Overrides Sub ApplyCulture()
@@ -1062,6 +1070,7 @@ Public Class UITab
         End If
 
         If m_imgAtt IsNot Nothing Then
+            m_imgAtt.Dispose()
             m_imgAtt = Nothing
         End If
     End Sub
