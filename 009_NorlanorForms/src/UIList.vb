@@ -911,7 +911,7 @@ Public Class UIList
 	''' </summary>
 	Public Function Validate() As Boolean Implements Norlanor.Forms.IValidatableControl.Validate
 		Me.ValidationResults.Clear() 'lets make sure there are no leftover validation results in the collection
-		Dim TempVal As Boolean = True
+		Dim allIsValid As Boolean = True
 
 		If Not m_dataSource Is Nothing Then
 			For rowIndex As Integer = 0 To m_dataSource.Count - 1
@@ -920,7 +920,7 @@ Public Class UIList
 					Dim DE As DataElement = CType(m_dataTemplate.Fields(elementIndex), DataElement)
 					If DE.HasValidation Then
 						If Not DE.Validate(m_dataSource(rowIndex)) Then
-							TempVal = False
+							allIsValid = False
 
 							For Each vr As ValidationResult In DE.ValidationResults
 								vr.Control = Me
@@ -938,15 +938,15 @@ Public Class UIList
 		Dim invalidateLst As Boolean = False
 		' Repaints when rows are invalid or when the list has just become valid, so error
 		' marks appear and clear.
-		If Not TempVal Or (Not Me.m_isValid And TempVal) Then
+		If Not allIsValid Or (Not Me.m_isValid And allIsValid) Then
 			invalidateLst = True
 		End If
 
 		If invalidateLst Then Me.Invalidate()
 
 		' ValidationStateChanged is raised only when the overall state flips.
-		If Me.m_isValid <> TempVal Then
-			Me.m_isValid = TempVal
+		If Me.m_isValid <> allIsValid Then
+			Me.m_isValid = allIsValid
 			RaiseEvent ValidationStateChanged(Me, m_isValid)
 		End If
 
@@ -2782,10 +2782,8 @@ Public Class UIList
 			' A DateTime in Tag is used instead of the text. A logical null in a nullable
 			' property becomes Nothing, and the Dates mask drops the time part.
 			Dim textInEdit As Object = If(Not (m_txtEdit.Tag IsNot Nothing AndAlso (TypeOf m_txtEdit.Tag Is System.DateTime Or TypeOf m_txtEdit.Tag Is System.DateTime)), m_txtEdit.Text, If(Not (Me.m_CurrentEditDataElement.TypeIsNullableGeneric AndAlso Norlanor.Util.NullUtil.IsLogicalNull(m_txtEdit.Tag)), If(m_txtEdit.Mask <> EditMask.Dates, m_txtEdit.Tag, CType(m_txtEdit.Tag, System.DateTime).Date), Nothing))
-			Dim propertyValue As Object = textInEdit
-			' newValue holds the value currently in the data object; propertyValue holds the
-			' converted editor value.
-			Dim newValue As Object = m_CurrentEditDataElement.GetRawPropertyValue(m_CurrentEditContainer.DataObject)
+			Dim newValue As Object = textInEdit
+			Dim oldValue As Object = m_CurrentEditDataElement.GetRawPropertyValue(m_CurrentEditContainer.DataObject)
 
 			If Not m_CurrentEditDataElement.TypeIsNullableGeneric Then
 				If Not textInEdit Is Nothing AndAlso (Not TypeOf textInEdit Is String OrElse CStr(textInEdit).Length <> 0) Then
@@ -2793,64 +2791,64 @@ Public Class UIList
 						' Conversion uses the invariant culture, so "1.5" is read with a dot
 						' as decimal separator on any device. Text that doesn't convert throws
 						' from Convert.ChangeType.
-						propertyValue = Convert.ChangeType(textInEdit, m_CurrentEditDataElement.PropertyType, System.Globalization.CultureInfo.InvariantCulture)
+						newValue = Convert.ChangeType(textInEdit, m_CurrentEditDataElement.PropertyType, System.Globalization.CultureInfo.InvariantCulture)
 					Else
-						propertyValue = System.Enum.ToObject(m_CurrentEditDataElement.PropertyType, textInEdit)
+						newValue = System.Enum.ToObject(m_CurrentEditDataElement.PropertyType, textInEdit)
 					End If
 				Else
 					' Empty text becomes the type's logical null for a plain property, and
 					' Nothing for a nullable one below.
-					propertyValue = Norlanor.Util.NullUtil.GetLogicalNull(m_CurrentEditDataElement.PropertyType)
-					If m_CurrentEditDataElement.PropertyType.IsEnum Then propertyValue = System.Enum.ToObject(m_CurrentEditDataElement.PropertyType, propertyValue)
+					newValue = Norlanor.Util.NullUtil.GetLogicalNull(m_CurrentEditDataElement.PropertyType)
+					If m_CurrentEditDataElement.PropertyType.IsEnum Then newValue = System.Enum.ToObject(m_CurrentEditDataElement.PropertyType, newValue)
 				End If
 			Else
 				If Not textInEdit Is Nothing AndAlso (Not TypeOf textInEdit Is String OrElse CStr(textInEdit).Length <> 0) Then
 					If Not m_CurrentEditDataElement.UnderlyingPropertyType.IsEnum Then
 						If m_CurrentEditDataElement.UnderlyingPropertyType Is textInEdit.GetType Then
-							propertyValue = textInEdit
+							newValue = textInEdit
 						Else
-							propertyValue = Convert.ChangeType(textInEdit, m_CurrentEditDataElement.UnderlyingPropertyType, System.Globalization.CultureInfo.InvariantCulture)
+							newValue = Convert.ChangeType(textInEdit, m_CurrentEditDataElement.UnderlyingPropertyType, System.Globalization.CultureInfo.InvariantCulture)
 						End If
 					Else
-						propertyValue = System.Enum.ToObject(m_CurrentEditDataElement.UnderlyingPropertyType, textInEdit)
+						newValue = System.Enum.ToObject(m_CurrentEditDataElement.UnderlyingPropertyType, textInEdit)
 					End If
 				Else
-					propertyValue = Nothing
+					newValue = Nothing
 				End If
 			End If
 
 			Dim modified As Boolean = False
-			If (newValue Is Nothing AndAlso Not propertyValue Is Nothing) Then
+			If (oldValue Is Nothing AndAlso Not newValue Is Nothing) Then
 				modified = True
-			ElseIf (propertyValue Is Nothing AndAlso Not newValue Is Nothing) Then
+			ElseIf (newValue Is Nothing AndAlso Not oldValue Is Nothing) Then
 				modified = True
-			ElseIf Not newValue Is Nothing AndAlso Not propertyValue Is Nothing Then
-				If newValue.GetType.IsEnum Then
-					If CInt(newValue).Equals(CInt(propertyValue)) = False Then
+			ElseIf Not oldValue Is Nothing AndAlso Not newValue Is Nothing Then
+				If oldValue.GetType.IsEnum Then
+					If CInt(oldValue).Equals(CInt(newValue)) = False Then
 						modified = True
 					End If
-				ElseIf newValue.GetType.IsValueType Then
-					If CType(newValue, ValueType).Equals(propertyValue) = False Then
+				ElseIf oldValue.GetType.IsValueType Then
+					If CType(oldValue, ValueType).Equals(newValue) = False Then
 						modified = True
 					End If
 				Else
-					If TypeOf (newValue) Is String AndAlso CStr(newValue).Equals(propertyValue) = False Then
+					If TypeOf (oldValue) Is String AndAlso CStr(oldValue).Equals(newValue) = False Then
 						modified = True
 					End If
 				End If
 			End If
 
 			If modified OrElse m_CurrentEditDataElement.ForceCommitOnEnterKey Then
-				Dim e As New EditCommittingEventArgs(m_CurrentEditContainer.DataSourceIndex, m_CurrentEditFieldIndex, m_CurrentEditDataElement, newValue, propertyValue)
+				Dim e As New EditCommittingEventArgs(m_CurrentEditContainer.DataSourceIndex, m_CurrentEditFieldIndex, m_CurrentEditDataElement, oldValue, newValue)
 				RaiseEvent EditCommitting(Me, e)
 				' A cancelled commit writes nothing and doesn't validate.
 				If e.Cancel Then Exit Sub
 
-				m_CurrentEditDataElement.SetPropertyValue(m_CurrentEditContainer.DataObject, propertyValue)
+				m_CurrentEditDataElement.SetPropertyValue(m_CurrentEditContainer.DataObject, newValue)
 
 				Invalidate()
 				Me.Validate()
-				RaiseEvent EditCommitted(Me, New EditCommittedEventArgs(m_CurrentEditContainer.DataSourceIndex, m_CurrentEditFieldIndex, m_CurrentEditDataElement, newValue, propertyValue))
+				RaiseEvent EditCommitted(Me, New EditCommittedEventArgs(m_CurrentEditContainer.DataSourceIndex, m_CurrentEditFieldIndex, m_CurrentEditDataElement, oldValue, newValue))
 			End If
 		ElseIf Not m_CurrentEditSeekElement Is Nothing Then
 			m_CurrentEditSeekElement.Text = m_txtEdit.Text
