@@ -1371,20 +1371,20 @@ Public Class NorlanorSipFull
 
     Private Sub DrawBufferDate()
         Dim indStart As Integer = 0
-        Dim End_Renamed As Integer = 0
+        Dim indEnd As Integer = 0
         Select Case Me.Args.Mask
             Case EditMask.Dates
                 indStart = 0
-                End_Renamed = 5
+                indEnd = 5
             Case EditMask.Times
                 indStart = 6
-                End_Renamed = 9
+                indEnd = 9
             Case EditMask.DateTimes
                 indStart = 0
-                End_Renamed = 9
+                indEnd = 9
         End Select
         'Up and down arrows
-        For i As Integer = indStart To End_Renamed
+        For i As Integer = indStart To indEnd
             m_gxBuffer.DrawImage(m_bmpKeySpace, m_rectKeyDate(i), New Rectangle(0, 0, m_bmpKeySpace.Width, m_bmpKeySpace.Height), GraphicsUnit.Pixel)
             NorlanorDraw.DrawStringAligned(m_textKeyDate(i), m_fontDateAdjust, m_brushKeyAlpha, Alignment.MidCenter, m_rectKeyDate(i), m_gxBuffer)
 
@@ -1985,20 +1985,20 @@ Public Class NorlanorSipFull
                 Next
             Case ModeEnum.MODE_DATETIME
                 Dim indStart As Integer = 0
-                Dim End_Renamed As Integer = 0
+                Dim indEnd As Integer = 0
                 Select Case Me.Args.Mask
                     Case EditMask.Dates
                         indStart = 0
-                        End_Renamed = 5
+                        indEnd = 5
                     Case EditMask.Times
                         indStart = 6
-                        End_Renamed = 9
+                        indEnd = 9
                     Case EditMask.DateTimes
                         indStart = 0
-                        End_Renamed = 9
+                        indEnd = 9
                 End Select
 
-                For i As Integer = indStart To End_Renamed
+                For i As Integer = indStart To indEnd
                     If Not Me.m_rectKeyDate(i).Contains(x, y) Then
                         Continue For
                     End If

@@ -46,18 +46,18 @@ Public Class ShowTruncatedContentDialog
         ' Screen size divided by the scale factor; the thresholds below compare against these
         ' values. For width 480 and factor 2 the value is 240, which is not above 240, so
         ' DialogWidth = 200.
-        Dim screenWidthInches As Double = NorlanorCore.Instance.EnvironmentManager.ScreenWidth / NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor
-        Dim screenHeightInches As Double = NorlanorCore.Instance.EnvironmentManager.ScreenHeight / NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor
+        Dim screenWidth As Double = NorlanorCore.Instance.EnvironmentManager.ScreenWidth / NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor
+        Dim screenHeight As Double = NorlanorCore.Instance.EnvironmentManager.ScreenHeight / NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor
 
-        If screenWidthInches > 240 Then
-            Me.DialogWidth = CInt(screenWidthInches * 0.75)
+        If screenWidth > 240 Then
+            Me.DialogWidth = CInt(screenWidth * 0.75)
         Else
-            Me.DialogWidth = CInt(screenWidthInches) - 40   '20 pixels on screen edge
+            Me.DialogWidth = CInt(screenWidth) - 40   '20 pixels on screen edge
         End If
-        If screenHeightInches > 270 Then
-            Me.DialogHeight = CInt(screenHeightInches * 0.8)
+        If screenHeight > 270 Then
+            Me.DialogHeight = CInt(screenHeight * 0.8)
         Else
-            Me.DialogHeight = CInt(screenHeightInches) - 20   '10 pixels on screen edge
+            Me.DialogHeight = CInt(screenHeight) - 20   '10 pixels on screen edge
         End If
 
         m_body = New UIPanel()
@@ -77,7 +77,7 @@ Public Class ShowTruncatedContentDialog
             ' padding. The dialog only shrinks to text height plus the 50-pixel action bar
             ' when that fits the screen height value; otherwise it keeps its height.
             DataElementHeight = NorlanorDraw.GetWrappedTextHeight(s_truncatedText, fontDataText, m_body.DataTemplate.Width - 6, Nothing)
-            If DataElementHeight + 50 < screenHeightInches Then
+            If DataElementHeight + 50 < screenHeight Then
                 'set height to fit text
                 Me.DialogHeight = DataElementHeight + 50
             End If

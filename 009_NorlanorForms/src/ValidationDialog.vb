@@ -171,8 +171,8 @@ Public Class ValidationDialog
         m_actionBar.Bounds = New Rectangle(0, Me.DialogHeight - 50, Me.DialogWidth, 50)
         m_actionBar.BackColorSK = "popup.back"
 
-        Dim b5 As New ButtonElement()
-        With b5
+        Dim ignoreButtonElement As New ButtonElement()
+        With ignoreButtonElement
             .TabIndex = 0
             .Name = "IGNORE"
             ' The two 90-wide buttons at x 0 and 110 leave a 20 pixel gap and fill the 200 width.
@@ -182,16 +182,16 @@ Public Class ValidationDialog
             ' Ignore is shown only while ValidationResults.HasErrors is False.
             .VisbleConditions.Add(cond)
         End With
-        m_actionBar.DataTemplate.Fields.Add(b5)
+        m_actionBar.DataTemplate.Fields.Add(ignoreButtonElement)
 
-        Dim b6 As New ButtonElement()
-        With b6
+        Dim okButtonElement As New ButtonElement()
+        With okButtonElement
             .TabIndex = 1
             .Name = "OK"
             .Bounds = (New Rectangle(110, 2, 90, 46))
             .TextRK = "system.ok"
         End With
-        m_actionBar.DataTemplate.Fields.Add(b6)
+        m_actionBar.DataTemplate.Fields.Add(okButtonElement)
         m_actionBar.DataSource = Me
         m_actionBar.Parent = Me
 
