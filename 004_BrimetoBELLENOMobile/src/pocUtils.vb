@@ -49,8 +49,7 @@ Module pocUtils
     Public Function jfen(ByVal sFile As String) As String
         ' With no backslash, LastIndexOf gives -1 and the whole string is returned.
         Dim i As Integer = sFile.LastIndexOf("\")
-        Dim s As String = sFile.Substring(i + 1)
-        Return s
+        Return sFile.Substring(i + 1)
     End Function
 
     Public Function jdn(ByVal strFile As String) As String
@@ -146,13 +145,11 @@ Module pocUtils
 
     Public Function pbfilelen(ByVal sFile As String) As Long
         Dim fi As System.IO.FileInfo
-        Dim l As Long
 
         ' -1 marks a missing file, so it is not confused with an empty file of length 0.
         If System.IO.File.Exists(sFile) = False Then Return -1
         fi = New System.IO.FileInfo(sFile)
-        l = fi.Length
-        Return l
+        Return fi.Length
     End Function
 
     Public Function pbFileMove(ByVal sSource As String, ByVal sTarget As String) As String
@@ -518,12 +515,10 @@ skip:
     Public Function GetMyDocsFolder() As String
         'Returns the FOLDER for docmuments (\MyDocuments) - WITHOUT \
         'standard pocket pc - where is my documnets folder on pocketpc for this app
-        Dim sFolder As String
         Dim di As New System.IO.DirectoryInfo(Environment.GetFolderPath(Environment.SpecialFolder.Personal))
         ' Keeps only the last folder name and roots it: a Personal folder of "\My Documents" gives
         ' "\My Documents".
-        sFolder = "\" & di.Name   '"My Documents"
-        Return sFolder
+        Return "\" & di.Name   '"My Documents"
     End Function
 
     Public Function SetBELLENORegistry(ByVal sItem As String, ByVal sVal As String, Optional ByVal bAllowOverwrite As Boolean = True) As Boolean
@@ -710,10 +705,8 @@ skip:
     End Function
 
     Public Function GetDeviceName() As String
-        Dim s As String
         ' Read from HKLM; "" when the value is absent.
-        s = GetRegistry(True, "Software\Microsoft\ActiveSync", "DeviceModel")
-        Return (s)
+        Return GetRegistry(True, "Software\Microsoft\ActiveSync", "DeviceModel")
     End Function
 
     Private Sub CopyMultipleFiles(ByVal sSource As String, ByVal sPattern As String, ByVal sTarget As String)

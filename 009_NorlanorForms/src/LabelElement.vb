@@ -52,7 +52,7 @@ Public Class LabelElement
         Try
             If Not disposing Then Exit Sub
 
-            _text = CType(Nothing, String)
+            _text = Nothing
         Catch ex As Exception
             If disposing Then
                 Throw New Exception("Error in TextElement.Dispose - See Inner Exception for details.", ex)

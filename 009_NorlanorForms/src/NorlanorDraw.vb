@@ -2,7 +2,6 @@ Imports System.Drawing
 Imports System.Runtime.InteropServices
 Imports System.Text
 Imports System.Collections.Generic
-Imports Norlanor.Clr.Utilities
 Public Class NorlanorDraw
     ''' <summary>
     ''' Double.MinValue marks the factor as not yet read. It is fetched on the first
@@ -412,7 +411,7 @@ Public Class NorlanorDraw
         ElseIf ((CInt(align) And 4) > 0) Then
             pt.Y = ((containerRectangle.Height - contentSize.Height) \ 2) + containerRectangle.Top
         Else
-            pt.Y = CInt(containerRectangle.Top)
+            pt.Y = containerRectangle.Top
         End If
 
         If ((CInt(align) And 2) > 0) Then

@@ -1100,8 +1100,7 @@ Public Class NorlanorScreen
     ''' </summary>
     Public Function GetExtendedAttribute(ByVal key As String) As Object Implements IExtendedAttributeSupporter.GetExtendedAttribute
         If m_htDataObjects.Contains(key) Then
-            Dim obj As Object = m_htDataObjects(key)
-            Return obj
+            Return m_htDataObjects(key)
         Else
             Return Nothing
         End If

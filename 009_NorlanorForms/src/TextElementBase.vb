@@ -469,9 +469,9 @@ Public MustInherit Class TextElementBase
         Dim lineHeight As Integer = r.Height
         ' The printed barcode adds no 20-unit quiet zone and starts at r.X. "*AB*" is 63
         ' units, so a 200-pixel rectangle gives unitWidth 3 and leftBarPadding 11.
-        Dim barcodeWidth As Integer = CInt(barcodeText.Length * 15 + barcodeText.Length - 1)
+        Dim barcodeWidth As Integer = barcodeText.Length * 15 + barcodeText.Length - 1
         Dim unitWidth As Integer = CInt(Math.Floor(r.Width / barcodeWidth))
-        Dim wideWidth As Integer = CInt(unitWidth * 3)
+        Dim wideWidth As Integer = unitWidth * 3
 
         Dim leftBarPadding As Integer = r.Width - (barcodeWidth * unitWidth)
 
@@ -492,22 +492,22 @@ Public MustInherit Class TextElementBase
                 Dim translation As String = s_Code39Translations(textCode).ToString()
 
                 If ixCode > 0 Then
-                    xnext = CInt(xnext + unitWidth)
+                    xnext = xnext + unitWidth
                 End If
 
                 For innerCode As Integer = 0 To translation.Length - 1
 
                     Select Case translation.Substring(innerCode, 1)
                         Case "b"
-                            DrawBarcodeLines(sb, CInt(xnext), CInt(r.Y), CInt(unitWidth), CInt(lineHeight))
-                            xnext = CInt(xnext + unitWidth)
+                            DrawBarcodeLines(sb, xnext, r.Y, unitWidth, lineHeight)
+                            xnext = xnext + unitWidth
                         Case "B"
-                            DrawBarcodeLines(sb, CInt(xnext), CInt(r.Y), CInt(wideWidth), CInt(lineHeight))
-                            xnext = CInt(xnext + wideWidth)
+                            DrawBarcodeLines(sb, xnext, r.Y, wideWidth, lineHeight)
+                            xnext = xnext + wideWidth
                         Case "w"
-                            xnext = CInt(xnext + unitWidth)
+                            xnext = xnext + unitWidth
                         Case "W"
-                            xnext = CInt(xnext + wideWidth)
+                            xnext = xnext + wideWidth
                     End Select
                 Next
 
