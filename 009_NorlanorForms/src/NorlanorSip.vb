@@ -1709,25 +1709,25 @@ Public Class NorlanorSip
     Private Shared Sub SendKeyStroke(ByVal Key As String)
         Select Case Key
             Case "{ENTER}"
-                DeviceManager.KEYBOARD_SendVirtualKey(13)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Enter)
             Case "{BACKSPACE}"
-                DeviceManager.KEYBOARD_SendVirtualKey(8)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Back)
             Case "{LEFT}"
-                DeviceManager.KEYBOARD_SendVirtualKey(37)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Left)
             Case "{RIGHT}"
-                DeviceManager.KEYBOARD_SendVirtualKey(39)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Right)
             Case "."
-                DeviceManager.KEYBOARD_SendVirtualKey(190)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.OemPeriod)
             Case "-"
-                DeviceManager.KEYBOARD_SendVirtualKey(189)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.OemMinus)
             Case "+"
-                DeviceManager.KEYBOARD_SendVirtualKey(107)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Add)
             Case "/"
-                DeviceManager.KEYBOARD_SendVirtualKey(111)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Divide)
             Case "*"
-                DeviceManager.KEYBOARD_SendVirtualKey(106)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Multiply)
             Case " "
-                DeviceManager.KEYBOARD_SendVirtualKey(32)
+                DeviceManager.KEYBOARD_SendVirtualKey(Keys.Space)
             Case Else
                 DeviceManager.KEYBOARD_SendKey(Key.Chars(0))
         End Select
