@@ -149,7 +149,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create data
 				value = (byte[])m_HeaderList[Header.CONNID];
-                writer.Write((byte)0xCB);
+                writer.Write((byte)Header.CONNID);
 				writer.Write(value);
 
 				// Increase indicator
@@ -160,7 +160,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create data
 				value = (byte[])m_HeaderList[Header.WHO];
-				writer.Write((byte)0x4A);
+				writer.Write((byte)Header.WHO);
 				writer.writeBigEndianUInt16(Convert.ToUInt16(value.Length + 3));
 				writer.Write(value);
 
@@ -172,7 +172,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create data
 				value = (byte[])m_HeaderList[Header.NAME];
-				writer.Write((byte)0x01);
+				writer.Write((byte)Header.NAME);
 				writer.writeBigEndianUInt16(Convert.ToUInt16(value.Length + 3));
 				writer.Write(value);
 
@@ -184,7 +184,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create data
 				value = (byte[])m_HeaderList[Header.LENGTH];
-                writer.Write((byte)0xC3);
+                writer.Write((byte)Header.LENGTH);
 				writer.Write(value);
 
 				// Increase indicator
@@ -195,7 +195,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create data
 				value = (byte[])m_HeaderList[Header.DATE];
-				writer.Write((byte)0x44);
+				writer.Write((byte)Header.DATE);
 				writer.Write(value);
 
 				// Increase indicator
@@ -206,7 +206,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create packet data
 				value = (byte[])m_HeaderList[Header.BODY];
-				writer.Write((byte)0x48);
+				writer.Write((byte)Header.BODY);
 				writer.writeBigEndianUInt16(Convert.ToUInt16(value.Length + 3));
 				writer.Write(value);
 
@@ -218,7 +218,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create packet data
 				value = (byte[])m_HeaderList[Header.EOBODY];
-				writer.Write((byte)0x49);
+				writer.Write((byte)Header.EOBODY);
 				writer.writeBigEndianUInt16(Convert.ToUInt16(value.Length + 3));
 				writer.Write(value);
 
@@ -230,7 +230,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create packat data
 				value = (byte[])m_HeaderList[Header.TARGET];
-				writer.Write((byte)0x46);
+				writer.Write((byte)Header.TARGET);
 				writer.Write(value);
 
 				// Increase size
@@ -241,7 +241,7 @@ namespace Privitix.Protocols.Obex
 			{
 				// Create data
 				value = (byte[])m_HeaderList[Header.TYPE];
-				writer.Write((byte)0x42);
+				writer.Write((byte)Header.TYPE);
 				writer.Write(value);
 
 				// Increase indicator
@@ -261,7 +261,7 @@ namespace Privitix.Protocols.Obex
 		/// </summary>
 		private static UInt16 readHeaderLength(BigEndianBinaryReader reader, long consumedBytes, UInt16 packetSize)
 		{
-			UInt16 length = Convert.ToUInt16(reader.readBigEndianUInt16());
+			UInt16 length = reader.readBigEndianUInt16();
 			if (length < 3 || consumedBytes + length > packetSize)
 			{ throw new IOException("Invalid OBEX header length"); }
 			return length;
@@ -312,7 +312,7 @@ namespace Privitix.Protocols.Obex
 
 
 				// Get size of packet
-                UInt16 psize  = Convert.ToUInt16(reader.readBigEndianUInt16());
+                UInt16 psize  = reader.readBigEndianUInt16();
 				if (psize < 3)
 				{ throw new IOException("Invalid OBEX packet size"); }
 

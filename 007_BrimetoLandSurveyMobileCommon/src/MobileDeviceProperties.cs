@@ -350,7 +350,7 @@ namespace Brimeto.LandSurveyMobile.Common
         // 0x01012040.
         int command = ctlCode(FILE_DEVICE_HAL, 2064, METHOD_BUFFERED, FILE_ANY_ACCESS);
 
-        ret = ( 1 == MobileDeviceProperties.KernelIoControl((int) command, null, 0, outbuf, outbuf.Length, out byteCount) );
+        ret = ( 1 == MobileDeviceProperties.KernelIoControl(command, null, 0, outbuf, outbuf.Length, out byteCount) );
         if (ret)
         {
           // The hardware returns UTF-16 text, so the byte count is decoded as Unicode.

@@ -323,7 +323,7 @@ namespace Brimeto.LandSurveyMobile.Common
                 // If the wait times out, another process (the service) owns the mutex, so the
                 // service is running. If the wait succeeds, this process has taken ownership and
                 // releases it right away.
-                if (NativeMethods.WaitForSingleObject(localServiceRunningMutex, 1) == 0x102) // WAIT_TIMEOUT
+                if (NativeMethods.WaitForSingleObject(localServiceRunningMutex, 1) == NativeMethods.WAIT_TIMEOUT)
                 {
                     return true;
                 }

@@ -37,7 +37,7 @@ namespace SiteFID_Monitor
 		{
 			Comment c = new Comment();
 			c.m_Text = m_Text;
-			return (object)c;
+			return c;
 		}
 
 		#endregion

@@ -1791,7 +1791,7 @@ namespace SiteFID_Monitor
             catch (Exception oException)
             {
                 success = false;
-                if (showMessages) System.Windows.Forms.MessageBox.Show("Unable to flush bluetooth buffer. " + ((object)oException).ToString());
+                if (showMessages) System.Windows.Forms.MessageBox.Show("Unable to flush bluetooth buffer. " + oException.ToString());
             }
 
             return success;

@@ -621,7 +621,7 @@ namespace Privitix.Protocols.Obex.OBEXService
                             }
 
                             ObexMsg responseMsg = new ObexMsg(StatusCode.ContinueFinal);
-                            responseMsg.AddHeader(Header.LENGTH, BitConverter.GetBytes(this.m_WriteBigEndianUInt32((uint)Convert.ToUInt32(m_obexStream.Length))));
+                            responseMsg.AddHeader(Header.LENGTH, BitConverter.GetBytes(this.m_WriteBigEndianUInt32(Convert.ToUInt32(m_obexStream.Length))));
                             responseMsg.AddHeader(Header.CONNID, BitConverter.GetBytes(m_obexSession.ConnectionID));
                             m_packageCount++;                            
                             m_TxQueue.Add(responseMsg);
@@ -710,7 +710,7 @@ namespace Privitix.Protocols.Obex.OBEXService
 
                 if(m_obexFile.Size > 0)
                 {
-                    uint fileLength = this.m_WriteBigEndianUInt32((uint)Convert.ToUInt32(m_obexFile.Size));
+                    uint fileLength = this.m_WriteBigEndianUInt32(Convert.ToUInt32(m_obexFile.Size));
                     byte[] buffer = BitConverter.GetBytes(fileLength);
                     responseMsg.AddHeader(Header.LENGTH, buffer);                
                 }
@@ -1027,7 +1027,7 @@ namespace Privitix.Protocols.Obex.OBEXService
             }
             else
             {
-                return (uint)(value);
+                return value;
             }
         }
 
@@ -1052,7 +1052,7 @@ namespace Privitix.Protocols.Obex.OBEXService
 
         private byte[] m_addHeaderLength(byte[] array)
         {
-            byte[] len = BitConverter.GetBytes(m_WriteBigEndianUInt16((ushort)Convert.ToUInt16(array.Length + 2)));
+            byte[] len = BitConverter.GetBytes(m_WriteBigEndianUInt16(Convert.ToUInt16(array.Length + 2)));
 
             byte[] retVal = new byte[array.Length + len.Length];
             len.CopyTo(retVal, 0);
