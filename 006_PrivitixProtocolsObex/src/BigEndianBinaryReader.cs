@@ -168,11 +168,11 @@ namespace Privitix.Protocols.Obex
 		/// </summary>
 		private static void m_abortStreamRead(object state)
 		{
-			BigEndianBinaryReader thinger = (BigEndianBinaryReader)state;
-			thinger.TimedOut = true;
+			BigEndianBinaryReader reader = (BigEndianBinaryReader)state;
+			reader.TimedOut = true;
 			try
 			{
-				thinger.source.Close();
+				reader.source.Close();
 			}
 			catch { }
 		}

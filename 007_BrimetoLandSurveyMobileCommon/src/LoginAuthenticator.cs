@@ -108,13 +108,13 @@ namespace Brimeto.LandSurveyMobile.Common
         return;
       }
 
-      string fubar;
-      fubar = RefreshLoginServerUrl();
+      string failureReason;
+      failureReason = RefreshLoginServerUrl();
       // Any non-empty reason fails the login, including warnings such as a missing organisation or
       // a wrong device date.
-      if (!String.IsNullOrEmpty(fubar) || String.IsNullOrEmpty(LoginServerUrl))
+      if (!String.IsNullOrEmpty(failureReason) || String.IsNullOrEmpty(LoginServerUrl))
       {
-        NotifyCaller(LoginState.NoResponseFromTCC, LoginServerUrl, x.LoginFailureCoz, fubar);
+        NotifyCaller(LoginState.NoResponseFromTCC, LoginServerUrl, x.LoginFailureCoz, failureReason);
         return;
       }
 
@@ -208,8 +208,7 @@ namespace Brimeto.LandSurveyMobile.Common
         catch (WebException we)
         {
           LoggingClient.Log(Severity.Error, "The 'where' request failed on url: " + xhr.RequestUri + ", " + we.Message);
-          ret = we.Message;
-          return ret;
+          return we.Message;
         }
         org = null;
         loginServer = null;
@@ -282,7 +281,7 @@ namespace Brimeto.LandSurveyMobile.Common
     private AuthenticationEventArgs QueryAuthenticationService()
     {
       LoginState result = LoginState.ServiceError;
-      string fubar = "";
+      string failureReason = "";
       LoginResult r = null;
 
       // With no serial number, user name or password, no request is made and the result is
@@ -320,7 +319,7 @@ namespace Brimeto.LandSurveyMobile.Common
           {
             LoggingClient.Log(Severity.Error, "No result returned by login request.  Url:{0}", this.LoginServerUrl);
             result = LoginState.ServiceError;
-            fubar = x.LoginServerProblemContactSupport;
+            failureReason = x.LoginServerProblemContactSupport;
           }
 
           string loginResult = xhr["login.result"];
@@ -349,20 +348,20 @@ namespace Brimeto.LandSurveyMobile.Common
             string reason = this.RefreshLoginServerUrl();
             if (!(String.IsNullOrEmpty(reason)) || String.IsNullOrEmpty(this.LoginServerUrl))
             {
-              fubar = reason;
+              failureReason = reason;
               result = LoginState.ServiceError;
             }
             else if (this.LoginServerUrl == lastLoginServerUrl)
             {
               LoggingClient.Log(Severity.Error, "Login says 'moved', but 'where' returns the same server name; giving up.  Url:" + lastLoginServerUrl);
               result = LoginState.ServiceError;
-              fubar = x.LoginServerProblemContactSupport;
+              failureReason = x.LoginServerProblemContactSupport;
             }
             else if (--followRedirection <= 0)
             {
               LoggingClient.Log(Severity.Error, "Login says 'moved', but results in too many redirections; giving up.  Url:" + lastLoginServerUrl);
               result = LoginState.ServiceError;
-              fubar = x.LoginServerProblemContactSupport;
+              failureReason = x.LoginServerProblemContactSupport;
             }
             else
               continue;
@@ -378,16 +377,16 @@ namespace Brimeto.LandSurveyMobile.Common
               if (message.ToLower().Contains("tcc login fail"))
               {
                 result = LoginState.BadLoginCredentials;
-                fubar = x.LoginFailedIncorrectLoginCredentials;
+                failureReason = x.LoginFailedIncorrectLoginCredentials;
               }
               else
-                fubar = message;
+                failureReason = message;
               LoggingClient.Log(Severity.Error, "Login has returned Result={0}, Message={1}, Url:{2}", loginResult, message, LoginServerUrl);
             }
             else
             {
               LoggingClient.Log(Severity.Error, "Login has returned Result={0} but no message, Url:{1}", loginResult, LoginServerUrl);
-              fubar = string.Format(x.LoginFailureCoz, loginResult);
+              failureReason = string.Format(x.LoginFailureCoz, loginResult);
             }
           }
           break;
@@ -396,7 +395,7 @@ namespace Brimeto.LandSurveyMobile.Common
       catch (XmlException)
       {
         LoggingClient.Log(Severity.Error, "Login response bad: {0}", xhr.ResponseXml);
-        fubar = "The login server returned unexpected information: " + this.LoginServerUrl;
+        failureReason = "The login server returned unexpected information: " + this.LoginServerUrl;
       }
       catch (WebException we)
       {
@@ -411,29 +410,29 @@ namespace Brimeto.LandSurveyMobile.Common
               result = LoginState.ServiceError;
               break;
             case System.Net.HttpStatusCode.BadRequest:
-              fubar = "The login server request failed.";
+              failureReason = "The login server request failed.";
               result = LoginState.ServiceError;
               break;
             case System.Net.HttpStatusCode.ServiceUnavailable:
-              fubar = "The login service is currently unavailable.";
+              failureReason = "The login service is currently unavailable.";
               result = LoginState.ServiceUnavailable;
               break;
             default:
               result = LoginState.ServiceError;
-              fubar = "Unauthorized, " + response.StatusCode;
+              failureReason = "Unauthorized, " + response.StatusCode;
               break;
           }
         }
         else
         {
           result = LoginState.ServiceError;
-          fubar = "The login failed: " + we.Message;
+          failureReason = "The login failed: " + we.Message;
         }
       }
       catch (Exception e)
       {
         result = LoginState.ServiceError;
-        fubar = "The login server request failed.";
+        failureReason = "The login server request failed.";
         LoggingClient.Log(Severity.Error, "Login exception: " + e.ToString());
       }
       if (result != LoginState.LoggedIn)
@@ -445,7 +444,7 @@ namespace Brimeto.LandSurveyMobile.Common
       {
         // Failure paths leave r null; the result is built here with the accumulated state and
         // reason.
-        r = new LoginResult(request.UserName, request.Password, request.TccServer, request.SiteShortName, "", this.LoginServerUrl, result, fubar, "");
+        r = new LoginResult(request.UserName, request.Password, request.TccServer, request.SiteShortName, "", this.LoginServerUrl, result, failureReason, "");
       }
       return new AuthenticationEventArgs(r);
     }

@@ -40,8 +40,8 @@ namespace Brimeto.LandSurveyMobile.Common
 
                 try
                 {
-                    string email = LoginResult.loginEndPoint(User);
-                    xmlRequest.DoRequest(SurveyLocalServiceQuery.GetServerUrl("Login") + email);
+                    string loginEndPoint = LoginResult.loginEndPoint(User);
+                    xmlRequest.DoRequest(SurveyLocalServiceQuery.GetServerUrl("Login") + loginEndPoint);
                     // Each login.project element supplies one site. Its shortname and title are
                     // read at the same index i.
                     for (int i = 0; i < xmlRequest.ResponseXml.Count("login.project"); i++)

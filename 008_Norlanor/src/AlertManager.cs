@@ -488,9 +488,9 @@ namespace Norlanor
 
             foreach (GenericBase subModel in ((Group)model).SubGroups)
             {
-                Group matchMeta = FindAlertMsgConfigurationsGroup(subModel);
-                if (matchMeta != null)
-                    return matchMeta;
+                Group found = FindAlertMsgConfigurationsGroup(subModel);
+                if (found != null)
+                    return found;
             }
 
             return null;

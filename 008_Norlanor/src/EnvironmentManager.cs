@@ -294,7 +294,7 @@ namespace Norlanor
 				{
 					_installedComponents = new List<InstalledComponent>();
 					List<InstalledComponent> nuvoComponents = new List<InstalledComponent>();
-					List<InstalledComponent> hostageComponents = new List<InstalledComponent>();
+					List<InstalledComponent> elkinsComponents = new List<InstalledComponent>();
 					List<InstalledComponent> thirdPartyComponents = new List<InstalledComponent>();
 
 					// Drops AppPath's trailing separator so DirectoryInfo gets the bare directory.
@@ -340,7 +340,7 @@ namespace Norlanor
 							else if (fis[i].Name.ToLower().StartsWith("elkins"))
 							{
 								ic.Category = CultureManager.GetString("System.ElkinsCategory");
-								hostageComponents.Add(ic);
+								elkinsComponents.Add(ic);
 							}
 							else
 							{
@@ -352,7 +352,7 @@ namespace Norlanor
 						foreach (InstalledComponent ic in nuvoComponents)
 							_installedComponents.Add(ic);
 
-						foreach (InstalledComponent ic in hostageComponents)
+						foreach (InstalledComponent ic in elkinsComponents)
 							_installedComponents.Add(ic);
 
 						foreach (InstalledComponent ic in thirdPartyComponents)

@@ -110,11 +110,11 @@ namespace SiteFID_Monitor
             m_bmpBuffer = new Bitmap(Screen.PrimaryScreen.Bounds.Width, Screen.PrimaryScreen.Bounds.Height);
             Graphics g = Graphics.FromImage(m_bmpBuffer);
 
-            Bitmap employeeIdBitmap = null;
-            employeeIdBitmap = NorlanorDraw.CaptureScreen(Screen.PrimaryScreen.Bounds);
-            g.DrawImage(employeeIdBitmap, 0, 0);
-            employeeIdBitmap.Dispose();
-            employeeIdBitmap = null;
+            Bitmap screenCapture = null;
+            screenCapture = NorlanorDraw.CaptureScreen(Screen.PrimaryScreen.Bounds);
+            g.DrawImage(screenCapture, 0, 0);
+            screenCapture.Dispose();
+            screenCapture = null;
 
             {
                 Bitmap bmp;

@@ -372,15 +372,15 @@ namespace SiteFID_Monitor
                         headerValues = IntegratedScan.CSV_Header_Label.Split(new char[] { ',' });
                         List<string> lsiteHeaders = new List<string>(headerValues);
 
-                        List<string> lmheor = Measurement.GetGenericMeasurementExportDataHeader();
+                        List<string> measurementHeaders = Measurement.GetGenericMeasurementExportDataHeader();
                         // The integrated sheet gets columns for the site header fields plus the
                         // measurement fields, but only the measurement header row is written.
-                        ExcelManager.SetupColumnsOnTheFly(lsiteHeaders.Count + lmheor.Count, ExcelManager.StreamType.IntegratedScans);
-                        ExcelManager.AddHeaderOnTheFly(lmheor, ExcelManager.StreamType.IntegratedScans);
+                        ExcelManager.SetupColumnsOnTheFly(lsiteHeaders.Count + measurementHeaders.Count, ExcelManager.StreamType.IntegratedScans);
+                        ExcelManager.AddHeaderOnTheFly(measurementHeaders, ExcelManager.StreamType.IntegratedScans);
                         
                         ExcelManager.BeginWorksheet("Instant Measurements", ExcelManager.StreamType.InstantScans);
-                        ExcelManager.SetupColumnsOnTheFly(lmheor.Count, ExcelManager.StreamType.InstantScans);
-                        ExcelManager.AddHeaderOnTheFly(lmheor, ExcelManager.StreamType.InstantScans);
+                        ExcelManager.SetupColumnsOnTheFly(measurementHeaders.Count, ExcelManager.StreamType.InstantScans);
+                        ExcelManager.AddHeaderOnTheFly(measurementHeaders, ExcelManager.StreamType.InstantScans);
 
                         ExcelManager.BeginWorksheet("Position breadcrumbs", ExcelManager.StreamType.PositionBreadcrumbs);
                         ExcelManager.SetupColumnsOnTheFly(PositionBreadcrumb.GetExportDataHeader().Count, ExcelManager.StreamType.PositionBreadcrumbs);
@@ -388,9 +388,9 @@ namespace SiteFID_Monitor
 
                         ExcelManager.BeginWorksheet("Background Measurements", ExcelManager.StreamType.Background);
                         headerValues = BackgroundSummary.CSV_Label.Split(new char[] { ',' });
-                        List<string> lBhGds = new List<string>(headerValues);
-                        ExcelManager.SetupColumnsOnTheFly(lBhGds.Count, ExcelManager.StreamType.Background);
-                        ExcelManager.AddHeaderOnTheFly(lBhGds, ExcelManager.StreamType.Background);
+                        List<string> backgroundHeaders = new List<string>(headerValues);
+                        ExcelManager.SetupColumnsOnTheFly(backgroundHeaders.Count, ExcelManager.StreamType.Background);
+                        ExcelManager.AddHeaderOnTheFly(backgroundHeaders, ExcelManager.StreamType.Background);
                     }
 
                     HashAlgorithm finalHash = null;
@@ -1952,9 +1952,9 @@ namespace SiteFID_Monitor
                                 {
                                     ExcelManager.BeginWorksheet("Background Measurements", ExcelManager.StreamType.Default);
                                     string[] headerValues = BackgroundSummary.CSV_Label.Split(new char[] { ',' });
-                                    List<string> lBhGds = new List<string>(headerValues);                                    
-                                    ExcelManager.SetupColumnsOnTheFly(lBhGds.Count, ExcelManager.StreamType.Default);
-                                    ExcelManager.AddHeaderOnTheFly(lBhGds, ExcelManager.StreamType.Default);
+                                    List<string> backgroundHeaders = new List<string>(headerValues);                                    
+                                    ExcelManager.SetupColumnsOnTheFly(backgroundHeaders.Count, ExcelManager.StreamType.Default);
+                                    ExcelManager.AddHeaderOnTheFly(backgroundHeaders, ExcelManager.StreamType.Default);
                                 }
                                 
                                 while (line != null)
@@ -1970,11 +1970,11 @@ namespace SiteFID_Monitor
                                         // Each line is split on commas into cells, so quoted
                                         // commas are not preserved.
                                         string[] headerValues = line.Split(new char[] { ',' });
-                                        List<string> lBhrow = new List<string>(headerValues);
+                                        List<string> backgroundRow = new List<string>(headerValues);
                                         
                                         if (fullSiteExport)
                                         {
-                                            if (!ExcelManager.AddRowOnTheFly(lBhrow, ExcelManager.StreamType.Background))
+                                            if (!ExcelManager.AddRowOnTheFly(backgroundRow, ExcelManager.StreamType.Background))
                                             {
                                                 //we failed so just break
                                                 break;
@@ -1982,7 +1982,7 @@ namespace SiteFID_Monitor
                                         }
                                         else
                                         {
-                                            if (!ExcelManager.AddRowOnTheFly(lBhrow, ExcelManager.StreamType.Default))
+                                            if (!ExcelManager.AddRowOnTheFly(backgroundRow, ExcelManager.StreamType.Default))
                                             {
                                                 //we failed so just break
                                                 break;

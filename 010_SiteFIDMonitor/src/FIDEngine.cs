@@ -253,9 +253,8 @@ namespace SiteFID_Monitor
                             m_dataStream.Write(data, 0, data.Length);
                         }
                     }
-                    catch (Exception e)
+                    catch (Exception)
                     {
-                        String temp = e.Message;
                         retVal = false;
                     }
                 }

@@ -226,8 +226,8 @@ namespace SiteFID_Monitor
                     // text. Example: 12.34567 is written as 12.346.
                     if (measurement.PPM != double.MinValue)
                     {
-                        double ratioRounded = Math.Round(measurement.PPM, 3);
-                        ppmValue = ratioRounded.ToString();
+                        double roundedPPM = Math.Round(measurement.PPM, 3);
+                        ppmValue = roundedPPM.ToString();
                     }
                     else
                     {

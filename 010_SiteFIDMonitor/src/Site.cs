@@ -357,8 +357,8 @@ namespace SiteFID_Monitor
                 newSite.SiteGrids.Add((SiteGrid)grd.Clone());
 
 
-            foreach (SiteTeam sect in this.SiteTeams)
-                newSite.SiteTeams.Add((SiteTeam)sect.Clone());
+            foreach (SiteTeam team in this.SiteTeams)
+                newSite.SiteTeams.Add((SiteTeam)team.Clone());
 
             foreach (SiteGrid fgrd in this.FilteredSiteGrids)
                 newSite.FilteredSiteGrids.Add((SiteGrid)fgrd.Clone());
