@@ -99,8 +99,16 @@ Public Class ElementCollection : Inherits CollectionBase
     ''' and a new bottom of 150, the max becomes 150.
     ''' </summary>
     Protected Overrides Sub OnInsertComplete(ByVal index As Integer, ByVal value As Object)
-        Dim newElem As UIElementBase = CType(value, UIElementBase)
+        RaiseMaxima(CType(value, UIElementBase))
 
+        MyBase.OnInsertComplete(index, value)
+        RaiseEvent ListChanged(Me, New System.EventArgs())
+    End Sub
+
+    ''' <summary>
+    ''' Raises the maxima to the element's bottom and right where they are beyond them.
+    ''' </summary>
+    Private Sub RaiseMaxima(ByVal newElem As UIElementBase)
         If newElem.Bounds.Bottom > m_maxBottom Then
             m_maxBottom = newElem.Bounds.Bottom
         End If
@@ -108,9 +116,6 @@ Public Class ElementCollection : Inherits CollectionBase
         If newElem.Bounds.Right > m_maxRight Then
             m_maxRight = newElem.Bounds.Right
         End If
-
-        MyBase.OnInsertComplete(index, value)
-        RaiseEvent ListChanged(Me, New System.EventArgs())
     End Sub
 
     Protected Overrides Sub OnRemoveComplete(ByVal index As Integer, ByVal value As Object)
@@ -144,15 +149,7 @@ Public Class ElementCollection : Inherits CollectionBase
             ResetMaxRight()
         End If
 
-        Dim newElem As UIElementBase = CType(newValue, UIElementBase)
-
-        If newElem.Bounds.Bottom > m_maxBottom Then
-            m_maxBottom = newElem.Bounds.Bottom
-        End If
-
-        If newElem.Bounds.Right > m_maxRight Then
-            m_maxRight = newElem.Bounds.Right
-        End If
+        RaiseMaxima(CType(newValue, UIElementBase))
 
         MyBase.OnSetComplete(index, oldValue, newValue)
 
