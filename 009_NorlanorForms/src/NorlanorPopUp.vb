@@ -181,8 +181,8 @@ End Class
 
 ''' <summary>
 ''' Wait pop-up that starts DoWork on a new thread each time it is activated with no earlier work
-''' still running, and animates while the work runs. When the work ends it moves to "Done", unless it was cancelled, failed or is
-''' set to pause.
+''' still running, and animates while the work runs. When the work ends it moves to "Done",
+''' unless it was cancelled, failed or is set to pause.
 ''' </summary>
 Public MustInherit Class NorlanorPopUp_WaitScreenBase
   Inherits NorlanorPopUp
