@@ -115,8 +115,8 @@ namespace Privitix.Protocols.Obex
 				m_TimerAbortTimer.Change(-1, -1);
 
 				// Unlike readBigEndianUInt16, this combines the bytes low byte first. For example,
-				// 0x01 0x02 gives 0x0201 (513).
-				return Convert.ToInt16(buf[1] << 8 | buf[0]);
+				// 0x01 0x02 gives 0x0201 (513), and 0x10 0x90 the negative short 0x9010.
+				return (short)(buf[1] << 8 | buf[0]);
 			}
 			catch
 			{

@@ -158,6 +158,9 @@ namespace Norlanor
                         }
                     }
                 }
+                else
+                    // A silent alert ends the repeats of an audible one that it replaces.
+                    _currentUI_AudioPlaysRemaining = 0;
             }
         }
 
@@ -323,25 +326,26 @@ namespace Norlanor
                 NorlanorCore.Instance.DeviceManager.AUDIO_Mute = false;
             }
 
+            // SND_ASYNC returns before the sound has finished, so a sound played at a raised
+            // volume or unmuted is played to its end before they are put back.
+            int flags = PInvoke.SND_FILENAME | (alert.MinVolume > initVolume || temporaryUnMute ? 0 : PInvoke.SND_ASYNC);
             if (!string.IsNullOrEmpty(alert.AudioFile))
             {
                 //Play alert's sound
                 if (System.IO.File.Exists(alert.AudioFile))
-                    PInvoke.PlaySound(alert.AudioFile, System.IntPtr.Zero, PInvoke.SND_FILENAME | PInvoke.SND_ASYNC);
+                    PInvoke.PlaySound(alert.AudioFile, System.IntPtr.Zero, flags);
                 else
-                    PInvoke.PlaySound(NorlanorCore.Instance.EnvironmentManager.AppPath + "sounds\\" + alert.AudioFile, System.IntPtr.Zero, PInvoke.SND_FILENAME | PInvoke.SND_ASYNC);
+                    PInvoke.PlaySound(NorlanorCore.Instance.EnvironmentManager.AppPath + "sounds\\" + alert.AudioFile, System.IntPtr.Zero, flags);
             }
             else
             {
                 //Play default sound
                 if (System.IO.File.Exists(_defaultAudioFile))
-                    PInvoke.PlaySound(_defaultAudioFile, System.IntPtr.Zero, PInvoke.SND_FILENAME | PInvoke.SND_ASYNC);
+                    PInvoke.PlaySound(_defaultAudioFile, System.IntPtr.Zero, flags);
                 else
-                    PInvoke.PlaySound(NorlanorCore.Instance.EnvironmentManager.AppPath + "sounds\\" + _defaultAudioFile, System.IntPtr.Zero, PInvoke.SND_FILENAME | PInvoke.SND_ASYNC);
+                    PInvoke.PlaySound(NorlanorCore.Instance.EnvironmentManager.AppPath + "sounds\\" + _defaultAudioFile, System.IntPtr.Zero, flags);
             }
 
-            // PlaySound with SND_ASYNC returns before the sound has finished. The volume is put
-            // back as soon as that call returns.
             if (alert.MinVolume > initVolume)
                 NorlanorCore.Instance.DeviceManager.AUDIO_VolumePct = initVolume;
 
@@ -654,8 +658,15 @@ namespace Norlanor
                 if ((CurrentAudibleOnlyAlert != null) && (CurrentAudibleOnlyAlert.Id.Equals(alertId)))
                 {
                     // Clearing the current alert ends its repeats, since the tick handler returns
-                    // while it is null. The next queued audible-only alert is not started here.
+                    // while it is null.
                     CurrentAudibleOnlyAlert = null;
+                    // The queue moves on as when an alert has played out: single plays clear
+                    // themselves, so alerts start until one repeats or none is left.
+                    while (CurrentAudibleOnlyAlert == null && _audibleOnlyPendingAlerts.Count > 0)
+                    {
+                        CurrentAudibleOnlyAlert = _audibleOnlyPendingAlerts[0];
+                        System.Threading.Thread.Sleep(1000);
+                    }
                     removed = true;
                 }
                 else
@@ -753,6 +764,14 @@ namespace Norlanor
                         foundItems.Clear();
                     }
                 }
+            }
+
+            // The queue moves on as when an alert has played out: single plays clear
+            // themselves, so alerts start until one repeats or none is left.
+            while (CurrentAudibleOnlyAlert == null && _audibleOnlyPendingAlerts.Count > 0)
+            {
+                CurrentAudibleOnlyAlert = _audibleOnlyPendingAlerts[0];
+                System.Threading.Thread.Sleep(1000);
             }
 
             // Returns false whenever a match is the current UI alert, even if other matches were

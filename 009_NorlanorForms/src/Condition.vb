@@ -207,10 +207,11 @@ Public Class Condition
     '
     ' If they are strings, we convert the Left and right value to lowercase strings
     If TypeOf LeftValue Is String Then
-      ' Lowercasing uses the current culture. It also applies to the right value used by the regex
-      ' cases, and ordering operators compare the lowercased strings.
+      ' Lowercasing uses the current culture, and ordering operators compare the lowercased
+      ' strings. A regex pattern (the operators listed last) keeps its case, since "\D" is not
+      ' "\d"; its Regex ignores case itself.
       LeftValue = LeftValue.ToString().ToLower()
-      RightValue = RightValue.ToString().ToLower()
+      If conOperator < ConditionOperator.RegExp Then RightValue = RightValue.ToString().ToLower()
     End If
 
     Select Case conOperator

@@ -565,11 +565,12 @@ Public Class NorlanorDraw
 
         Dim p As New Pen(Color.Black)
         Dim b As New SolidBrush(topLeftColor)
-        ' The colour changes once per step over (width + height - 1) \ 2 steps, and each step
-        ' draws two diagonals. A 100x50 fill with red going from 0 to 148 takes 74 steps of 2.
-        Dim rShadeStop As Integer = (CInt(bottomRightColor.R) - CInt(topLeftColor.R)) \ ((r.Width + r.Height - 1) \ 2)
-        Dim gShadeStop As Integer = (CInt(bottomRightColor.G) - CInt(topLeftColor.G)) \ ((r.Width + r.Height - 1) \ 2)
-        Dim bShadeStop As Integer = (CInt(bottomRightColor.B) - CInt(topLeftColor.B)) \ ((r.Width + r.Height - 1) \ 2)
+        ' The colour changes once per step over (width + height - 1) \ 2 steps, at least one, and
+        ' each step draws two diagonals. A 100x50 fill with red going from 0 to 148 takes 74 steps
+        ' of 2.
+        Dim rShadeStop As Integer = (CInt(bottomRightColor.R) - CInt(topLeftColor.R)) \ Math.Max(1, (r.Width + r.Height - 1) \ 2)
+        Dim gShadeStop As Integer = (CInt(bottomRightColor.G) - CInt(topLeftColor.G)) \ Math.Max(1, (r.Width + r.Height - 1) \ 2)
+        Dim bShadeStop As Integer = (CInt(bottomRightColor.B) - CInt(topLeftColor.B)) \ Math.Max(1, (r.Width + r.Height - 1) \ 2)
 
         ' Diagonal endpoints: the first walks down the left edge and then along the bottom,
         ' the second along the top and then down the right edge.

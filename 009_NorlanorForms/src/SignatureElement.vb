@@ -216,9 +216,9 @@ Public Class SignatureElement
             If (_autoZoom = True) Then
                 ' The bounds height is first divided back to unscaled units, so the signature's
                 ' recorded height fills the element. For example, a height of 200 with ssf 2 and
-                ' md.Height 50 gives a zoom of 2.0. A Single division by a zero md.Height gives
-                ' Infinity and does not throw.
-                _zoomFactor = (CType(Bounds.Height, Single) / ssf) / md.Height
+                ' md.Height 50 gives a zoom of 2.0. A signature with no recorded height has
+                ' nothing to fill and keeps a zoom of 1.
+                _zoomFactor = If(md.Height > 0, (CType(Bounds.Height, Single) / ssf) / md.Height, 1.0F)
             End If
 
             'Render the value (still scaled)
@@ -335,8 +335,12 @@ Public Class SignatureElement
         End If
         Dim lastX As Integer = 0
         Dim lastY As Integer = 0
-        ' A zoom factor is only recalculated when the element is drawn, so print output uses the
-        ' factor from the most recent OnDrawContent call when AutoZoom is on.
+        ' With AutoZoom the factor is worked out for this record, as drawing it does.
+        If (_autoZoom = True) Then
+            Dim ssf As Integer = CInt(NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor)
+            Dim md = New SignatureMetaData(value)
+            _zoomFactor = If(md.Height > 0, (CType(Bounds.Height, Single) / ssf) / md.Height, 1.0F)
+        End If
         For index As Integer = 6 To value.Length - 1 Step 4
             ' Each point record is four hex characters, two for X and two for Y, so each
             ' coordinate is 0-255.

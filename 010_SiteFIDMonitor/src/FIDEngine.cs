@@ -1001,6 +1001,9 @@ namespace SiteFID_Monitor
             string strData = null;
 
             int dataCount = 0;
+            // The reader that has given a line. Its Peek finds the lines it read in with that one
+            // without waiting, where a reader that has not yet read would wait for the socket.
+            StreamReader readerWithLines = null;
 
             // Whatever is already buffered, such as text from the connect handshake, is read and
             // thrown away. This makes the first ReadLine start on fresh data.
@@ -1020,14 +1023,16 @@ namespace SiteFID_Monitor
                 IsValid = false;
                 IsNum = false;
                 
-                // Extract the data from the sensor as long as we're connected and we have data
-                if (m_dataStream.DataAvailable)
+                // Extract the data from the sensor as long as we're connected and we have data,
+                // in the socket or as lines the reader took in with the last one
+                if (m_dataStream.DataAvailable || (readerWithLines == m_streamReader && m_streamReader.Peek() >= 0))
                 {
 
                     // Read through the data stream.
                     try
                     {
                         strData = m_streamReader.ReadLine();
+                        readerWithLines = m_streamReader;
                     }
                     catch (Exception e)
                     {

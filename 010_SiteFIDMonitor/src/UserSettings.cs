@@ -1154,10 +1154,9 @@ namespace SiteFID_Monitor
 			//Preserve the Last Used Bluetooth
             settings.SensorBTAddress = this.SensorBTAddress;
             settings.SensorBTName = this.SensorBTName;
-            // Assigned before the address, so the setter at 1055 then replaces this name with the
-            // address.
-            settings.LastUsedSiteFIDSensorBTName = this.LastUsedSiteFIDSensorBTName;
+            // The address setter also sets the name, so the name is copied after it.
             settings.LastUsedSiteFIDSensorBTAddress = this.LastUsedSiteFIDSensorBTAddress;
+            settings.LastUsedSiteFIDSensorBTName = this.LastUsedSiteFIDSensorBTName;
 
             settings.LastUsedTVASensorBTAddress = this.LastUsedTVASensorBTAddress;
             settings.LastUsedTVASensorBTName = this.LastUsedTVASensorBTName;

@@ -800,6 +800,11 @@ namespace SiteFID_Monitor
         }
 
         private bool comPortIsFree = true;
+        /// <summary>
+        /// Held while a thread checks and takes comPortIsFree, so two threads cannot both find
+        /// the link free and take it.
+        /// </summary>
+        private readonly object comPortLock = new object();
 
         /// <summary>
         /// Sends one command frame and reads one reply into m_sResponse, whose byte 0 is the status
@@ -819,14 +824,16 @@ namespace SiteFID_Monitor
                 int retryCounter = 0;
 
                 // Waits at most 50 x 10 ms, about half a second, for another caller to release the
-                // link, then takes it anyway. The flag is a plain bool, so two threads can still
-                // both pass.
-                while (comPortIsFree == false && retryCounter < 50)
+                // link, then takes it anyway.
+                lock (comPortLock)
                 {
-                    retryCounter++;
-                    Thread.Sleep(10);
+                    while (comPortIsFree == false && retryCounter < 50)
+                    {
+                        retryCounter++;
+                        Thread.Sleep(10);
+                    }
+                    comPortIsFree = false;
                 }
-                comPortIsFree = false;
 
                 int bp = 0;
 
@@ -1096,12 +1103,15 @@ namespace SiteFID_Monitor
             {
                 int ticks = 0;
 
-                while (comPortIsFree == false && ticks < 50)
+                lock (comPortLock)
                 {
-                    ticks++;
-                    Thread.Sleep(10);
+                    while (comPortIsFree == false && ticks < 50)
+                    {
+                        ticks++;
+                        Thread.Sleep(10);
+                    }
+                    comPortIsFree = false;
                 }
-                comPortIsFree = false;
 
                 while (GetByte_no_serial_port(ref bp))
                 {

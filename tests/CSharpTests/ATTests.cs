@@ -95,6 +95,51 @@ namespace CSharpTests
             Assert.Null(reply);
         }
 
+        /// <summary>A stream whose writes fail, as a link that has dropped.</summary>
+        private class DroppedStream : System.IO.MemoryStream
+        {
+            public override void Write(byte[] buffer, int offset, int count)
+            {
+                throw new System.IO.IOException("link dropped");
+            }
+        }
+
+        [Fact]
+        public void ARefusedCallOrAnIdleCancelLeavesTheNextCommandItsWholeReply()
+        {
+            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            TcpClient client = new TcpClient("127.0.0.1", ((IPEndPoint)listener.LocalEndpoint).Port);
+            using (TcpClient device = listener.AcceptTcpClient())
+            {
+                ATTransporter transporter = new ATTransporter();
+                transporter.Connect(client.GetStream());
+                transporter.Cancel();
+                string[] reply = null;
+                Thread running = new Thread(delegate () { reply = transporter.ExecuteAT("AT+CPMS?"); });
+                running.Start();
+                byte[] part = System.Text.Encoding.ASCII.GetBytes("AT+CPMS?\r\r\n+CPMS: 1,10\r\n");
+                device.GetStream().Write(part, 0, part.Length);
+                Thread.Sleep(500);
+                Assert.Equal(ATErrorCodeType.NotCompleted, Assert.Throws<ATException>(delegate { transporter.ExecuteAT("AT"); }).ErrorCode);
+                device.GetStream().Write(System.Text.Encoding.ASCII.GetBytes("OK\r\n"), 0, 4);
+                running.Join();
+                Assert.Equal("AT+CPMS?\r\r\n+CPMS: 1,10\r\nOK\r\n", string.Concat(reply));
+            }
+            listener.Stop();
+
+            // A write that fails on the worker thread is reported, and the next command is taken.
+            ATTransporter dropped = new ATTransporter();
+            dropped.Connect(new DroppedStream());
+            ManualResetEvent failed = new ManualResetEvent(false);
+            dropped.ExecuteATError += delegate (object s, ATEventArgs e) { failed.Set(); };
+            dropped.ExecuteATAsync("AT");
+            Assert.True(failed.WaitOne(5000));
+            failed.Reset();
+            dropped.ExecuteATAsync("AT");
+            Assert.True(failed.WaitOne(5000));
+        }
+
         [Fact]
         public void MessagesConvertToTheGsmAlphabetAndBackAndKeepTheirDates()
         {

@@ -219,8 +219,19 @@ namespace CSharpTests
             Assert.Throws<FormatException>(() => EvalUtil.Eval("(1 + 2"));
         }
 
+        public class Gauge { public object Reading { get; set; } }
+        public class PpmReading { public double Value { get { return 503; } } }
+        public class LelReading { public double Value { get { return 12.5; } } }
+
         [Fact]
-        public void AnAudibleAlertAfterARepeatingOneHasPlayedOutPlaysAtOnce()
+        public void PropertyPathsFollowTheTypeOfEachValueOnTheirWay()
+        {
+            Assert.Equal(503.0, PropertyUtil.GetPropertyValue(new Gauge { Reading = new PpmReading() }, "Reading.Value"));
+            Assert.Equal(12.5, PropertyUtil.GetPropertyValue(new Gauge { Reading = new LelReading() }, "Reading.Value"));
+        }
+
+        [Fact]
+        public void AnAudibleAlertAfterARepeatingOneHasPlayedOutOrIsRemovedPlaysAtOnce()
         {
             AlertManager alerts = NorlanorCore.Instance.AlertManager;
             alerts.RegisterAlert(new Alert { Name = "Repeating", Audible = true, MaxPlayCount = 2, PlayIntervalSeconds = 2 });
@@ -230,7 +241,18 @@ namespace CSharpTests
             Alert next = new Alert { Name = "Next", Audible = true, MaxPlayCount = 2, PlayIntervalSeconds = 2 };
             alerts.RegisterAlert(next);
             Assert.Same(next, alerts.CurrentAudibleOnlyAlert);
-            alerts.RemoveAlertByName("Next");
+            Alert queued = new Alert { Name = "Queued", Audible = true, MaxPlayCount = 2, PlayIntervalSeconds = 2 };
+            alerts.RegisterAlert(queued);
+            alerts.RemoveAlertById(next.Id);
+            Assert.Same(queued, alerts.CurrentAudibleOnlyAlert);
+            alerts.RemoveAlertByName("Queued");
+
+            // A silent alert shown in place of a repeating audible one leaves it no plays.
+            alerts.CurrentAlert = new Alert { Name = "Loud", State = "ConfirmMessage", Audible = true, MaxPlayCount = 3, PlayIntervalSeconds = 2 };
+            alerts.CurrentAlert = new Alert { Name = "Quiet", State = "ConfirmMessage" };
+            Assert.Equal(0, typeof(AlertManager).GetField("_currentUI_AudioPlaysRemaining", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Instance)
+                .GetValue(alerts));
+            alerts.CurrentAlert = null;
         }
 
         [Fact]

@@ -76,6 +76,8 @@ namespace CSharpTests
             Assert.Equal(StatusCode.Delete, back.StatusCode);
             Assert.Equal(new byte[] { 1, 2, 3 }, back.GetHeader(Header.BODY));
             Assert.Throws<EndOfStreamException>(delegate { new ObexMsg(new MemoryStream(new byte[] { 0xA0, 0x00 }), -1); });
+            // The connect response's version and flags are read as one short, low byte first.
+            Assert.Equal(unchecked((short)0x9010), new BigEndianBinaryReader(new MemoryStream(new byte[] { 0x10, 0x90 }), -1).ReadInt());
         }
 
         [Fact]

@@ -1,6 +1,8 @@
 using System;
 using System.Collections.Generic;
 using System.IO;
+using System.Net;
+using System.Net.Sockets;
 using System.Threading;
 using Norlanor;
 using SiteFID_Monitor;
@@ -23,9 +25,11 @@ namespace CSharpTests
         // numbers follow a flame-out.
         static readonly double[] Readings = { -999, -100, -99, 503, 12.5, 12.5, 503 };
 
+        static readonly string Devices = Path.Combine(Path.GetTempPath(), "sitefid-test-devices.txt");
+
         static SensorTests()
         {
-            string devices = Path.Combine(Path.GetTempPath(), "sitefid-test-devices.txt");
+            string devices = Devices;
             File.WriteAllLines(devices, new string[] {
                 "00A0B0C0D001 17101 SiteFID SiteFID 1001", "00A0B0C0D002 17102 TVA1000 TVA 2001",
                 "00A0B0C0D003 17103 TVA2020 TVA2020 3001", "00A0B0C0D004 17104 IRwin IRwin 4001" });
@@ -67,6 +71,39 @@ namespace CSharpTests
             Assert.Contains(503.0, seen);
             Assert.True(flameOutSeen, "flame-out " + flameOutCode);
             Assert.Subset(new HashSet<double>(Readings), seen);
+        }
+
+        [Fact]
+        public void ReadingsThatArriveTogetherAreEachTakenAtOnce()
+        {
+            // A SiteFID of the test's own, beside the instrument stand-in's: a reading as the
+            // connect looks for one, then a reading alone and two in one write.
+            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            File.AppendAllText(Devices, "00A0B0C0D005 " + ((IPEndPoint)listener.LocalEndpoint).Port + " SiteFID SiteFID 5001\n");
+            UserSettingsService.Settings.SensorDeviceName = "SiteFID";
+            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
+            engine.BTAddress = "00A0B0C0D005";
+            TcpClient sensor = null;
+            Action<string> send = lines => sensor.GetStream().Write(System.Text.Encoding.ASCII.GetBytes(lines), 0, lines.Length);
+            Thread accepting = new Thread(() => { sensor = listener.AcceptTcpClient(); send("SF 1\r\n"); });
+            accepting.Start();
+            string error = null;
+            Assert.True(engine.StartPolling(ref error), error);
+            accepting.Join();
+            Thread.Sleep(1000);
+            foreach (string lines in new[] { "SF 12.5\r\n", "SF 7.25\r\nSF 40\r\n" })
+            {
+                send(lines);
+                double expected = lines.Contains("40") ? 40 : 12.5;
+                for (int i = 0; i < 20 && engine.LastReading.PPM != expected; i++)
+                    Thread.Sleep(100);
+            }
+            double last = engine.LastReading.PPM;
+            engine.StopPolling();
+            sensor.Close();
+            listener.Stop();
+            Assert.Equal(40, last);
         }
 
         [Fact]

@@ -121,6 +121,11 @@ namespace CSharpTests
             Assert.Equal(2101, loaded.DefaultGNSSContact.NtripServerPort);
             Assert.Equal("ann", loaded.SiteGlobalConfig.LastUser.NameLast);
 
+            // The settings screens edit a clone: a last-used sensor keeps its name there.
+            loaded.LastUsedSiteFIDSensorBTAddress = "001122334401";
+            loaded.LastUsedSiteFIDSensorBTName = "SiteFID 1001";
+            Assert.Equal("SiteFID 1001", ((UserSettings)loaded.Clone()).LastUsedSiteFIDSensorBTName);
+
             // A corrupt file gives the defaults, and the next save writes over it.
             File.WriteAllText(SiteMasterData.ProgramDataDirectory + Path.DirectorySeparatorChar + "UserSettings.xml", "<UserSettings><");
             UserSettingsService.Load();

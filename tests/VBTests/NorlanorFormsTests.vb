@@ -33,6 +33,19 @@ Friend Class TypingBox
     End Function
 End Class
 
+''' <summary>
+''' Prints a signature element as the print preview does.
+''' </summary>
+Friend Class PrintedSignature
+    Inherits SignatureElement
+
+    Public Function Print(ByVal row As Row) As String
+        Dim sb As New System.Text.StringBuilder()
+        AppendPrintXml(sb, Nothing, 0, 0, row)
+        Return sb.ToString()
+    End Function
+End Class
+
 Public Class NorlanorFormsTests
     Private ReadOnly m_row As New Row("North cell", "A", 5, True)
 
@@ -41,6 +54,7 @@ Public Class NorlanorFormsTests
         Assert.True(New Condition("Count", Condition.ConditionOperator.Equals, "5").Evaluate(m_row))
         Assert.True(New Condition("Count", Condition.ConditionOperator.GreaterThan, 4).Evaluate(m_row))
         Assert.True(New Condition("Name", Condition.ConditionOperator.RegExp, "^north.*").Evaluate(m_row))
+        Assert.True(New Condition("Name", Condition.ConditionOperator.RegExp, "\D+ CELL").Evaluate(m_row))
         Assert.True(New Condition("Level", Condition.ConditionOperator.Equals, "validationignore").Evaluate(m_row))
         Assert.False(New Condition("Name", Condition.ConditionOperator.Equals, "[NULL]").Evaluate(m_row))
         Assert.True(New Condition("Name", Condition.ConditionOperator.NotEqual, "[NULL]").Evaluate(m_row))
@@ -125,6 +139,21 @@ Public Class NorlanorFormsTests
             Assert.Equal(Color.Black.ToArgb(), image.GetPixel(30, 15).ToArgb())
             Assert.Equal(Color.White.ToArgb(), image.GetPixel(20, 10).ToArgb())
         End Using
+
+        ' Printed with AutoZoom and no draw before: a recorded height of 20 fills the element's
+        ' 40, and one of 0 keeps the scale. The stroke goes from (10, 5) to (20, 5).
+        Dim ssf As Integer = CInt(Norlanor.NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor)
+        Dim element As New PrintedSignature With {.PropertyName = "Name", .Bounds = New Rectangle(0, 0, 100, 40 * ssf)}
+        Assert.Contains("x1=""20"" y1=""10"" x2=""40"" y2=""10""", element.Print(New Row("00A0K0A851405", "A", 0, False)))
+        Assert.Contains("x1=""10"" y1=""5"" x2=""20"" y2=""5""", element.Print(New Row("00A000A851405", "A", 0, False)))
+    End Sub
+
+    <Fact>
+    Public Sub AGradientFillsARectangleOfAnySize()
+        Using image As New Bitmap(4, 4), g As Graphics = Graphics.FromImage(image)
+            NorlanorDraw.FillRectangleGradient(New Rectangle(0, 0, 1, 1), Color.Red, Color.Blue, g)
+            Assert.Equal(Color.Blue.ToArgb(), image.GetPixel(0, 0).ToArgb())
+        End Using
     End Sub
 
     <Fact>
@@ -132,8 +161,10 @@ Public Class NorlanorFormsTests
         Dim blueprint As String = Path.Combine(Path.GetTempPath(), "vbtests_list.fbp")
         File.WriteAllText(blueprint,
             "<Form Name='L' Width='240' Height='320'><UIList Name='lst' Width='240' Height='320' DataSourcePropertyName='Rows' Style='0'>" &
-            "<DataArea Width='240' Height='20'><DataElement Name='n' Width='240' Height='20' PropertyName='Name' Selectable='true'/></DataArea></UIList></Form>")
+            "<DataArea Width='240' Height='20'><DataElement Name='n' Width='240' Height='20' PropertyName='Name' Selectable='true'/></DataArea></UIList>" &
+            "<Control Name='bar' Top='300' Width='240' Height='20'/></Form>")
         Dim screen As New NorlanorScreen(blueprint)
+        Assert.Equal(New Rectangle(0, 300, 240, 20), screen.Controls("bar").Bounds)
         Dim list As UIList = screen.Controls.OfType(Of UIList)().Single()
         list.DataSource = New List(Of Row) From {m_row, New Row("South cell", "A", 2, False), New Row("Gas well", "B", 7, False)}
         Assert.Equal(3, list.FilteredCount)

@@ -248,14 +248,14 @@ namespace Privitix.Protocols.AT
 
 		public string[] ExecuteAT( string commandString )
 		{
-			//reset member variables
-			m_listResult.Clear(); 
-			m_timeOutRead = false;
-			m_timeOutWrite = false;
 			// Each guard failure has its own branch below.
 			if( ( ( commandString != null ) && !m_inOperation ) && ( m_steamCurrent != null) )
 			{
 				m_inOperation = true;
+				//reset member variables, only once no operation is running that still uses them
+				m_listResult.Clear(); 
+				m_timeOutRead = false;
+				m_timeOutWrite = false;
 				// The command must be terminated before lookup and writing, because lookup and the
 				// later response check use this terminated form.
 				m_strATCommand =  Privitix.Protocols.SMS.StringParser.AddEnd( commandString );
@@ -454,14 +454,14 @@ namespace Privitix.Protocols.AT
 
 		public void ExecuteATAsync( System.String commandString )
 		{
-			m_listResult.Clear();
-			m_timeOutRead = false;
-			m_timeOutWrite = false;
 			if( !( commandString == null ) && !m_inOperation && ( m_steamCurrent != null) )
 			{
 				try
 				{
 					m_inOperation = true;
+					m_listResult.Clear();
+					m_timeOutRead = false;
+					m_timeOutWrite = false;
 					m_strATCommand =  Privitix.Protocols.SMS.StringParser.AddEnd( commandString );
 					ATCommand currentCommand = m_findCommand( m_strATCommand );
 					if( currentCommand.TimeOutEnabled )
@@ -504,6 +504,9 @@ namespace Privitix.Protocols.AT
 		/// </summary>
 		public void Cancel()
 		{
+			// With nothing running, no operation's end would clear the flag for the next command.
+			if( m_inOperation == false )
+				return;
 			m_blAborted = true;
 			//Gives the thread a bit more time to close down.
 			System.Threading.Thread.Sleep( 1000 );
@@ -647,9 +650,18 @@ namespace Privitix.Protocols.AT
 				m_inOperation = false;
 				return;
 			}
-			// Stream errors from EndWrite are not caught here; they propagate on the callback
-			// thread.
-			m_steamCurrent.EndWrite( result );
+			// A failed write, or a stream a write timeout has closed, ends the operation as a
+			// failed read does; the timeout has already reported its own error.
+			try
+			{
+				m_steamCurrent.EndWrite( result );
+			}catch( Exception ex )
+			{
+				m_inOperation = false;
+				if( ( m_timeOutRead == false ) && (m_timeOutWrite ==false ) )
+					OnExecuteATError( new ATErrorEventArgs( ATTextMessages.ErrorWriteUnexpected, ex ) );
+				return;
+			}
 			m_readDeviceResponseAsync( m_strATCommand );
 		}
 		

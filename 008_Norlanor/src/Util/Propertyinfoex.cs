@@ -23,14 +23,29 @@ namespace Norlanor.Util
         { }
 
         /// <summary>
-        /// The dataObject must be of the kind Create examined; otherwise the cast or reflection
-        /// call throws.
+        /// For an extended attribute the dataObject must be a supporter, as when Create examined
+        /// it; otherwise the cast throws.
         /// </summary>
         public object GetProperty(object dataObject)
         {
             return m_isExtendedAttribute
                     ? ((IExtendedAttributeSupporter)dataObject).GetExtendedAttribute(m_extendedAttributeName)
-                    : m_propertyInfo.GetValue(dataObject, null);
+                    : PropertyOf(dataObject).GetValue(dataObject, null);
+        }
+
+        /// <summary>
+        /// Chains are cached by their root's type, so a value further along may be of another
+        /// subclass than the one Create examined; that object's own property of the name is used.
+        /// </summary>
+        private PropertyInfo PropertyOf(object dataObject)
+        {
+            if (m_propertyInfo.DeclaringType.IsInstanceOfType(dataObject))
+                return m_propertyInfo;
+            return dataObject.GetType().GetProperty(m_propertyInfo.Name,
+                                                    BindingFlags.Public |
+                                                    BindingFlags.Static |
+                                                    BindingFlags.Instance |
+                                                    BindingFlags.IgnoreCase);
         }
 
         /// <summary>
@@ -43,7 +58,7 @@ namespace Norlanor.Util
             if (m_isExtendedAttribute)
                 ((IExtendedAttributeSupporter)dataObject).SetExtendedAttribute(m_extendedAttributeName, value);
             else if (m_propertyInfo.CanWrite)
-                m_propertyInfo.SetValue(dataObject, value, null);
+                PropertyOf(dataObject).SetValue(dataObject, value, null);
             else
                 success = false;
             return success;

@@ -2,9 +2,10 @@ Imports System.Xml.Serialization
 
 Namespace Config
 ''' <summary>
-''' Base of all control configs read from XML. ToControl turns a config into its runtime control.
+''' Base of all control configs read from XML. ToControl turns a config into its runtime control;
+''' a plain "Control" element gives a plain UIControlBase.
 ''' </summary>
-Public MustInherit Class cUIControlBase
+Public Class cUIControlBase
     <XmlAttribute("Name")> Public Name As String
     <XmlAttribute("TextRK")> Public TextRK As String
     <XmlAttribute("NavIndex")> Public NavIndex As Integer
@@ -48,7 +49,11 @@ Public MustInherit Class cUIControlBase
         End Set
     End Property
 
-    Public MustOverride Function ToControl() As UIControlBase
+    Public Overridable Function ToControl() As UIControlBase
+        Dim c As New UIControlBase
+        c.ApplyConfig(Me)
+        Return c
+    End Function
 
 End Class
 End Namespace
