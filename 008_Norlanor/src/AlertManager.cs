@@ -393,23 +393,27 @@ namespace Norlanor
                 _currentAudibleOnlyTimer.Enabled = false;
                 // Played out: as after a single play, the next registration plays at once.
                 _currentAudibleOnlyAlert = null;
-                if (_audibleOnlyPendingAlerts.Count > 0)
-                {
-                    do
-                    {
-                        // Assigning through the property removes the alert from the pending list
-                        // and starts it. An alert that plays only once clears itself and leaves
-                        // the count at 0, so the loop moves on to the next one. It stops once an
-                        // alert has set up repeats or the list is empty.
-                        CurrentAudibleOnlyAlert = _audibleOnlyPendingAlerts[0];  //this will remove it from the list
-                        // Timer ticks run on the UI thread, so this pause holds the UI for one
-                        // second per alert. PlaySound with SND_ASYNC returns at once, and a later
-                        // call replaces a sound still playing, so this pause is the only gap
-                        // between back-to-back single plays.
-                        System.Threading.Thread.Sleep(1000);
-                    }
-                    while (_currentAudibleOnlyPlaysRemaining == 0 && _audibleOnlyPendingAlerts.Count > 0);
-                }
+                startPendingAudibleOnlyAlerts();
+            }
+        }
+
+        /// <summary>
+        /// Starts the queued audible-only alerts in turn while none is current, after one has
+        /// played out or been removed.
+        /// </summary>
+        private void startPendingAudibleOnlyAlerts()
+        {
+            while (_currentAudibleOnlyAlert == null && _audibleOnlyPendingAlerts.Count > 0)
+            {
+                // Assigning through the property removes the alert from the pending list and
+                // starts it. An alert that plays only once clears itself, so the loop moves on to
+                // the next one. It stops once an alert has set up repeats or the list is empty.
+                CurrentAudibleOnlyAlert = _audibleOnlyPendingAlerts[0];  //this will remove it from the list
+                // On the UI thread (timer ticks run there) this pause holds the UI for one second
+                // per alert. PlaySound with SND_ASYNC returns at once, and a later call replaces a
+                // sound still playing, so this pause is the only gap between back-to-back single
+                // plays.
+                System.Threading.Thread.Sleep(1000);
             }
         }
 
@@ -660,13 +664,8 @@ namespace Norlanor
                     // Clearing the current alert ends its repeats, since the tick handler returns
                     // while it is null.
                     CurrentAudibleOnlyAlert = null;
-                    // The queue moves on as when an alert has played out: single plays clear
-                    // themselves, so alerts start until one repeats or none is left.
-                    while (CurrentAudibleOnlyAlert == null && _audibleOnlyPendingAlerts.Count > 0)
-                    {
-                        CurrentAudibleOnlyAlert = _audibleOnlyPendingAlerts[0];
-                        System.Threading.Thread.Sleep(1000);
-                    }
+                    // The queue moves on as when an alert has played out.
+                    startPendingAudibleOnlyAlerts();
                     removed = true;
                 }
                 else
@@ -766,13 +765,8 @@ namespace Norlanor
                 }
             }
 
-            // The queue moves on as when an alert has played out: single plays clear
-            // themselves, so alerts start until one repeats or none is left.
-            while (CurrentAudibleOnlyAlert == null && _audibleOnlyPendingAlerts.Count > 0)
-            {
-                CurrentAudibleOnlyAlert = _audibleOnlyPendingAlerts[0];
-                System.Threading.Thread.Sleep(1000);
-            }
+            // The queue moves on as when an alert has played out.
+            startPendingAudibleOnlyAlerts();
 
             // Returns false whenever a match is the current UI alert, even if other matches were
             // removed.

@@ -212,14 +212,7 @@ Public Class SignatureElement
         Dim value As String = CStr(GetRawPropertyValue(dataSource))
         ' Five characters or fewer is only a header with no points, so nothing is rendered.
         If (value IsNot Nothing AndAlso value.Length > 5) Then
-            Dim md = New SignatureMetaData(value)
-            If (_autoZoom = True) Then
-                ' The bounds height is first divided back to unscaled units, so the signature's
-                ' recorded height fills the element. For example, a height of 200 with ssf 2 and
-                ' md.Height 50 gives a zoom of 2.0. A signature with no recorded height has
-                ' nothing to fill and keeps a zoom of 1.
-                _zoomFactor = If(md.Height > 0, (CType(Bounds.Height, Single) / ssf) / md.Height, 1.0F)
-            End If
+            ApplyAutoZoom(value, ssf)
 
             'Render the value (still scaled)
             SignatureUtil.Render(gx, Bounds.Left + offsetX, Bounds.Top + offsetY, _zoomFactor, ssf, 1, s_sigPen.Color, value)
@@ -266,6 +259,19 @@ Public Class SignatureElement
     Protected Friend Function GetRawPropertyValue(ByVal dataSource As Object) As Object
         Return Norlanor.Util.PropertyUtil.GetPropertyValue(dataSource, PropertyName)
     End Function
+
+    ''' <summary>
+    ''' With AutoZoom, the bounds height is first divided back to unscaled units, so the
+    ''' signature's recorded height fills the element. For example, a height of 200 with ssf 2 and
+    ''' a recorded height of 50 gives a zoom of 2.0. A signature with no recorded height has
+    ''' nothing to fill and keeps a zoom of 1.
+    ''' </summary>
+    Private Sub ApplyAutoZoom(ByVal value As String, ByVal ssf As Integer)
+        If (_autoZoom = True) Then
+            Dim md = New SignatureMetaData(value)
+            _zoomFactor = If(md.Height > 0, (CType(Bounds.Height, Single) / ssf) / md.Height, 1.0F)
+        End If
+    End Sub
 
 #Region "Validation"
 
@@ -335,12 +341,8 @@ Public Class SignatureElement
         End If
         Dim lastX As Integer = 0
         Dim lastY As Integer = 0
-        ' With AutoZoom the factor is worked out for this record, as drawing it does.
-        If (_autoZoom = True) Then
-            Dim ssf As Integer = CInt(NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor)
-            Dim md = New SignatureMetaData(value)
-            _zoomFactor = If(md.Height > 0, (CType(Bounds.Height, Single) / ssf) / md.Height, 1.0F)
-        End If
+        ' The factor is worked out for this record, as drawing it does.
+        ApplyAutoZoom(value, CInt(NorlanorCore.Instance.EnvironmentManager.ScreenScaleFactor))
         For index As Integer = 6 To value.Length - 1 Step 4
             ' Each point record is four hex characters, two for X and two for Y, so each
             ' coordinate is 0-255.

@@ -807,6 +807,24 @@ namespace SiteFID_Monitor
         private readonly object comPortLock = new object();
 
         /// <summary>
+        /// Waits at most 50 x 10 ms, about half a second, for another caller to release the link,
+        /// then takes it anyway.
+        /// </summary>
+        private void TakeComPort()
+        {
+            lock (comPortLock)
+            {
+                int retryCounter = 0;
+                while (comPortIsFree == false && retryCounter < 50)
+                {
+                    retryCounter++;
+                    Thread.Sleep(10);
+                }
+                comPortIsFree = false;
+            }
+        }
+
+        /// <summary>
         /// Sends one command frame and reads one reply into m_sResponse, whose byte 0 is the status
         /// (ACK, ACK_DATA, BUSY or other) and the rest is reply data. Returns true only for an ACK
         /// or ACK_DATA whose length matches nExpectedResponseLength; m_nLastError holds the outcome
@@ -821,19 +839,7 @@ namespace SiteFID_Monitor
             System.BitConverter.ToString(pPayload);
             if (m_dataStream != null)
             {
-                int retryCounter = 0;
-
-                // Waits at most 50 x 10 ms, about half a second, for another caller to release the
-                // link, then takes it anyway.
-                lock (comPortLock)
-                {
-                    while (comPortIsFree == false && retryCounter < 50)
-                    {
-                        retryCounter++;
-                        Thread.Sleep(10);
-                    }
-                    comPortIsFree = false;
-                }
+                TakeComPort();
 
                 int bp = 0;
 
@@ -1101,17 +1107,7 @@ namespace SiteFID_Monitor
 
             try
             {
-                int ticks = 0;
-
-                lock (comPortLock)
-                {
-                    while (comPortIsFree == false && ticks < 50)
-                    {
-                        ticks++;
-                        Thread.Sleep(10);
-                    }
-                    comPortIsFree = false;
-                }
+                TakeComPort();
 
                 while (GetByte_no_serial_port(ref bp))
                 {

@@ -14,6 +14,11 @@ namespace Norlanor.Util
         private string m_extendedAttributeName;
         private Type m_propertyType;
 
+        /// <summary>
+        /// Matching ignores case and includes static properties, so "name" finds Name.
+        /// </summary>
+        private const BindingFlags PropertyLookup = BindingFlags.Public | BindingFlags.Static | BindingFlags.Instance | BindingFlags.IgnoreCase;
+
         public Type PropertyType
         {
             get { return m_propertyType; }
@@ -41,11 +46,7 @@ namespace Norlanor.Util
         {
             if (m_propertyInfo.DeclaringType.IsInstanceOfType(dataObject))
                 return m_propertyInfo;
-            return dataObject.GetType().GetProperty(m_propertyInfo.Name,
-                                                    BindingFlags.Public |
-                                                    BindingFlags.Static |
-                                                    BindingFlags.Instance |
-                                                    BindingFlags.IgnoreCase);
+            return dataObject.GetType().GetProperty(m_propertyInfo.Name, PropertyLookup);
         }
 
         /// <summary>
@@ -68,12 +69,7 @@ namespace Norlanor.Util
         {
             bool success = false;
             PropertyInfoEx pe = new PropertyInfoEx();
-            // Matching ignores case and includes static properties, so "name" finds Name.
-            PropertyInfo pi = dataObject.GetType().GetProperty(propertyName,
-                                                    BindingFlags.Public |
-                                                    BindingFlags.Static |
-                                                    BindingFlags.Instance |
-                                                    BindingFlags.IgnoreCase);
+            PropertyInfo pi = dataObject.GetType().GetProperty(propertyName, PropertyLookup);
             if (pi != null)
             {   // the value is a regular .Net property in the instance dataObject
                 pe.m_isExtendedAttribute = false;
