@@ -1343,7 +1343,7 @@ namespace SiteFID_Monitor
                             if (!tvaData.Contains("no data"))
                             {
                                 // extract satellite info
-                                tvaData = tvaData.Replace(s, "").Replace("ok", "");
+                                tvaData = tvaData.Substring(s.Length).Replace("ok", "");
                                 tvaData = tvaData.Trim();
 
                                 string[] split2 = tvaData.Split(' ');
@@ -1365,9 +1365,9 @@ namespace SiteFID_Monitor
                             m_lastReading.TimeStamp = DateTime.Now;
                         }
 
-                        // This is a plain substring match on the code's digits anywhere in the
-                        // line. A match ends capture and forces the reading to the flame-out code.
-                        if (tvaData.Contains(UserSettingsService.Settings.FlameOutCode.ToString()))
+                        // A field of the line that is the code ends capture and forces the
+                        // reading to the flame-out code.
+                        if (Array.IndexOf(tvaData.Split(' '), UserSettingsService.Settings.FlameOutCode.ToString()) >= 0)
                         {
                             m_inCapture = false;
                             m_lastReading.PPM = UserSettingsService.Settings.FlameOutCode;

@@ -107,6 +107,37 @@ namespace CSharpTests
         }
 
         [Fact]
+        public void ATva2020LineKeepsItsReadingAndPositionWhateverDigitsTheyShare()
+        {
+            // A TVA2020 of the test's own: its position line holds the reading's digits (in the
+            // latitude) and the flame-out code's (in the longitude).
+            TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
+            listener.Start();
+            File.AppendAllText(Devices, "00A0B0C0D006 " + ((IPEndPoint)listener.LocalEndpoint).Port + " TVA2020 TVA2020 6001\n");
+            UserSettingsService.Settings.SensorDeviceName = "TVA2020";
+            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
+            engine.BTAddress = "00A0B0C0D006";
+            TcpClient sensor = null;
+            Thread sending = new Thread(() =>
+            {
+                sensor = listener.AcceptTcpClient();
+                byte[] line = System.Text.Encoding.ASCII.GetBytes("2.5 32.55 -99.5 120 2 8 ok\r\n");
+                for (int i = 0; i < 15; i++, Thread.Sleep(200))
+                    sensor.GetStream().Write(line, 0, line.Length);
+            });
+            sending.Start();
+            string error = null;
+            Assert.True(engine.StartPolling(ref error), error);
+            sending.Join();
+            SensorReading reading = engine.LastReading;
+            string seen = reading.PPM + " " + reading.Latitude + " " + reading.Longitude;
+            engine.StopPolling();
+            sensor.Close();
+            listener.Stop();
+            Assert.Equal("2.5 32.55 -99.5", seen);
+        }
+
+        [Fact]
         public void ASwitchedSensorIsStoppedAsItWasAndTheNewKindIsReadWithinSeconds()
         {
             UserSettingsService.Settings.SensorDeviceName = "TVA1000";
