@@ -73,17 +73,27 @@ namespace CSharpTests
             Assert.Subset(new HashSet<double>(Readings), seen);
         }
 
+        /// <summary>
+        /// A sensor of the test's own, served by the listener: started, added to the devices file,
+        /// and the engine set to its kind and address.
+        /// </summary>
+        static FIDEngine EngineFor(TcpListener listener, string kind, string address, string serial)
+        {
+            listener.Start();
+            File.AppendAllText(Devices, address + " " + ((IPEndPoint)listener.LocalEndpoint).Port + " " + kind + " " + kind + " " + serial + "\n");
+            UserSettingsService.Settings.SensorDeviceName = kind;
+            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
+            engine.BTAddress = address;
+            return engine;
+        }
+
         [Fact]
         public void ReadingsThatArriveTogetherAreEachTakenAtOnce()
         {
             // A SiteFID of the test's own, beside the instrument stand-in's: a reading as the
             // connect looks for one, then a reading alone and two in one write.
             TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            File.AppendAllText(Devices, "00A0B0C0D005 " + ((IPEndPoint)listener.LocalEndpoint).Port + " SiteFID SiteFID 5001\n");
-            UserSettingsService.Settings.SensorDeviceName = "SiteFID";
-            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
-            engine.BTAddress = "00A0B0C0D005";
+            FIDEngine engine = EngineFor(listener, "SiteFID", "00A0B0C0D005", "5001");
             TcpClient sensor = null;
             Action<string> send = lines => sensor.GetStream().Write(System.Text.Encoding.ASCII.GetBytes(lines), 0, lines.Length);
             Thread accepting = new Thread(() => { sensor = listener.AcceptTcpClient(); send("SF 1\r\n"); });
@@ -112,11 +122,7 @@ namespace CSharpTests
             // A TVA2020 of the test's own: its position line holds the reading's digits (in the
             // latitude) and the flame-out code's (in the longitude).
             TcpListener listener = new TcpListener(IPAddress.Loopback, 0);
-            listener.Start();
-            File.AppendAllText(Devices, "00A0B0C0D006 " + ((IPEndPoint)listener.LocalEndpoint).Port + " TVA2020 TVA2020 6001\n");
-            UserSettingsService.Settings.SensorDeviceName = "TVA2020";
-            FIDEngine engine = (FIDEngine)NorlanorCore.Instance.GetPlugIn("FIDEngine");
-            engine.BTAddress = "00A0B0C0D006";
+            FIDEngine engine = EngineFor(listener, "TVA2020", "00A0B0C0D006", "6001");
             TcpClient sensor = null;
             Thread sending = new Thread(() =>
             {
